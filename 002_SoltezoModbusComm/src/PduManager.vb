@@ -1,0 +1,299 @@
+Option Strict On
+
+''' <summary>
+''' Each builder appends to pdu, which is normally empty on entry, and returns True on success.
+''' An exception is traced and gives False, but any bytes appended before it stay in pdu.
+''' </summary>
+Friend Module PduManager
+#Region "Create PDU(Protocol Data Unit) data for request"
+    Public Function MakePduReq_ReadCoils(ByRef pdu As PduData, ByVal addr As UInt16, ByVal quantity As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(1)
+            ' addr is 1-based and the wire address is addr - 1, so addr 1 sends 00 00. addr -
+            ' 1 is computed as Integer, so addr 0 gives -1, UInt16.Parse throws, and the
+            ' builder returns False.
+            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += quantity
+            ' objectCount records the quantity requested. The write builders set it to 0.
+            pdu.objectCount = quantity
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_ReadHoldingRegister(ByRef pdu As PduData, ByVal addr As UInt16, ByVal quantity As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(3)
+            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += UInt16.Parse(CStr(quantity))
+            pdu.objectCount = UInt16.Parse(CStr(quantity))
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_WriteSingleCoil(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(5)
+            pdu += UInt16.Parse(CStr(addr - 1))
+            If value = 0 Then
+                pdu += UInt16.Parse(CStr(0))
+            Else
+                ' Any nonzero value turns the coil on (FF 00).
+                pdu += UInt16.Parse(CStr(&HFF00))
+            End If
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_WriteSingleRegister(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(6)
+            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += value
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_Diagnostics(ByRef pdu As PduData, ByVal subFunc As UInt16, ByVal value As String) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(8)
+            pdu += subFunc
+            pdu += value 'Return Query Data
+            ' Number of echoed data bytes. The string append above has already thrown on odd
+            ' length, so this division is exact: "0A1B" gives 2.
+            pdu.objectCount = CInt(value.Length / 2)
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' value holds one "0"/"1" character per coil, with the first character for addr.
+    ''' </summary>
+    Public Function MakePduReq_WriteMultipleCoils(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As String) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(15)
+            pdu += UInt16.Parse(CStr(addr - 1))
+            ' CType throws OverflowException beyond 65535 coils, which returns False.
+            pdu += CType(value.Length, UInt16)                     'Quantity of Coils
+            ' Rounds up to whole 16-bit words to match the pad byte the Char() append adds. 10
+            ' coils give 2 bytes; 20 coils give 4 (3 data bytes plus one pad).
+            pdu += CType((value.Length + 15) \ 16 * 2, Byte)      'Byte count
+            pdu += value.ToCharArray()                             'Output value
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' value is hex with four characters per register: "00010002" writes 2 registers and 4
+    ''' bytes.
+    ''' </summary>
+    Public Function MakePduReq_WriteMultipleRegisters(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As String) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(16)
+            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += CType(value.Length \ 4, UInt16)          'Quantity of Registers
+            pdu += CType(value.Length \ 2, Byte)            'Byte count
+            pdu += value                                    'Register value
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_EIT_ReadDeviceIdentification(ByRef pdu As PduData, ByVal deviceId As Byte, ByVal objId As Byte) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(43)
+            pdu += CByte(14)
+            pdu += deviceId                                         '0x01/0x02/0x03/0x04
+            pdu += objId                                            '0x00-0xFF
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_EzsqDownLoadReadyReq(ByRef pdu As PduData, ByVal reqCode As UInt16, ByVal frameCount As UInt32) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(100)
+            ' In the builders from here on, the second byte equals the length in bytes of the
+            ' fields after it. Here 6 = 2 (reqCode) + 4 (frameCount). Changing a field means
+            ' changing this byte.
+            pdu += CByte(6)
+            pdu += UInt16.Parse(CStr(reqCode))
+            pdu += UInt32.Parse(CStr(frameCount))
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_EzsqDownLoadRequestReq(ByRef pdu As PduData, ByVal programData As String) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(65)
+            pdu += CByte(8)
+            pdu += programData
+            ' Assumes pdu was empty on entry: 2 header bytes + 8 data bytes, so programData
+            ' must yield 8 bytes after padding. Any other count leaves result False without a
+            ' trace entry.
+            If pdu.Count <> 10 Then
+                Exit Try
+            End If
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_EzsqUpLoadReadyReq(ByRef pdu As PduData, ByVal reqCode As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(66)
+            pdu += CByte(2)
+            pdu += UInt16.Parse(CStr(reqCode))
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_EzsqUpLoadRequestReq(ByRef pdu As PduData, ByVal reqCode As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(67)
+            pdu += CByte(2)
+            pdu += UInt16.Parse(CStr(reqCode))
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_EzsqEepromRequestReq(ByRef pdu As PduData, ByVal reqCode As UInt16, ByVal reqParam As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(70)
+            pdu += CByte(4)
+            pdu += UInt16.Parse(CStr(reqCode))
+            pdu += UInt16.Parse(CStr(reqParam))
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' pwCtlCode takes one of the EzSQ_PwCtrlCode constants.
+    ''' </summary>
+    Public Function MakePduReq_EzsqPasswordSettingReq(ByRef pdu As PduData, ByVal pwCtlCode As Byte, ByVal password As String) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(103)
+            pdu += CByte(9)
+            pdu += pwCtlCode
+            pdu += password
+            ' Expects 3 header bytes + 8 password bytes on an empty pdu, which means 16 hex
+            ' characters. Any other count gives False without a trace entry.
+            If pdu.Count <> 11 Then
+                Exit Try
+            End If
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_TraceGetTraceData(ByRef pdu As PduData, ByVal ctrlField As Byte, ByVal readAddr As UInt16, ByVal maxLen As Byte) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(105)
+            ' Length byte 4 = ctrlField 1 + readAddr 2 + maxLen 1.
+            pdu += CByte(4)
+            pdu += ctrlField
+            ' readAddr is sent as given, unlike the addr - 1 used by the register builders.
+            pdu += UInt16.Parse(CStr(readAddr))
+            pdu += maxLen
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+
+    Public Function MakePduReq_TraceDeleteTraceData(ByRef pdu As PduData, ByVal delLen As UInt16) As Boolean
+        Dim result As Boolean = False
+        Try
+            pdu += CByte(106)
+            pdu += CByte(2)
+            pdu += UInt16.Parse(CStr(delLen))
+            pdu.objectCount = 0
+            result = True
+        Catch ex As System.Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
+            result = False
+        End Try
+        Return result
+    End Function
+#End Region
+End Module
