@@ -688,12 +688,12 @@ Public Class ChannelUsbImpl
             Return mChannelParameterValueList
         End Get
     End Property
-    Friend ReadOnly Property LinkedDtmList() As IDictionary(Of String, DeviceConnection)
+    Friend ReadOnly Property LinkedDtmList() As IDictionary(Of String, DeviceConnection) Implements IChannel.LinkedDtmList
         Get
             Return mLinkedDtmList
         End Get
     End Property
-    Friend ReadOnly Property OnlineDtmList() As IDictionary(Of String, DeviceConnection)
+    Friend ReadOnly Property OnlineDtmList() As IDictionary(Of String, DeviceConnection) Implements IChannel.OnlineDtmList
         Get
             Return mOnlineDtmList
         End Get

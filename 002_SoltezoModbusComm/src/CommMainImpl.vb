@@ -623,7 +623,7 @@ Public Class CommMainImpl
                 New Hitachi.DeviceSchema.DTMFunctionCallSchema()
             fc.Deserialize(functionCall)
             If fc.Items(0).FDTFunctionCall(0).functionIdSpecified = False Then
-                Return False
+                Return Nothing
             End If
             Dim ProcID As Integer = fc.Items(0).FDTFunctionCall(0).functionId
             Select Case ProcID
@@ -653,7 +653,7 @@ Public Class CommMainImpl
                 New Hitachi.DeviceSchema.DTMFunctionCallSchema()
             fc.Deserialize(functionCall)
             If fc.Items(0).FDTFunctionCall(0).functionIdSpecified = False Then
-                Return False
+                Return Nothing
             End If
             Dim ProcID As Integer = fc.Items(0).FDTFunctionCall(0).functionId
             Select Case ProcID

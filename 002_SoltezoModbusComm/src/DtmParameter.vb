@@ -278,7 +278,7 @@ Friend Class DtmParameter
                             If TypeOf (BusInfoGroup) Is Hitachi.DeviceSchema.DTMParameterSchemaUserDefinedBus Then
                                 Dim groupValue As Object = CType(BusInfoGroup, Hitachi.DeviceSchema.DTMParameterSchemaUserDefinedBus).GroupInUserDefinedBus
                                 If TypeOf (groupValue) Is Hitachi.DeviceSchema.HITModbusAddressSchemaModbusUSB Then
-                                    groupValue = value
+                                    CType(BusInfoGroup, Hitachi.DeviceSchema.DTMParameterSchemaUserDefinedBus).GroupInUserDefinedBus = value
                                 End If
                             End If
                         Next
@@ -323,7 +323,7 @@ Friend Class DtmParameter
                             If TypeOf (BusInfoGroup) Is Hitachi.DeviceSchema.DTMParameterSchemaUserDefinedBus Then
                                 Dim groupValue As Object = CType(BusInfoGroup, Hitachi.DeviceSchema.DTMParameterSchemaUserDefinedBus).GroupInUserDefinedBus
                                 If TypeOf (groupValue) Is Hitachi.DeviceSchema.HITModbusAddressSchemaModbusTCP Then
-                                    groupValue = value
+                                    CType(BusInfoGroup, Hitachi.DeviceSchema.DTMParameterSchemaUserDefinedBus).GroupInUserDefinedBus = value
                                 End If
                             End If
                         Next

@@ -57,6 +57,8 @@ Friend Interface IChannel
     Function MakeCommResponsePrivate(ByVal conn As DeviceConnection, ByVal respData As Byte()) As String
     Sub ReadChildAddress(ByVal systemTag As String)
     Sub WriteChildAddress(ByVal systemTag As String, ByVal fieldbusFrame As String)
+    ReadOnly Property LinkedDtmList() As IDictionary(Of String, DeviceConnection)
+    ReadOnly Property OnlineDtmList() As IDictionary(Of String, DeviceConnection)
 End Interface
 
 #End Region
@@ -92,6 +94,11 @@ Friend Enum CommunicationErrorArgs As Integer
     dtmSpecific
     notSupportedFeature
     sequenceTimeExpired
+    ErrDeviceBusy
+    ErrDeviceNotFound
+    ErrDataFormatFault
+    ErrTimeOutGuardTime
+    ErrAccessDenied
 End Enum
 
 #End Region

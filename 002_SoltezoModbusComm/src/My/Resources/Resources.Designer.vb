@@ -92,11 +92,7 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to &lt;?xml version=&quot;1.0&quot; encoding=&quot;utf-8&quot;?&gt;
-        '''&lt;Device Type=&quot;RS485&quot; Name=&quot;Device name NO.0&quot; GeneralStatus=&quot;NotScanned&quot; Address=&quot;89-0&quot; Manufacturer=&quot;Manufacturer&quot; Version=&quot;4.77&quot; Revision=&quot;1&quot;&gt;
-        '''	  &lt;Status&gt;&lt;COM Mode=&quot;RTU&quot; Baud=&quot;9600&quot; /&gt;&lt;/Status&gt;
-        '''	  &lt;Fucntions/&gt;
-        '''&lt;/Device&gt;.
+        '''  Looks up a localized string similar to DtmDeviceStatus.xml.
         '''</summary>
         Friend ReadOnly Property DeviceStatusXmlTemplate() As String
             Get
@@ -159,7 +155,7 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to &lt;Function&gt;&lt;/Function&gt;.
+        '''  Looks up a localized string similar to DtmFunction.xml.
         '''</summary>
         Friend ReadOnly Property FunctionXmlTemplate() As String
             Get
@@ -177,7 +173,7 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to &lt;Device address = &quot;&quot; model = &quot;&quot; vendorCode = &quot;&quot; &gt;&lt;/Device&gt;.
+        '''  Looks up a localized string similar to DtmInformation.xml.
         '''</summary>
         Friend ReadOnly Property InformationXmlTemplate() As String
             Get
@@ -341,7 +337,7 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to &lt;function/ file=&quot;parameter.xml&quot;&gt;.
+        '''  Looks up a localized string similar to DtmParameter.xml.
         '''</summary>
         Friend ReadOnly Property ParameterXmlTemplate() As String
             Get

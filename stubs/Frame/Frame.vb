@@ -1,0 +1,216 @@
+' Stand-in for the FDT frame application, the host that loads the communication DTM. It does the
+' host's part and no more: it creates the DTM as a frame does (CreateObject on its ProgId), hands
+' it itself as the container, makes one host call for each command read from standard input, and
+' prints each call's answer ("= ...") and each callback it receives as the container ("> ...").
+Imports System.IO
+Imports System.Reflection
+Imports Jigfdt.Fdt100
+Imports Jigfdt.COMInterop
+
+Public Class Frame
+    Implements IFdtContainer, IDtmEvents, IFdtActiveX, IFdtTopology
+
+    Private Const DtmProgId As String = "Soltezo.ModbusComm.CommMainImpl"
+    Private Const DtmSystemTag As String = "DTM1"
+
+    Private mDtm As Object
+    ''' <summary>
+    ''' What a command returns that makes no call with a result.
+    ''' </summary>
+    Private Shared ReadOnly NoResult As New Object()
+    ''' <summary>
+    ''' Whether the frame grants the DTM's LockDataSet: "lock off" makes it refuse.
+    ''' </summary>
+    Private mLockGranted As Boolean = True
+
+    Private Shared Sub Print(ByVal text As String)
+        SyncLock GetType(Frame)
+            Console.WriteLine(text)
+        End SyncLock
+    End Sub
+
+    Private Shared Sub Callback(ByVal name As String, ByVal ParamArray args() As Object)
+        Print("> " & name & "(" & String.Join(", ", args) & ")")
+    End Sub
+
+#Region "The container's interfaces"
+    Public Function GetXmlSchemaPath() As String Implements IFdtContainer.GetXmlSchemaPath
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schemas") & "\"
+    End Function
+
+    Public Function LockDataSet(ByVal systemTag As String) As Boolean Implements IFdtContainer.LockDataSet
+        Callback("LockDataSet", systemTag)
+        Return mLockGranted
+    End Function
+
+    Public Function UnlockDataSet(ByVal systemTag As String) As Boolean Implements IFdtContainer.UnlockDataSet
+        Callback("UnlockDataSet", systemTag)
+        Return True
+    End Function
+
+    Public Function SaveRequest(ByVal systemTag As String) As Boolean Implements IFdtContainer.SaveRequest
+        Callback("SaveRequest", systemTag)
+        Return True
+    End Function
+
+    Public Sub OnApplicationClosed(ByVal invokeId As String) Implements IDtmEvents.OnApplicationClosed
+        Callback("OnApplicationClosed", invokeId)
+    End Sub
+
+    Public Sub OnPreparedToRelease(ByVal systemTag As String) Implements IDtmEvents.OnPreparedToRelease
+        Callback("OnPreparedToRelease", systemTag)
+    End Sub
+
+    Public Sub OnOnlineStateChanged(ByVal systemTag As String, ByVal onlineState As Boolean) Implements IDtmEvents.OnOnlineStateChanged
+        Callback("OnOnlineStateChanged", systemTag, onlineState)
+    End Sub
+
+    Public Sub OnPreparedToReleaseCommunication(ByVal systemTag As String) Implements IDtmEvents.OnPreparedToReleaseCommunication
+        Callback("OnPreparedToReleaseCommunication", systemTag)
+    End Sub
+
+    Public Sub OnErrorMessage(ByVal systemTag As String, ByVal errorMessage As String) Implements IDtmEvents.OnErrorMessage
+        Callback("OnErrorMessage", systemTag, errorMessage.Replace(vbCr, " "))
+    End Sub
+
+    Public Sub OnProgress(ByVal systemTag As String, ByVal title As String, ByVal percent As Short, ByVal show As Boolean) Implements IDtmEvents.OnProgress
+        Callback("OnProgress", systemTag, title, percent, show)
+    End Sub
+
+    Public Sub OnScanResponse(ByVal invokeId As String, ByVal response As String) Implements IDtmEvents.OnScanResponse
+        Callback("OnScanResponse", invokeId, response)
+    End Sub
+
+    Public Sub OnParameterChanged(ByVal systemTag As String, ByVal parameter As String) Implements IDtmEvents.OnParameterChanged
+        Callback("OnParameterChanged", systemTag, parameter)
+    End Sub
+
+    Public Function CloseActiveXControlRequest(ByVal invokeId As String) As Boolean Implements IFdtActiveX.CloseActiveXControlRequest
+        Callback("CloseActiveXControlRequest", invokeId)
+        Return True
+    End Function
+
+    Public Function GetDtmForSystemTag(ByVal systemTag As String) As Object Implements IFdtTopology.GetDtmForSystemTag
+        Callback("GetDtmForSystemTag", systemTag)
+        Return Nothing
+    End Function
+
+    Public Function ReleaseDtmForSystemTag(ByVal systemTag As String) As Boolean Implements IFdtTopology.ReleaseDtmForSystemTag
+        Callback("ReleaseDtmForSystemTag", systemTag)
+        Return True
+    End Function
+
+    Public Function GetParentNodes(ByVal systemTag As String) As String Implements IFdtTopology.GetParentNodes
+        Callback("GetParentNodes", systemTag)
+        Return "<?xml version=""1.0""?><FDT xmlns=""x-schema:DTMSystemTagListSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""><DtmParentList/></FDT>"
+    End Function
+#End Region
+
+#Region "Commands"
+    ''' <summary>
+    ''' Creates the DTM as a frame does: the plug-in's assembly is loaded, CreateObject makes the
+    ''' class registered under the ProgId, and Environment hands it the container.
+    ''' </summary>
+    Private Sub Create()
+        Assembly.LoadFrom(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SoltezoModbusComm.dll"))
+        mDtm = CreateObject(DtmProgId)
+        Print("= " & CType(mDtm, IDtm).Environment(DtmSystemTag, Me))
+    End Sub
+
+    ''' <summary>
+    ''' The DTM's information document names its device types; InitNew takes the chosen one.
+    ''' </summary>
+    Private Function DeviceType(ByVal number As Integer) As String
+        Dim info As New XmlDocument()
+        info.LoadXml(CType(mDtm, IDtmInformation).GetInformation())
+        Dim types As XmlNodeList = info.GetElementsByTagName("DtmDeviceType", "x-schema:FDTDataTypesSchema.xml")
+        Return "<FDT xmlns=""x-schema:DTMInitSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" & types(number - 1).OuterXml & "</FDT>"
+    End Function
+
+    Private Shared Function FunctionCall(ByVal functionId As String) As String
+        Return "<FDT xmlns=""x-schema:DTMFunctionCallSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""><FunctionCall functionId=""" & functionId & """/></FDT>"
+    End Function
+
+    ''' <summary>
+    ''' What a frame's parameter editor does: the variable's value in the DTM's document is changed
+    ''' (and, given a data type, its type), and the whole document goes back through SetParameters.
+    ''' </summary>
+    Private Function SetParameter(ByVal name As String, ByVal value As String, ByVal dataType As String) As Boolean
+        Dim doc As New XmlDocument()
+        doc.LoadXml(CType(mDtm, IDtmParameter).GetParameters(""))
+        Dim ns As New XmlNamespaceManager(doc.NameTable)
+        ns.AddNamespace("fdt", "x-schema:FDTDataTypesSchema.xml")
+        Dim valueElement As XmlElement = CType(doc.SelectSingleNode("//fdt:DtmVariable[@name='" & name & "']/fdt:Value/fdt:Variant", ns), XmlElement)
+        If dataType IsNot Nothing Then valueElement.SetAttribute("dataType", dataType)
+        Dim data As XmlElement = CType(valueElement.FirstChild, XmlElement)
+        Select Case data.LocalName
+            Case "NumberData" : data.SetAttribute("number", value)
+            Case "StringData" : data.SetAttribute("string", value)
+            Case "EnumeratorVariable" : CType(data.SelectSingleNode("fdt:Variable/fdt:EnumeratorEntry", ns), XmlElement).SetAttribute("index", value)
+        End Select
+        Return CType(mDtm, IDtmParameter).SetParameters("", doc.OuterXml)
+    End Function
+
+    Private Sub Persist(ByVal fileName As String, ByVal save As Boolean)
+        Using file As Stream = If(save, System.IO.File.Create(fileName), System.IO.File.OpenRead(fileName))
+            If save Then
+                CType(mDtm, UCOMIPersistStreamInit).Save(New FileStream(file), True)
+            Else
+                CType(mDtm, UCOMIPersistStreamInit).Load(New FileStream(file))
+            End If
+        End Using
+    End Sub
+
+    Private Function Execute(ByVal words As String()) As Object
+        Dim arg As Func(Of Integer, String) = Function(i) If(words.Length > i, words(i), Nothing)
+        Select Case words(0)
+            Case "create" : Create() : Return NoResult
+            Case "info" : Return CType(mDtm, IDtmInformation).GetInformation()
+            Case "initnew" : Return CType(mDtm, IDtm).InitNew(DeviceType(CInt(arg(1))))
+            Case "channels"
+                For Each channel As IFdtChannel In CType(mDtm, IDtmChannel).GetChannels()
+                    Print("  channel " & channel.GetChannelPath())
+                Next
+                Return NoResult
+            Case "getparams" : Return CType(mDtm, IDtmParameter).GetParameters(If(arg(1), ""))
+            Case "setparam" : Return SetParameter(arg(1), arg(2), arg(3))
+            Case "lock" : mLockGranted = (arg(1) = "on") : Return NoResult
+            Case "functions" : Return CType(mDtm, IDtm).GetFunctions("")
+            Case "activexguid" : Return CType(mDtm, IDtmActiveXInformation).GetActiveXGuid(FunctionCall(arg(1)))
+            Case "activexprogid" : Return CType(mDtm, IDtmActiveXInformation).GetActiveXProgId(FunctionCall(arg(1)))
+            Case "status" : Return CType(mDtm, IDtmOnlineDiagnosis).GetDeviceStatus()
+            Case "language" : Return CType(mDtm, IDtm).SetLanguage(CInt(arg(1)))
+            Case "config" : Return CType(mDtm, IDtm).Config("")
+            Case "privatedialog" : Return CType(mDtm, IDtm).PrivateDialogEnabled(CBool(arg(1)))
+            Case "online" : Return CType(mDtm, IDtm).SetCommunication(Nothing)
+            Case "prepareoffline" : Return CType(mDtm, IDtm).PrepareToReleaseCommunication()
+            Case "offline" : Return CType(mDtm, IDtm).ReleaseCommunication()
+            Case "save" : Persist(arg(1), True) : Return NoResult
+            Case "load" : Create() : Persist(arg(1), False) : Return NoResult
+            Case "preparedelete" : Return CType(mDtm, IDtm).PrepareToDelete()
+            Case "release" : Return CType(mDtm, IDtm).PrepareToRelease()
+            Case "call" : Return CallByName(mDtm, arg(1), CallType.Method, words.Skip(2).ToArray())
+            Case Else : Throw New ArgumentException("unknown command " & words(0))
+        End Select
+    End Function
+#End Region
+
+    Public Shared Sub Main()
+        Dim frame As New Frame()
+        Dim line As String = Console.ReadLine()
+        While line IsNot Nothing
+            Dim words As String() = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+            If words.Length > 0 AndAlso Not words(0).StartsWith("#") Then
+                Print("< " & line)
+                Try
+                    Dim result As Object = frame.Execute(words)
+                    If result IsNot NoResult Then Print("= " & If(result Is Nothing, "Nothing", result.ToString()))
+                Catch ex As Exception
+                    Dim inner As Exception = If(TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing, ex.InnerException, ex)
+                    Print("! " & inner.GetType().FullName & ": " & inner.Message)
+                End Try
+            End If
+            line = Console.ReadLine()
+        End While
+    End Sub
+End Class
