@@ -4,12 +4,12 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' The COM stream a frame hands IPersistStreamInit.Save and Load, over a file.
 ''' </summary>
-Friend Class FileStream
+Public Class FileStream
     Implements UCOMIStream
 
     Private ReadOnly mStream As Stream
 
-    Friend Sub New(ByVal stream As Stream)
+    Public Sub New(ByVal stream As Stream)
         mStream = stream
     End Sub
 
