@@ -818,7 +818,7 @@ Public Class ChannelUsbImpl
             If ad.Length <> 4 Then Throw New ArgumentException("SlaveAddress in response")
             Dim slaveIdAddress As String = ad(0) & "/" & ad(1) & "/" & ad(2)
             ' Only the handle's owner, the scan probe or a linked child, closes the USB
-            ' device. Closing it also removes every online connection whose address contains
+            ' device. Closing it also removes every online connection whose address is on
             ' that vid/pid/did, since they all used the same handle. A child of a child only
             ' removes itself.
             If (String.Compare(conn.DeviceSystemTag, "00000000-0000-0000-0000-000000000000") = 0) Or (mLinkedDtmList.ContainsKey(conn.DeviceSystemTag)) Then
@@ -843,7 +843,7 @@ Public Class ChannelUsbImpl
                     Dim aryParKeys(0 To mOnlineDtmList.Count - 1) As DeviceConnection
                     mOnlineDtmList.Values.CopyTo(aryParKeys, 0)
                     For Each da As DeviceConnection In aryParKeys
-                        If da.SlaveAddress.Contains(slaveIdAddress) Then
+                        If da.SlaveAddress.StartsWith(slaveIdAddress & "/") Then
                             mOnlineDtmList.Remove(da.CommunicationReference)
                         End If
                     Next
@@ -1487,7 +1487,7 @@ Public Class ChannelUsbImpl
                 End If
             Case Else
                 SharedResource.TraceEvent(TraceEventType.Warning, 0, "No supported.")
-                Return False
+                Return MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
         End Select
         Return response
     End Function

@@ -181,7 +181,7 @@ Option Strict On
             Return False
         End If
         Dim match As Boolean = True
-        For ix As Integer = index To length - 1
+        For ix As Integer = index To index + length - 1
             If Me(ix) <> bytearray(ix) Then
                 match = False
                 Exit For

@@ -62,7 +62,7 @@ Public Class CommMainImplTests
     Public Sub SetParametersWritesAChangedValue()
         Dim dtm As CommMainImpl = mFrame.NewDtm(2)
         Assert.True(dtm.SetParameters("", ChangedParameters(dtm, "ResponseTimeout", "2500")))
-        Assert.Equal(2500UI, dtm.Parameter.GetValue("ResponseTimeout"))
+        Assert.Equal(CObj(2500UI), dtm.Parameter.GetValue("ResponseTimeout"))
         Assert.Contains("number=""2500""", mFrame.Called("OnParameterChanged"))
         Assert.NotNull(mFrame.Called("SaveRequest"))
         Assert.NotNull(mFrame.Called("UnlockDataSet"))
@@ -86,7 +86,7 @@ Public Class CommMainImplTests
         Dim dtm As CommMainImpl = mFrame.NewDtm(2)
         mFrame.LockGranted = False
         Assert.False(dtm.SetParameters("", ChangedParameters(dtm, "ResponseTimeout", "2500")))
-        Assert.Equal(1000UI, dtm.Parameter.GetValue("ResponseTimeout"))
+        Assert.Equal(CObj(1000UI), dtm.Parameter.GetValue("ResponseTimeout"))
         Assert.Null(mFrame.Called("OnParameterChanged"))
     End Sub
 
@@ -152,7 +152,7 @@ Public Class CommMainImplTests
         loaded.Load(New Frame.FileStream(saved))
         Assert.Equal("Modbus-RTU over Serial Line", loaded.DeviceName)
         Assert.Equal({CommMainImpl.ModbusSLUuid}, loaded.ProtocolList)
-        Assert.Equal(2UI, loaded.Parameter.GetValue("Parity"))
+        Assert.Equal(CObj(2UI), loaded.Parameter.GetValue("Parity"))
         Assert.Equal(dtm.GetParameters(""), loaded.GetParameters(""))
         Assert.Equal(dtm.GetFunctions(""), loaded.GetFunctions(""))
     End Sub

@@ -46,7 +46,7 @@ Public Class DeviceSchemaTests
     Public Sub VariantKeepsItsValueWhenANewOneDoesNotFit()
         Dim number As New Fdt_Variant With {.dataType = "byte", .GroupInVariant = New Fdt_NumberData With {.number = 5}}
         Assert.False(number.SetValue(300))
-        Assert.Equal(CByte(5), number.ToValue())
+        Assert.Equal(CObj(CByte(5)), number.ToValue())
         Assert.True(number.SetValue(200))
         Assert.True(number.ValueEquals(CByte(200)))
         Dim entries As New Fdt_EnumeratorEntries With {.EnumeratorEntry = {New Fdt_EnumeratorEntry With {.name = "Off", .index = 0}, New Fdt_EnumeratorEntry With {.name = "On", .index = 1}}}

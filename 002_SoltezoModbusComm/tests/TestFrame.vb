@@ -8,12 +8,26 @@ Public Class TestFrame
 
     Public ReadOnly Calls As New List(Of String)
     Public LockGranted As Boolean = True
+    Public ReadOnly Children As New Dictionary(Of String, TestChild)
+    Public ReadOnly Events As New Concurrent.BlockingCollection(Of String)
 
     Private Sub Record(ByVal ParamArray parts() As Object)
         SyncLock Calls
             Calls.Add(String.Join("|", parts))
         End SyncLock
+        Events.Add(String.Join("|", parts))
     End Sub
+
+    ''' <summary>
+    ''' The next callback whose text starts with prefix, skipping others; fails after 10 s.
+    ''' </summary>
+    Public Function WaitFor(ByVal prefix As String) As String
+        Dim item As String = Nothing
+        Do
+            Assert.True(Events.TryTake(item, 10000), "no " & prefix)
+        Loop Until item.StartsWith(prefix)
+        Return item
+    End Function
 
     Public Function Called(ByVal prefix As String) As String
         SyncLock Calls
@@ -97,7 +111,7 @@ Public Class TestFrame
 
     Public Function GetDtmForSystemTag(ByVal systemTag As String) As Object Implements IFdtTopology.GetDtmForSystemTag
         Record("GetDtmForSystemTag", systemTag)
-        Return Nothing
+        Return Children(systemTag)
     End Function
 
     Public Function ReleaseDtmForSystemTag(ByVal systemTag As String) As Boolean Implements IFdtTopology.ReleaseDtmForSystemTag
@@ -106,6 +120,62 @@ Public Class TestFrame
     End Function
 
     Public Function GetParentNodes(ByVal systemTag As String) As String Implements IFdtTopology.GetParentNodes
-        Return "<FDT xmlns=""x-schema:DTMSystemTagListSchema.xml""><DtmParentList/></FDT>"
+        Return "<FDT xmlns=""x-schema:DTMSystemTagListSchema.xml""><DtmParentList>" & If(Children.ContainsKey(systemTag), "<DtmSystemTagList><DtmSystemTag systemTag=""DTM1""/></DtmSystemTagList>", "") & "</DtmParentList></FDT>"
     End Function
+End Class
+
+''' <summary>
+''' The frame's child device DTM on USB, keeping what arrives through its
+''' IFdtCommunicationEvents.
+''' </summary>
+Public Class TestChild
+    Inherits Frame.ChildDtm
+
+    Public ReadOnly Responses As New Concurrent.BlockingCollection(Of String)
+
+    Public Sub New(ByVal systemTag As String, ByVal slaveId As String, ByVal slaveAddress As Integer)
+        MyBase.New(systemTag, {"usb", slaveId, slaveAddress.ToString(), "A55A"})
+    End Sub
+
+    Public Shared Function Frame(ByVal request As String) As String
+        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"">" & request & "</FDT>"
+    End Function
+
+    Public Function ConnectFrame() As String
+        Return Frame("<ConnectRequest fdt:systemTag=""" & SystemTag & """>" & AddressElement() & "</ConnectRequest>")
+    End Function
+
+    ''' <summary>
+    ''' The request element with this child's communication reference put in.
+    ''' </summary>
+    Public Function RequestFrame(ByVal request As String) As String
+        Return Frame(Text.RegularExpressions.Regex.Replace(request, "^<(\w+)", "<$1 communicationReference=""" & CommunicationReference & """"))
+    End Function
+
+    ''' <summary>
+    ''' The next response the child receives; fails after 10 s.
+    ''' </summary>
+    Public Function Take() As String
+        Dim response As String = Nothing
+        Assert.True(Responses.TryTake(response, 10000), "no response for " & SystemTag)
+        Return response
+    End Function
+
+    Public Overrides Sub OnAbort(ByVal communicationReference As String)
+        Responses.Add("OnAbort|" & communicationReference)
+    End Sub
+
+    Public Overrides Sub OnConnectResponse(ByVal invokeId As String, ByVal response As String)
+        Dim reference As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(response, "communicationReference=""([^""]*)""")
+        If reference.Success Then CommunicationReference = reference.Groups(1).Value
+        Responses.Add(response)
+    End Sub
+
+    Public Overrides Sub OnDisconnectResponse(ByVal invokeId As String, ByVal response As String)
+        Responses.Add(response)
+    End Sub
+
+    Public Overrides Sub OnTransactionResponse(ByVal invokeId As String, ByVal response As String)
+        Responses.Add(response)
+    End Sub
 End Class

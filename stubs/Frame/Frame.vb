@@ -22,8 +22,10 @@ Public Class Frame
     ''' Whether the frame grants the DTM's LockDataSet: "lock off" makes it refuse.
     ''' </summary>
     Private mLockGranted As Boolean = True
+    Private ReadOnly mChildren As New Dictionary(Of String, ChildDtm)
+    Private mInvokeCount As Integer
 
-    Private Shared Sub Print(ByVal text As String)
+    Friend Shared Sub Print(ByVal text As String)
         SyncLock GetType(Frame)
             Console.WriteLine(text)
         End SyncLock
@@ -92,7 +94,7 @@ Public Class Frame
 
     Public Function GetDtmForSystemTag(ByVal systemTag As String) As Object Implements IFdtTopology.GetDtmForSystemTag
         Callback("GetDtmForSystemTag", systemTag)
-        Return Nothing
+        Return If(mChildren.ContainsKey(systemTag), mChildren(systemTag), Nothing)
     End Function
 
     Public Function ReleaseDtmForSystemTag(ByVal systemTag As String) As Boolean Implements IFdtTopology.ReleaseDtmForSystemTag
@@ -102,7 +104,8 @@ Public Class Frame
 
     Public Function GetParentNodes(ByVal systemTag As String) As String Implements IFdtTopology.GetParentNodes
         Callback("GetParentNodes", systemTag)
-        Return "<?xml version=""1.0""?><FDT xmlns=""x-schema:DTMSystemTagListSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""><DtmParentList/></FDT>"
+        Dim parent As String = If(mChildren.ContainsKey(systemTag), "<DtmSystemTagList><DtmSystemTag systemTag=""" & DtmSystemTag & """/></DtmSystemTagList>", "")
+        Return "<?xml version=""1.0""?><FDT xmlns=""x-schema:DTMSystemTagListSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""><DtmParentList>" & parent & "</DtmParentList></FDT>"
     End Function
 #End Region
 
@@ -161,6 +164,44 @@ Public Class Frame
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The DTM's channel, where the frame links and connects the child device DTMs.
+    ''' </summary>
+    Private Function Channel() As Object
+        For Each first As IFdtChannel In CType(mDtm, IDtmChannel).GetChannels()
+            Return first
+        Next
+        Return Nothing
+    End Function
+
+    Private Function NextInvokeId() As String
+        mInvokeCount += 1
+        Return "invoke" & mInvokeCount
+    End Function
+
+    ''' <summary>
+    ''' A communication frame of the channel's protocol holding one request element.
+    ''' </summary>
+    Private Shared Function CommunicationFrame(ByVal request As String) As String
+        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"">" & request & "</FDT>"
+    End Function
+
+    Private Function Connect(ByVal child As ChildDtm) As Object
+        Dim protocols As String = CType(Channel(), IFdtCommunication).GetSupportedProtocols()
+        Dim protocolId As String = Text.RegularExpressions.Regex.Match(protocols, "busCategory=""([^""]*)""").Groups(1).Value
+        Dim request As String = "<ConnectRequest fdt:systemTag=""" & child.SystemTag & """>" & child.AddressElement() & "</ConnectRequest>"
+        Return CType(Channel(), IFdtCommunication).ConnectRequest(child, NextInvokeId(), protocolId, CommunicationFrame(request))
+    End Function
+
+    ''' <summary>
+    ''' Sends a request element, such as <ReadHoldingRegistersReq startAddress="1" quantity="2"/>,
+    ''' with the child's communication reference put in.
+    ''' </summary>
+    Private Function Transaction(ByVal child As ChildDtm, ByVal request As String) As Object
+        Dim element As String = Text.RegularExpressions.Regex.Replace(request, "^<(\w+)", "<$1 communicationReference=""" & child.CommunicationReference & """")
+        Return CType(Channel(), IFdtCommunication).TransactionRequest(NextInvokeId(), CommunicationFrame(element))
+    End Function
+
     Private Function Execute(ByVal words As String()) As Object
         Dim arg As Func(Of Integer, String) = Function(i) If(words.Length > i, words(i), Nothing)
         Select Case words(0)
@@ -189,6 +230,20 @@ Public Class Frame
             Case "load" : Create() : Persist(arg(1), False) : Return NoResult
             Case "preparedelete" : Return CType(mDtm, IDtm).PrepareToDelete()
             Case "release" : Return CType(mDtm, IDtm).PrepareToRelease()
+            Case "child" : mChildren(arg(1)) = New ChildDtm(arg(1), words.Skip(2).ToArray()) : Return NoResult
+            Case "address" : mChildren(arg(1)).Address = words.Skip(2).ToArray() : Return NoResult
+            Case "validateaddchild" : Return CType(Channel(), IFdtChannelSubTopology).ValidateAddChild(arg(1))
+            Case "addchild" : CType(Channel(), IFdtChannelSubTopology).OnAddChild(arg(1)) : Return NoResult
+            Case "validateremovechild" : Return CType(Channel(), IFdtChannelSubTopology).ValidateRemoveChild(arg(1))
+            Case "removechild" : CType(Channel(), IFdtChannelSubTopology).OnRemoveChild(arg(1)) : Return NoResult
+            Case "childchanged" : CType(mDtm, IFdtEvents).OnChildParameterChanged(arg(1)) : Return NoResult
+            Case "protocols" : Return CType(Channel(), IFdtCommunication).GetSupportedProtocols()
+            Case "connect" : Return Connect(mChildren(arg(1)))
+            Case "transaction" : Return Transaction(mChildren(arg(1)), String.Join(" ", words.Skip(2)))
+            Case "disconnect" : Return CType(Channel(), IFdtCommunication).DisconnectRequest(NextInvokeId(), CommunicationFrame("<DisconnectRequest communicationReference=""" & mChildren(arg(1)).CommunicationReference & """/>"))
+            Case "abort" : CType(Channel(), IFdtCommunication).Abort(CommunicationFrame("<Abort communicationReference=""" & mChildren(arg(1)).CommunicationReference & """/>")) : Return NoResult
+            Case "scan" : Return CType(Channel(), IFdtChannelSubTopology).ScanRequest(If(arg(1), "scan"))
+            Case "wait" : Threading.Thread.Sleep(CInt(If(arg(1), "1000"))) : Return NoResult
             Case "call" : Return CallByName(mDtm, arg(1), CallType.Method, words.Skip(2).ToArray())
             Case Else : Throw New ArgumentException("unknown command " & words(0))
         End Select
@@ -212,5 +267,7 @@ Public Class Frame
             End If
             line = Console.ReadLine()
         End While
+        ' Answers that are still on their way when the input ends are let in.
+        Threading.Thread.Sleep(1000)
     End Sub
 End Class

@@ -131,6 +131,10 @@ Namespace Fdt100
     End Interface
 
     Public Interface IFdtCommunicationEvents
+        Sub OnAbort(ByVal communicationReference As String)
+        Sub OnConnectResponse(ByVal invokeId As String, ByVal response As String)
+        Sub OnDisconnectResponse(ByVal invokeId As String, ByVal response As String)
+        Sub OnTransactionResponse(ByVal invokeId As String, ByVal response As String)
     End Interface
 
     Public Interface IFdtChannelCollection
