@@ -16,11 +16,11 @@ Public Class ChannelUsbImpl
     Implements IHITInvTraceChannel
 
 #Region "Constants"
-    Private Const cConnectResponse As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
+    Friend Const cConnectResponse As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
 & "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" _
 & "<ConnectResponse communicationReference=""@communicationReference@""/>" _
 & "</FDT>"
-    Private Const cDisconnectResponse As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
+    Friend Const cDisconnectResponse As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
 & "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" _
 & "<DisconnectResponse communicationReference=""@communicationReference@""/>" _
 & "</FDT>"
@@ -36,7 +36,7 @@ Public Class ChannelUsbImpl
 & "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" _
 & "<fdt:CommunicationError tag=""@systemTag@"" communicationError=""@errorSymbol@"" @errorCodeAttribute@/>" _
 & "</FDT>"
-    Private Const cSupportedProtocolResponse As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
+    Friend Const cSupportedProtocolResponse As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
 & "<FDT xmlns=""x-schema:DTMProtocolsSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" _
 & "<fdt:BusCategories>" _
 & "<fdt:BusCategory busCategory=""@protocolId@"" busCategoryName=""@protocolName@"">" _
@@ -44,7 +44,7 @@ Public Class ChannelUsbImpl
 & "</fdt:BusCategory>" _
 & "</fdt:BusCategories>" _
 & "</FDT>"
-    Private Const cScanResponseFrame As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
+    Friend Const cScanResponseFrame As String = "<?xml version=""1.0"" encoding=""utf-16""?>" _
 & "<TopologyScan xmlns=""x-schema:HITTopologyScanSchema.xml"" xmlns:hitdevice=""x-schema:HITDeviceSchema.xml"" xmlns:addr=""HITModbusAddressSchema"" xmlns:inf=""x-schema:DTMParameterSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" >@detectDeviceItems@</TopologyScan>"
     ''' <summary>
     ''' Scan item fields: {0} to {2} are the device type ids; {3}, {4} and {6} the Modbus
@@ -60,7 +60,7 @@ Public Class ChannelUsbImpl
 & "</inf:BusInformation>" _
 & "<fdt:DeviceTypeVariants>{8}</fdt:DeviceTypeVariants>" _
 & "</hitdevice:HitDevice>"
-    Private Const cScanResponseVarItem As String = "<fdt:DeviceTypeVariant orderCode=""{0}"" deviceTypeVariant=""{1}""/>"
+    Friend Const cScanResponseVarItem As String = "<fdt:DeviceTypeVariant orderCode=""{0}"" deviceTypeVariant=""{1}""/>"
     Private Const HitachiUsbDriverName As String = "Hitachi AC_Servo/Inverter USB Driver"
     Private Const cGuardTimeVendorRequest As Integer = 5
 #End Region
@@ -429,6 +429,14 @@ Public Class ChannelUsbImpl
     End Function
 
     Public Function TransactionRequest(ByVal invokeId As String, ByVal fieldbusFrame As String) As Boolean Implements Jigfdt.Fdt100.IFdtCommunication.TransactionRequest
+        Return StartTransaction(mCommMainImpl, mOnlineDtmList, invokeId, fieldbusFrame)
+    End Function
+
+    ''' <summary>
+    ''' Starts the transaction a frame asks of one of the channel's online connections. Every
+    ''' channel's TransactionRequest goes through here.
+    ''' </summary>
+    Friend Shared Function StartTransaction(ByVal commMain As CommMainImpl, ByVal onlineDtmList As IDictionary(Of String, DeviceConnection), ByVal invokeId As String, ByVal fieldbusFrame As String) As Boolean
         SharedResource.TraceEvent(TraceEventType.Information, 0, "IFdtCommunication::TransactionRequest at " & Date.Now.TimeOfDay.ToString)
         'Extract communication reference .
         Dim communicationReference As String
@@ -448,13 +456,13 @@ Public Class ChannelUsbImpl
         command = mt.Groups(1).Value
 
         communicationReference = mt.Groups(2).Value
-        If Not mOnlineDtmList.ContainsKey(communicationReference) Then
+        If Not onlineDtmList.ContainsKey(communicationReference) Then
             SharedResource.TraceEvent(TraceEventType.Warning, 0, "No connected")
             SharedResource.TraceEvent(TraceEventType.Verbose, 0, "The communicationReference is " & vbCr & communicationReference)
             Return False
         End If
 
-        Dim conn As DeviceConnection = mOnlineDtmList.Item(communicationReference)
+        Dim conn As DeviceConnection = onlineDtmList.Item(communicationReference)
 
         Dim task As New SingleTask(communicationReference)
         Dim PduReq As New PduData
@@ -644,13 +652,13 @@ Public Class ChannelUsbImpl
                 Return False
         End Select
         'Check task queue
-        If mCommMainImpl.ThreadManager.QueueCount > 160 Then
+        If commMain.ThreadManager.QueueCount > 160 Then
             ' With more than 160 tasks queued, the request is refused before starting and the
             ' PDU built above is discarded.
             Return False
         End If
 
-        mCommMainImpl.ThreadManager.Start(invokeId, task)
+        commMain.ThreadManager.Start(invokeId, task)
         Return True
     End Function
     Public Function GetFBInstanceData(ByVal systemTag As String) As String Implements Jigfdt.Fdt100.IFdtFunctionBlockData.GetFBInstanceData
@@ -1231,11 +1239,15 @@ Public Class ChannelUsbImpl
         cDtmEvents.OnScanResponse(invokeId, response)
         mScaning = String.Empty
     End Sub
+    Private Function MakeChannelCommResponse(ByVal conn As DeviceConnection, ByVal respPdu As Byte(), ByVal reqPdu As PduData) As String Implements IChannel.MakeCommResponse
+        Return MakeCommResponse(conn, respPdu, reqPdu)
+    End Function
+
     ''' <summary>
     ''' Turns a reply PDU into the FDT response for its function code. A reply too short for its
     ''' code becomes a CommunicationError frame carrying the raw PDU bytes.
     ''' </summary>
-    Friend Function MakeCommResponse(ByVal conn As DeviceConnection, ByVal respPdu As Byte(), ByVal reqPdu As PduData) As String Implements IChannel.MakeCommResponse
+    Friend Shared Function MakeCommResponse(ByVal conn As DeviceConnection, ByVal respPdu As Byte(), ByVal reqPdu As PduData) As String
         Dim response As String = Nothing
         Dim code As Byte
         code = respPdu(0)
@@ -1492,7 +1504,11 @@ Public Class ChannelUsbImpl
         Return response
     End Function
 
-    Friend Function MakeCommResponsePrivate(ByVal conn As DeviceConnection, ByVal respData() As Byte) As String Implements IChannel.MakeCommResponsePrivate
+    Private Function MakeChannelCommResponsePrivate(ByVal conn As DeviceConnection, ByVal respData() As Byte) As String Implements IChannel.MakeCommResponsePrivate
+        Return MakeCommResponsePrivate(conn, respData)
+    End Function
+
+    Friend Shared Function MakeCommResponsePrivate(ByVal conn As DeviceConnection, ByVal respData() As Byte) As String
         Dim response As String = Nothing
         response = cTransactResponse.Replace("@command@", "PrivateModbusRsp")
         response = response.Replace("@communicationReference@", conn.CommunicationReference)
@@ -1507,12 +1523,16 @@ Public Class ChannelUsbImpl
 
     End Function
 
+    Private Function MakeChannelCommErrResponse(ByVal conn As DeviceConnection, ByVal type As Integer, Optional ByVal data() As Byte = Nothing) As String Implements IChannel.MakeCommErrResponse
+        Return MakeCommErrResponse(conn, type, data)
+    End Function
+
     ''' <summary>
     ''' Builds an error frame tagged with the connection's system tag, using the
     ''' CommunicationErrorArgs name as the symbol. Data bytes are written as hex without
     ''' padding, so {&amp;H0A, &amp;H05} gives "a5".
     ''' </summary>
-    Friend Function MakeCommErrResponse(ByVal conn As DeviceConnection, ByVal type As Integer, Optional ByVal data() As Byte = Nothing) As String Implements IChannel.MakeCommErrResponse
+    Friend Shared Function MakeCommErrResponse(ByVal conn As DeviceConnection, ByVal type As Integer, Optional ByVal data() As Byte = Nothing) As String
         Dim response As String = Nothing
         Dim ErrCode As String
         ErrCode = System.Enum.GetName(GetType(CommunicationErrorArgs), type)

@@ -1164,12 +1164,12 @@ Friend Class ModbusTcpConnection
         If (af <> System.Net.Sockets.AddressFamily.InterNetwork) And (af <> System.Net.Sockets.AddressFamily.InterNetworkV6) Then
             Return rc
         End If
-        ' A socket left from an earlier connection is shut down and closed before a new one is
-        ' created.
+        ' A socket left from an earlier connection is shut down, if it is still connected, and
+        ' closed before a new one is created.
         If Not (mSocket Is Nothing) Then
             'ソケット切断
             Try
-                mSocket.Shutdown(System.Net.Sockets.SocketShutdown.Both)
+                If mSocket.Connected Then mSocket.Shutdown(System.Net.Sockets.SocketShutdown.Both)
             Catch ex As System.ObjectDisposedException
             Catch ex As System.Net.Sockets.SocketException
                 SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & "(" & ex.ErrorCode & ")" & vbCr & ex.StackTrace)
@@ -1328,12 +1328,14 @@ Friend Class ModbusTcpConnection
                                         End Try
                                         '受信完了による状態変化
                                         respframe.frame.RecvDone(respframe.frame, rcvframe)
+                                        ' Only the request the reply answers stops waiting; the
+                                        ' others keep waiting for their own replies.
+                                        respframe.tmoTimer.Change(Timeout.Infinite, Timeout.Infinite)
+                                        If mWaitRespFrameList.Contains(respframe) = True Then
+                                            mWaitRespFrameList.Remove(respframe)
+                                        End If
+                                        Exit For
                                     End If
-                                    respframe.tmoTimer.Change(Timeout.Infinite, Timeout.Infinite)
-                                    If mWaitRespFrameList.Contains(respframe) = True Then
-                                        mWaitRespFrameList.Remove(respframe)
-                                    End If
-                                    Exit For
                                 End SyncLock
                             Next
                         End If

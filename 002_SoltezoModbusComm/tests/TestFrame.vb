@@ -125,7 +125,7 @@ Public Class TestFrame
 End Class
 
 ''' <summary>
-''' The frame's child device DTM on USB, keeping what arrives through its
+''' The frame's child device DTM, keeping what arrives through its
 ''' IFdtCommunicationEvents.
 ''' </summary>
 Public Class TestChild
@@ -133,8 +133,12 @@ Public Class TestChild
 
     Public ReadOnly Responses As New Concurrent.BlockingCollection(Of String)
 
-    Public Sub New(ByVal systemTag As String, ByVal slaveId As String, ByVal slaveAddress As Integer)
-        MyBase.New(systemTag, {"usb", slaveId, slaveAddress.ToString(), "A55A"})
+    ''' <summary>
+    ''' A child at an address as the frame gives it: "usb", slave id, address, USB header, or
+    ''' "tcp", host, port, unit id.
+    ''' </summary>
+    Public Sub New(ByVal systemTag As String, ByVal ParamArray address() As String)
+        MyBase.New(systemTag, address)
     End Sub
 
     Public Shared Function Frame(ByVal request As String) As String

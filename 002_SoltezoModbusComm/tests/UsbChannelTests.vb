@@ -21,7 +21,7 @@ Public Class UsbChannelTests
     End Sub
 
     Private Function AddChild(ByVal tag As String, ByVal slaveId As String, ByVal address As Integer) As TestChild
-        Dim child As New TestChild(tag, slaveId, address)
+        Dim child As New TestChild(tag, "usb", slaveId, address.ToString(), "A55A")
         mFrame.Children(tag) = child
         mChannel.OnAddChild(tag)
         Return child

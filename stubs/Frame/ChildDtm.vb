@@ -8,7 +8,7 @@ Public Class ChildDtm
 
     Public ReadOnly SystemTag As String
     ''' <summary>
-    ''' The bus address: "usb SLAVEID ADDRESS [HEADER]".
+    ''' The bus address: "usb SLAVEID ADDRESS [HEADER]" or "tcp HOST PORT UNIT".
     ''' </summary>
     Public Address As String()
     ''' <summary>
@@ -29,13 +29,14 @@ Public Class ChildDtm
     ''' The address as the communication schemas write it, an mb:ModbusUSB element.
     ''' </summary>
     Public Function AddressElement() As String
+        If Address(0) = "tcp" Then Return "<mb:ModbusTCP tcpAddress=""" & Address(1) & """ tcpPort=""" & Address(2) & """ slaveAddress=""" & Address(3) & """/>"
         Dim header As String = If(Address.Length > 3, " usbHeader=""" & Address(3) & """", "")
         Return "<mb:ModbusUSB slaveId=""" & Address(1) & """ slaveAddress=""" & Address(2) & """" & header & "/>"
     End Function
 
     Public Function GetParameters(ByVal parameterPath As String) As String Implements IDtmParameter.GetParameters
         Return "<FDT xmlns=""x-schema:DTMParameterSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"">" &
-            "<DtmDevice><BusInformation><SlaveAddress slaveAddress=""" & Address(2) & """/><UserDefinedBus>" & AddressElement() & "</UserDefinedBus></BusInformation>" &
+            "<DtmDevice><BusInformation><SlaveAddress slaveAddress=""" & Address(If(Address(0) = "tcp", 3, 2)) & """/><UserDefinedBus>" & AddressElement() & "</UserDefinedBus></BusInformation>" &
             "<fdt:DtmVariables name=""" & SystemTag & """/></DtmDevice></FDT>"
     End Function
 
@@ -44,6 +45,11 @@ Public Class ChildDtm
     ''' </summary>
     Public Function SetParameters(ByVal parameterPath As String, ByVal xmlDocument As String) As Boolean Implements IDtmParameter.SetParameters
         Callback("SetParameters", parameterPath, xmlDocument)
+        Dim tcp As Match = Regex.Match(xmlDocument, "ModbusTCP tcpAddress=""([^""]*)"" tcpPort=""(\d+)"" slaveAddress=""(\d+)""")
+        If tcp.Success Then
+            Address = {"tcp", tcp.Groups(1).Value, tcp.Groups(2).Value, tcp.Groups(3).Value}
+            Return True
+        End If
         Dim usb As Match = Regex.Match(xmlDocument, "ModbusUSB slaveId=""([^""]*)"" slaveAddress=""(\d+)""(?: usbHeader=""(\w*)"")?")
         If Not usb.Success Then Return False
         Address = If(usb.Groups(3).Success, {"usb", usb.Groups(1).Value, usb.Groups(2).Value, usb.Groups(3).Value}, {"usb", usb.Groups(1).Value, usb.Groups(2).Value})
