@@ -9,7 +9,10 @@ runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tool
 passed=0 failed=0 status=0
 for dll in 001_SoltezoInverter/tests/bin/Release/net48/SoltezoInverter.Tests.dll \
            002_SoltezoModbusComm/tests/bin/Release/net48/SoltezoModbusComm.Tests.dll; do
-  out=$(mono "$runner" "$dll" -noshadow 2>&1) || status=1
+  # The serial line's modem-line stand-in, where the tests have one beside them.
+  preload=$(dirname "$dll")/libptyioctl.so
+  [ -f "$preload" ] || preload=
+  out=$(LD_PRELOAD=$preload mono "$runner" "$dll" -noshadow 2>&1) || status=1
   echo "$out"
   summary=$(echo "$out" | grep -E '^ +[^ ]+ +Total: [0-9]+' | tail -1)
   [ -n "$summary" ] || { status=1; continue; }

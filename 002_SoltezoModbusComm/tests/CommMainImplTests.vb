@@ -46,7 +46,7 @@ Public Class CommMainImplTests
 
     <Theory>
     <InlineData(1, "DTM1/CH.USB", "USB device address")>
-    <InlineData(2, "DTM1/CH.SL", "RS485 device address")>
+    <InlineData(2, Nothing, "RS485 device address")>
     <InlineData(3, "DTM1/CH.TCP", "TCP device address")>
     Public Sub InitNewOpensTheChannelOfTheBusCategory(ByVal deviceType As Integer, ByVal path As String, ByVal information As String)
         Dim dtm As CommMainImpl = mFrame.NewDtm(deviceType)
@@ -54,7 +54,8 @@ Public Class CommMainImplTests
         For Each channel As IFdtChannel In dtm.GetChannels()
             channels.Add(channel.GetChannelPath())
         Next
-        Assert.Equal({path}, channels)
+        ' The serial line's channel is named after the port PortName gives.
+        Assert.Equal({If(path, "DTM1/" & CStr(dtm.Parameter.GetValue("PortName")))}, channels)
         Assert.Contains("deviceTypeInformation=""" & information & """", dtm.GetParameters(""))
     End Sub
 

@@ -142,7 +142,7 @@ Public Class TestChild
     End Sub
 
     Public Shared Function Frame(ByVal request As String) As String
-        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"">" & request & "</FDT>"
+        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"" xmlns:fdtparam=""x-schema:DTMParameterSchema.xml"">" & request & "</FDT>"
     End Function
 
     Public Function ConnectFrame() As String

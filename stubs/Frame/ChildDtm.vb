@@ -8,7 +8,7 @@ Public Class ChildDtm
 
     Public ReadOnly SystemTag As String
     ''' <summary>
-    ''' The bus address: "usb SLAVEID ADDRESS [HEADER]" or "tcp HOST PORT UNIT".
+    ''' The bus address: "usb SLAVEID ADDRESS [HEADER]", "tcp HOST PORT UNIT" or "sl ADDRESS".
     ''' </summary>
     Public Address As String()
     ''' <summary>
@@ -29,14 +29,24 @@ Public Class ChildDtm
     ''' The address as the communication schemas write it, an mb:ModbusUSB element.
     ''' </summary>
     Public Function AddressElement() As String
+        If Address(0) = "sl" Then Return "<fdtparam:SlaveAddress slaveAddress=""" & Address(1) & """/>"
         If Address(0) = "tcp" Then Return "<mb:ModbusTCP tcpAddress=""" & Address(1) & """ tcpPort=""" & Address(2) & """ slaveAddress=""" & Address(3) & """/>"
         Dim header As String = If(Address.Length > 3, " usbHeader=""" & Address(3) & """", "")
         Return "<mb:ModbusUSB slaveId=""" & Address(1) & """ slaveAddress=""" & Address(2) & """" & header & "/>"
     End Function
 
+    Private Function SlaveAddress() As String
+        Select Case Address(0)
+            Case "sl" : Return Address(1)
+            Case "tcp" : Return Address(3)
+            Case Else : Return Address(2)
+        End Select
+    End Function
+
     Public Function GetParameters(ByVal parameterPath As String) As String Implements IDtmParameter.GetParameters
         Return "<FDT xmlns=""x-schema:DTMParameterSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"">" &
-            "<DtmDevice><BusInformation><SlaveAddress slaveAddress=""" & Address(If(Address(0) = "tcp", 3, 2)) & """/><UserDefinedBus>" & AddressElement() & "</UserDefinedBus></BusInformation>" &
+            "<DtmDevice><BusInformation><SlaveAddress slaveAddress=""" & SlaveAddress() & """/>" &
+            If(Address(0) = "sl", "", "<UserDefinedBus>" & AddressElement() & "</UserDefinedBus>") & "</BusInformation>" &
             "<fdt:DtmVariables name=""" & SystemTag & """/></DtmDevice></FDT>"
     End Function
 
@@ -45,6 +55,11 @@ Public Class ChildDtm
     ''' </summary>
     Public Function SetParameters(ByVal parameterPath As String, ByVal xmlDocument As String) As Boolean Implements IDtmParameter.SetParameters
         Callback("SetParameters", parameterPath, xmlDocument)
+        Dim slave As Match = Regex.Match(xmlDocument, "<SlaveAddress slaveAddress=""(\d+)""")
+        If Address(0) = "sl" AndAlso slave.Success Then
+            Address = {"sl", slave.Groups(1).Value}
+            Return True
+        End If
         Dim tcp As Match = Regex.Match(xmlDocument, "ModbusTCP tcpAddress=""([^""]*)"" tcpPort=""(\d+)"" slaveAddress=""(\d+)""")
         If tcp.Success Then
             Address = {"tcp", tcp.Groups(1).Value, tcp.Groups(2).Value, tcp.Groups(3).Value}

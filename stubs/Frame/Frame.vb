@@ -183,7 +183,7 @@ Public Class Frame
     ''' A communication frame of the channel's protocol holding one request element.
     ''' </summary>
     Private Shared Function CommunicationFrame(ByVal request As String) As String
-        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"">" & request & "</FDT>"
+        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"" xmlns:fdtparam=""x-schema:DTMParameterSchema.xml"">" & request & "</FDT>"
     End Function
 
     Private Function Connect(ByVal child As ChildDtm) As Object
