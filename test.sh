@@ -10,7 +10,7 @@ passed=0 failed=0 status=0
 for dll in 001_SoltezoInverter/tests/bin/Release/net48/SoltezoInverter.Tests.dll \
            002_SoltezoModbusComm/tests/bin/Release/net48/SoltezoModbusComm.Tests.dll; do
   # The serial line's modem-line stand-in, where the tests have one beside them.
-  preload=$(dirname "$dll")/libptyioctl.so
+  preload=$(cd "$(dirname "$dll")" && pwd)/libptyioctl.so
   [ -f "$preload" ] || preload=
   out=$(LD_PRELOAD=$preload mono "$runner" "$dll" -noshadow 2>&1) || status=1
   echo "$out"

@@ -153,6 +153,8 @@ Public Class TcpChannelTests
             While read < 24
                 read += peer.GetStream().Read(requests, read, 24 - read)
             End While
+            ' A drive takes a moment to answer: the requests have gone out before the replies come.
+            Threading.Thread.Sleep(100)
             For Each at As Integer In {12, 0}
                 Dim reply As Byte() = {requests(at), requests(at + 1), 0, 0, 0, 5, requests(at + 6), 3, 2, 0, requests(at + 6)}
                 peer.GetStream().Write(reply, 0, reply.Length)
