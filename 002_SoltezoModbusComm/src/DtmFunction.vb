@@ -12,6 +12,7 @@ Friend Class DtmFunction
 
     <NonSerialized()> Private mCommMainImpl As CommMainImpl
     <NonSerialized()> Private mDocument As XmlDocument
+    <NonSerialized()> Private mWindows As New Dictionary(Of String, Form)
     Private mAttributes As New Dictionary(Of String, FunctionAttribute)
 
     Friend Sub New(ByVal parent As CommMainImpl)
@@ -25,6 +26,7 @@ Friend Class DtmFunction
     End Property
 
     Friend Sub Init()
+        mWindows = New Dictionary(Of String, Form)
         mDocument = New XmlDocument()
         mDocument.LoadXml(DocTemplate.ReadXmlTextFile(My.Resources.FunctionXmlTemplate))
     End Sub
@@ -72,17 +74,71 @@ Friend Class DtmFunction
     End Function
 
     ''' <summary>
-    ''' Starts an enabled function as the DTM's own application window. The windows are not
-    ''' there yet, so no function starts.
+    ''' The dialog of a function, as GetActiveXProgId names it.
     ''' </summary>
-    Friend Function StartFunction(ByVal invokeId As String, ByVal functionId As Integer) As Boolean
-        Return False
+    Friend Shared Function NewDialog(ByVal functionId As Integer) As FunctionDialog
+        Select Case functionId
+            Case 1 : Return New SerialParamSetting()
+            Case 2 : Return New SlaveAddressSetting()
+            Case 4 : Return New TcpParamSetting()
+            Case Else : Return Nothing
+        End Select
     End Function
 
+    ''' <summary>
+    ''' Opens an enabled function's dialog as the DTM's own application window, on a thread of
+    ''' its own. Its closing, by the user or by StopFunction, is reported through the dialog's
+    ''' ApplicationClosedHandler.
+    ''' </summary>
+    Friend Function StartFunction(ByVal invokeId As String, ByVal functionId As Integer) As Boolean
+        Dim element As XmlElement = FindFunction("functionId", functionId.ToString())
+        If element Is Nothing OrElse element.GetAttribute("enabled") <> "1" OrElse mWindows.ContainsKey(invokeId) Then Return False
+        Dim dialog As FunctionDialog = NewDialog(functionId)
+        Dim shown As New Threading.ManualResetEvent(False)
+        Dim window As New Threading.Thread(
+            Sub()
+                Dim form As New Form With {.Text = element.GetAttribute("descriptor"), .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
+                dialog.Open(mCommMainImpl, invokeId, False)
+                form.Controls.Add(dialog)
+                AddHandler form.FormClosed,
+                    Sub()
+                        SyncLock mWindows
+                            mWindows.Remove(invokeId)
+                        End SyncLock
+                        dialog.RaiseApplicationClosed(dialog.ClosingArgs())
+                    End Sub
+                AddHandler form.Shown, Sub() shown.Set()
+                SyncLock mWindows
+                    mWindows(invokeId) = form
+                End SyncLock
+                Application.Run(form)
+            End Sub)
+        window.SetApartmentState(Threading.ApartmentState.STA)
+        window.IsBackground = True
+        window.Start()
+        shown.WaitOne()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Closes the application window a function was started in.
+    ''' </summary>
     Friend Sub StopFunction(ByVal invokeId As String)
+        Dim form As Form = Nothing
+        SyncLock mWindows
+            mWindows.TryGetValue(invokeId, form)
+        End SyncLock
+        If form IsNot Nothing Then form.Invoke(New MethodInvoker(AddressOf form.Close))
     End Sub
 
     Friend Sub Dispose() Implements IDisposable.Dispose
+        Dim invokeIds As String()
+        SyncLock mWindows
+            invokeIds = mWindows.Keys.ToArray()
+        End SyncLock
+        For Each invokeId As String In invokeIds
+            StopFunction(invokeId)
+        Next
     End Sub
 
 End Class

@@ -23,6 +23,7 @@ Public Class Frame
     ''' </summary>
     Private mLockGranted As Boolean = True
     Private ReadOnly mChildren As New Dictionary(Of String, ChildDtm)
+    Private ReadOnly mControls As New Dictionary(Of String, Form)
     Private mInvokeCount As Integer
 
     Friend Shared Sub Print(ByVal text As String)
@@ -89,7 +90,11 @@ Public Class Frame
 
     Public Function CloseActiveXControlRequest(ByVal invokeId As String) As Boolean Implements IFdtActiveX.CloseActiveXControlRequest
         Callback("CloseActiveXControlRequest", invokeId)
-        Return True
+        Dim window As Form = mControls(invokeId)
+        Dim control As IDtmActiveXControl = CType(window.Controls(0), IDtmActiveXControl)
+        mControls.Remove(invokeId)
+        window.Invoke(New MethodInvoker(AddressOf window.Close))
+        Return control.PrepareToRelease()
     End Function
 
     Public Function GetDtmForSystemTag(ByVal systemTag As String) As Object Implements IFdtTopology.GetDtmForSystemTag
@@ -202,6 +207,69 @@ Public Class Frame
         Return CType(Channel(), IFdtCommunication).TransactionRequest(NextInvokeId(), CommunicationFrame(element))
     End Function
 
+    ''' <summary>
+    ''' Shows a window on a thread of its own, as the frame's user interface does.
+    ''' </summary>
+    Private Shared Function ShowWindow(ByVal title As String, ByVal content As Control) As Form
+        Dim window As New Form With {.Text = title, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink}
+        Dim shown As New Threading.ManualResetEvent(False)
+        Dim thread As New Threading.Thread(
+            Sub()
+                window.Controls.Add(content)
+                AddHandler window.Shown, Sub() shown.Set()
+                Application.Run(window)
+            End Sub)
+        thread.SetApartmentState(Threading.ApartmentState.STA)
+        thread.IsBackground = True
+        thread.Start()
+        shown.WaitOne()
+        Return window
+    End Function
+
+    ''' <summary>
+    ''' Hosts a function's ActiveX control: created from the ProgId the DTM names, and handed the DTM.
+    ''' </summary>
+    Private Function OpenActiveX(ByVal functionId As String) As Object
+        Dim progId As String = CType(mDtm, IDtmActiveXInformation).GetActiveXProgId(FunctionCall(functionId))
+        Dim control As Object = CreateObject(progId)
+        Dim invokeId As String = NextInvokeId()
+        CType(control, IDtmActiveXControl).Init(CType(mDtm, IDtm), FunctionCall(functionId), invokeId)
+        mControls(invokeId) = ShowWindow(progId, CType(control, Control))
+        Return invokeId
+    End Function
+
+    ''' <summary>
+    ''' What the user does in the window opened last: types a value into the field of this name, or,
+    ''' with no value, clicks the button of this name.
+    ''' </summary>
+    Private Shared Sub UseWindow(ByVal name As String, ByVal value As String)
+        Dim window As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+        window.Invoke(New MethodInvoker(
+            Sub()
+                Dim field As Control = window.Controls.Find(name, True)(0)
+                If value Is Nothing Then
+                    CType(field, Button).PerformClick()
+                Else
+                    field.Text = value
+                End If
+            End Sub))
+    End Sub
+
+    Private Shared Sub Screenshot(ByVal fileName As String)
+        Dim window As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+        window.Invoke(New MethodInvoker(
+            Sub()
+                window.Refresh()
+                Application.DoEvents()
+                Using picture As New Drawing.Bitmap(window.Width, window.Height)
+                    Using screen As Drawing.Graphics = Drawing.Graphics.FromImage(picture)
+                        screen.CopyFromScreen(window.Location, Drawing.Point.Empty, window.Size)
+                    End Using
+                    picture.Save(fileName, Drawing.Imaging.ImageFormat.Png)
+                End Using
+            End Sub))
+    End Sub
+
     Private Function Execute(ByVal words As String()) As Object
         Dim arg As Func(Of Integer, String) = Function(i) If(words.Length > i, words(i), Nothing)
         Select Case words(0)
@@ -243,6 +311,12 @@ Public Class Frame
             Case "disconnect" : Return CType(Channel(), IFdtCommunication).DisconnectRequest(NextInvokeId(), CommunicationFrame("<DisconnectRequest communicationReference=""" & mChildren(arg(1)).CommunicationReference & """/>"))
             Case "abort" : CType(Channel(), IFdtCommunication).Abort(CommunicationFrame("<Abort communicationReference=""" & mChildren(arg(1)).CommunicationReference & """/>")) : Return NoResult
             Case "scan" : Return CType(Channel(), IFdtChannelSubTopology).ScanRequest(If(arg(1), "scan"))
+            Case "activex" : Return OpenActiveX(arg(1))
+            Case "application" : Return CType(mDtm, IDtmApplication).StartApplication(NextInvokeId(), FunctionCall(arg(1)), If(arg(2), ""))
+            Case "invoke" : Return CType(mDtm, IDtm).InvokeFunctionRequest(NextInvokeId(), FunctionCall(arg(1)))
+            Case "exit" : Return CType(mDtm, IDtmApplication).ExitApplication(arg(1))
+            Case "dialog" : UseWindow(arg(1), If(words.Length > 2, String.Join(" ", words.Skip(2)), Nothing)) : Return NoResult
+            Case "screenshot" : Screenshot(arg(1)) : Return NoResult
             Case "wait" : Threading.Thread.Sleep(CInt(If(arg(1), "1000"))) : Return NoResult
             Case "call" : Return CallByName(mDtm, arg(1), CallType.Method, words.Skip(2).ToArray())
             Case Else : Throw New ArgumentException("unknown command " & words(0))

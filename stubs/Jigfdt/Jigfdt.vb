@@ -137,6 +137,12 @@ Namespace Fdt100
         Sub OnTransactionResponse(ByVal invokeId As String, ByVal response As String)
     End Interface
 
+    ' Implemented by a DTM's ActiveX controls, which the frame creates from their ProgId.
+    Public Interface IDtmActiveXControl
+        Function Init(ByVal dtm As IDtm, ByVal functionCall As String, ByVal invokeId As String) As Boolean
+        Function PrepareToRelease() As Boolean
+    End Interface
+
     Public Interface IFdtChannelCollection
         Inherits IEnumerable
     End Interface
