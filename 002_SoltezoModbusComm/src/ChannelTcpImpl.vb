@@ -9,11 +9,7 @@ Imports Jigfdt.Fdt100
 ''' </summary>
 <ComClass()> _
 Public Class ChannelTcpImpl
-    Implements IFdtChannel
-    Implements IFdtChannelSubTopology
-    Implements IFdtCommunication
-    Implements IFdtFunctionBlockData
-    Implements IChannel
+    Inherits ModbusChannel
 
     ''' <summary>
     ''' Scan item fields: {0} to {2} are the device type ids; {3} the unit id; {4} and {5} the
@@ -32,10 +28,6 @@ Public Class ChannelTcpImpl
     Private Const cScanSystemTag As String = "00000000-0000-0000-0000-000000000000"
 
     Private mChannelTag As String = CommMainImpl.ChannelTCPName
-    Private mCommMainImpl As CommMainImpl
-    Private mIsOpened As Boolean = False
-    Private mLinkedDtmList As IDictionary(Of String, DeviceConnection) = New Dictionary(Of String, DeviceConnection)
-    Private mOnlineDtmList As IDictionary(Of String, DeviceConnection) = New Dictionary(Of String, DeviceConnection)
     Private mTranslationTable As TcpIdTranslationTable
     Private mManager As ModbusTcpConManager
     ''' <summary>
@@ -47,57 +39,51 @@ Public Class ChannelTcpImpl
     Private mScanStop As Boolean = False
 
     Friend Sub New(ByVal parent As CommMainImpl)
-        mCommMainImpl = parent
+        MyBase.New(parent)
         mTranslationTable = New TcpIdTranslationTable
         mTranslationTable.Deserialize(DocTemplate.ReadXmlTextFile("TcpIdTranslationTable.xml"))
     End Sub
 
-#Region "Delegate communication function"
-    Public Function GetChannelParameters(ByVal parameterPath As String, ByVal protocolId As String) As String Implements IFdtChannel.GetChannelParameters
-        Return Nothing
-    End Function
+    Protected Overrides ReadOnly Property ProtocolId As String
+        Get
+            Return CommMainImpl.ModbusTCPUuid
+        End Get
+    End Property
 
-    Public Function GetChannelPath() As String Implements IFdtChannel.GetChannelPath
+    Protected Overrides ReadOnly Property ProtocolName As String
+        Get
+            Return CommMainImpl.ModbusTCPName
+        End Get
+    End Property
+
+    Public Overrides Function GetChannelPath() As String
         Return mCommMainImpl.SystemTag & "/" & mChannelTag
-    End Function
-
-    Public Function SetChannelParameters(ByVal parameterPath As String, ByVal protocolId As String, ByVal XmlDocument As String) As Boolean Implements IFdtChannel.SetChannelParameters
-        Return False
     End Function
 
     ''' <summary>
     ''' The "tcpAddress/tcpPort/slaveAddress" of the ModbusTCP element under path in a document.
     ''' </summary>
-    Private Function TcpAddress(ByVal fieldbusFrame As String, ByVal path As String, ByVal schema As String) As String
-        Dim arrSchemas(2, 1) As String
-        arrSchemas(0, 0) = "fdt" : arrSchemas(0, 1) = "FDTDataTypesSchema.xml"
-        arrSchemas(1, 0) = "mb" : arrSchemas(1, 1) = "HITModbusAddressSchema.xml"
-        arrSchemas(2, 0) = "" : arrSchemas(2, 1) = schema
-        Dim doc As New XdrXmlDocument(arrSchemas, mCommMainImpl.SchemaPath)
-        If doc.LoadXmlDoc(fieldbusFrame) = False Then Throw New ArgumentException("fieldbusFrame")
-        Return doc.GetAttributeValue(path & "/mb:ModbusTCP/@tcpAddress") & "/" & doc.GetAttributeValue(path & "/mb:ModbusTCP/@tcpPort") & "/" & doc.GetAttributeValue(path & "/mb:ModbusTCP/@slaveAddress")
+    Private Function TcpAddress(ByVal document As String, ByVal schema As String, ByVal path As String) As String
+        Return AttributeValue(document, schema, path & "/mb:ModbusTCP/@tcpAddress") & "/" & AttributeValue(document, schema, path & "/mb:ModbusTCP/@tcpPort") & "/" & AttributeValue(document, schema, path & "/mb:ModbusTCP/@slaveAddress")
     End Function
 
-    Public Sub OnAddChild(ByVal childsystemTag As String) Implements IFdtChannelSubTopology.OnAddChild
-        If mLinkedDtmList.ContainsKey(childsystemTag) Then Exit Sub
-        Dim conn As New DeviceConnection(Me, Nothing)
-        conn.DeviceSystemTag = childsystemTag
-        Dim t As IFdtTopology = mCommMainImpl.FdtContainer
-        Dim dtm As IDtmParameter = t.GetDtmForSystemTag(childsystemTag)
-        Dim FdtFrame As String = dtm.GetParameters("FDT")
-        t.ReleaseDtmForSystemTag(childsystemTag)
-        conn.SlaveAddress = TcpAddress(FdtFrame, "//BusInformation/UserDefinedBus", "DTMParameterSchema.xml")
-        mLinkedDtmList.Add(childsystemTag, conn)
-    End Sub
+    Protected Overrides Function ChildAddress(ByVal fdtParameters As String) As String
+        Return TcpAddress(fdtParameters, "DTMParameterSchema.xml", "//BusInformation/UserDefinedBus")
+    End Function
 
-    Public Sub OnRemoveChild(ByVal childsystemTag As String) Implements IFdtChannelSubTopology.OnRemoveChild
-        mLinkedDtmList.Remove(childsystemTag)
-    End Sub
+    Friend Overrides Function ChildAddress(ByVal parameters As DtmParameter) As String
+        If parameters.UserDefinedBusTCP Is Nothing Then Throw New ArgumentException("fieldbusFrame.UserDefinedBus")
+        Return parameters.UserDefinedBusTCP.tcpAddress & "/" & parameters.UserDefinedBusTCP.tcpPort.ToString & "/" & parameters.UserDefinedBusTCP.slaveAddress.ToString
+    End Function
+
+    Protected Overrides Function ConnectAddress(ByVal fieldbusFrame As String) As String
+        Return TcpAddress(fieldbusFrame, "HITModbusCommunicationSchema.xml", "//ConnectRequest")
+    End Function
 
     ''' <summary>
     ''' Scans ScanStartIP to ScanEndIP; the same invoke id again stops the running scan.
     ''' </summary>
-    Public Function ScanRequest(ByVal invokeId As String) As Boolean Implements IFdtChannelSubTopology.ScanRequest
+    Public Overrides Function ScanRequest(ByVal invokeId As String) As Boolean
         If mScaning = invokeId Then
             mScanStop = True
             Return True
@@ -115,114 +101,11 @@ Public Class ChannelTcpImpl
         Return True
     End Function
 
-    Public Function ValidateAddChild(ByVal childsystemTag As String) As Boolean Implements IFdtChannelSubTopology.ValidateAddChild
-        ' At most 32 children can be linked to this channel, as on USB.
-        If mLinkedDtmList.Count >= 32 Then
-            CType(mCommMainImpl.FdtContainer, IDtmEvents).OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.AddingDtmIsLimitted)
-            Return False
-        End If
-        Return True
-    End Function
-
-    Public Function ValidateRemoveChild(ByVal childsystemTag As String) As Boolean Implements IFdtChannelSubTopology.ValidateRemoveChild
-        If Not mLinkedDtmList.ContainsKey(childsystemTag) Then Return False
-        Return Not mOnlineDtmList.ContainsKey(mLinkedDtmList(childsystemTag).CommunicationReference)
-    End Function
-
-    Public Sub Abort(ByVal fieldbusFrame As String) Implements IFdtCommunication.Abort
-        Dim reference As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(fieldbusFrame, "<Abort\s[^>]*communicationReference\s*=\s*""([^""]*)""")
-        If reference.Success AndAlso mOnlineDtmList.ContainsKey(reference.Groups(1).Value) Then
-            mOnlineDtmList(reference.Groups(1).Value).Abort()
-        End If
-    End Sub
-
-    ''' <summary>
-    ''' Queues the connect to the ModbusTCP address of the frame. A second connection to the same
-    ''' address and unit is refused.
-    ''' </summary>
-    Public Function ConnectRequest(ByVal callBack As IFdtCommunicationEvents, ByVal invokeId As String, ByVal protocolId As String, ByVal fieldbusFrame As String) As Boolean Implements IFdtCommunication.ConnectRequest
-        If callBack Is Nothing Then Throw New ArgumentNullException("callBack")
-        If protocolId.ToLowerInvariant <> CommMainImpl.ModbusTCPUuid OrElse Not mIsOpened Then Return False
-        Dim systemTag As String = Text.RegularExpressions.Regex.Match(fieldbusFrame, "<ConnectRequest\s[^>]*systemTag\s*=\s*""([^""]*)""").Groups(1).Value
-        Dim address As String = TcpAddress(fieldbusFrame, "//ConnectRequest", "HITModbusCommunicationSchema.xml")
-        For Each c As DeviceConnection In mOnlineDtmList.Values
-            If c.SlaveAddress = address Then
-                CType(mCommMainImpl.FdtContainer, IDtmEvents).OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.ConflictSlaveAddress)
-                Return False
-            End If
-        Next
-        Dim conn As DeviceConnection = Nothing
-        If Not mLinkedDtmList.TryGetValue(systemTag, conn) Then
-            conn = New DeviceConnection(Me, Nothing)
-            conn.DeviceSystemTag = systemTag
-        End If
-        conn.FdtCommunicationEvents = callBack
-        conn.SlaveAddress = address
-        Dim task As New SingleTask("Category:Connect")
-        task.StrategyDelegate = AddressOf conn.Connect
-        mCommMainImpl.ThreadManager.Start(invokeId, task)
-        Return True
-    End Function
-
-    Public Function DisconnectRequest(ByVal invokeId As String, ByVal fieldbusFrame As String) As Boolean Implements IFdtCommunication.DisconnectRequest
-        Dim reference As String = Text.RegularExpressions.Regex.Match(fieldbusFrame, "<DisconnectRequest\s[^>]*communicationReference\s*=\s*""([^""]*)""").Groups(1).Value
-        If Not mOnlineDtmList.ContainsKey(reference) Then Return False
-        Dim task As New SingleTask("Category:Disconnect")
-        task.StrategyDelegate = AddressOf mOnlineDtmList(reference).Disconnect
-        mCommMainImpl.ThreadManager.Start(invokeId, task)
-        Return True
-    End Function
-
-    Public Function GetSupportedProtocols() As String Implements IFdtCommunication.GetSupportedProtocols
-        Return ChannelUsbImpl.cSupportedProtocolResponse.Replace("@protocolId@", CommMainImpl.ModbusTCPUuid).Replace("@protocolName@", CommMainImpl.ModbusTCPName)
-    End Function
-
-    Public Function SequenceBegin(ByVal fieldbusFrame As String) As Boolean Implements IFdtCommunication.SequenceBegin
-        Return False
-    End Function
-
-    Public Function SequenceEnd(ByVal fieldbusFrame As String) As Boolean Implements IFdtCommunication.SequenceEnd
-        Return False
-    End Function
-
-    Public Function SequenceStart(ByVal fieldbusFrame As String) As Boolean Implements IFdtCommunication.SequenceStart
-        Return False
-    End Function
-
-    Public Function TransactionRequest(ByVal invokeId As String, ByVal fieldbusFrame As String) As Boolean Implements IFdtCommunication.TransactionRequest
-        Return ChannelUsbImpl.StartTransaction(mCommMainImpl, mOnlineDtmList, invokeId, fieldbusFrame)
-    End Function
-
-    Public Function GetFBInstanceData(ByVal systemTag As String) As String Implements IFdtFunctionBlockData.GetFBInstanceData
-        Return "<?xml version=""1.0"" encoding=""utf-16"" ?><FDT xmlns=""x-schema:FDTFailSafeDataSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""/>"
-    End Function
-
-    Public Function SelectFBInstance(ByVal systemTag As String) As Boolean Implements IFdtFunctionBlockData.SelectFBInstance
-        Return False
-    End Function
-#End Region
-
-#Region "Function as a Channel"
-    Friend ReadOnly Property LinkedDtmList() As IDictionary(Of String, DeviceConnection) Implements IChannel.LinkedDtmList
-        Get
-            Return mLinkedDtmList
-        End Get
-    End Property
-
-    Friend ReadOnly Property OnlineDtmList() As IDictionary(Of String, DeviceConnection) Implements IChannel.OnlineDtmList
-        Get
-            Return mOnlineDtmList
-        End Get
-    End Property
-
-    Friend Sub Init() Implements IChannel.Init
-    End Sub
-
     ''' <summary>
     ''' Sets the connection manager up from the DTM's TCP parameters (timeouts in seconds, the
     ''' keep-alive interval in minutes).
     ''' </summary>
-    Friend Function Open() As Boolean Implements IChannel.Open
+    Friend Overrides Function Open() As Boolean
         Dim parameter As DtmParameter = mCommMainImpl.Parameter
         mManager = New ModbusTcpConManager()
         mManager.connectTimeout = CInt(parameter.GetValue(DtmParameter.DtmConnectTimeoutName))
@@ -234,11 +117,11 @@ Public Class ChannelTcpImpl
         Return True
     End Function
 
-    Friend Function Close() As Boolean Implements IChannel.Close
+    Friend Overrides Function Close() As Boolean
         mScanStop = True
         mIsOpened = False
         If mManager IsNot Nothing Then mManager.ReleaseAllConnection()
-        mOnlineDtmList.Clear()
+        OnlineDtmList.Clear()
         Return True
     End Function
 
@@ -249,11 +132,11 @@ Public Class ChannelTcpImpl
         Return Byte.Parse(parts(2))
     End Function
 
-    Friend Function Connect(ByVal conn As DeviceConnection, ByRef response As String) As Boolean Implements IChannel.Connect
+    Friend Overrides Function Connect(ByVal conn As DeviceConnection, ByRef response As String) As Boolean
         Dim ip As String = Nothing, port As UShort
         Dim unit As Byte = Endpoint(conn, ip, port)
         If mManager.EstablishConnection(ip, port) AndAlso mManager.Connect(ip, port, mManager.connectTimeout * 1000) AndAlso mManager.AddUnitID(ip, port, unit) Then
-            mOnlineDtmList(conn.CommunicationReference) = conn
+            OnlineDtmList(conn.CommunicationReference) = conn
             response = ChannelUsbImpl.cConnectResponse.Replace("@communicationReference@", conn.CommunicationReference)
             Return True
         End If
@@ -264,11 +147,11 @@ Public Class ChannelTcpImpl
     ''' <summary>
     ''' The last unit id using a drive's connection releases it.
     ''' </summary>
-    Friend Function Disconnect(ByVal conn As DeviceConnection, ByRef response As String, ByVal resetFlag As Boolean) As Boolean Implements IChannel.Disconnect
+    Friend Overrides Function Disconnect(ByVal conn As DeviceConnection, ByRef response As String, ByVal resetFlag As Boolean) As Boolean
         Dim ip As String = Nothing, port As UShort
         Dim unit As Byte = Endpoint(conn, ip, port)
         mManager.RemoveUnitID(ip, port, unit)
-        mOnlineDtmList.Remove(conn.CommunicationReference)
+        OnlineDtmList.Remove(conn.CommunicationReference)
         response = ChannelUsbImpl.cDisconnectResponse.Replace("@communicationReference@", conn.CommunicationReference)
         Return True
     End Function
@@ -277,7 +160,7 @@ Public Class ChannelTcpImpl
     ''' Sends an RTU frame, [unit id][PDU][CRC], as an MBAP frame and waits for the reply, which
     ''' Receive then gives back as an RTU frame.
     ''' </summary>
-    Friend Function Send(ByVal conn As DeviceConnection, ByVal data() As Byte, ByRef errorResp As String) As Boolean Implements IChannel.Send
+    Friend Overrides Function Send(ByVal conn As DeviceConnection, ByVal data() As Byte, ByRef errorResp As String) As Boolean
         Dim ip As String = Nothing, port As UShort
         Dim unit As Byte = Endpoint(conn, ip, port)
         Dim frame As New ModbusTcpFrame(New Threading.AutoResetEvent(False), New Threading.AutoResetEvent(False))
@@ -300,7 +183,7 @@ Public Class ChannelTcpImpl
         Return True
     End Function
 
-    Friend Function Receive(ByVal conn As DeviceConnection, ByRef data() As Byte, ByRef errorResp As String) As Boolean Implements IChannel.Receive
+    Friend Overrides Function Receive(ByVal conn As DeviceConnection, ByRef data() As Byte, ByRef errorResp As String) As Boolean
         SyncLock mReplies
             If mReplies.TryGetValue(conn.CommunicationReference, data) Then
                 mReplies.Remove(conn.CommunicationReference)
@@ -310,58 +193,6 @@ Public Class ChannelTcpImpl
         errorResp = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrTimeOutGuardTime)
         Return False
     End Function
-
-    Friend Function MakeCommResponse(ByVal conn As DeviceConnection, ByVal respPdu As Byte(), ByVal reqPdu As PduData) As String Implements IChannel.MakeCommResponse
-        Return ChannelUsbImpl.MakeCommResponse(conn, respPdu, reqPdu)
-    End Function
-
-    Friend Function MakeCommErrResponse(ByVal conn As DeviceConnection, ByVal type As Integer, Optional ByVal data() As Byte = Nothing) As String Implements IChannel.MakeCommErrResponse
-        Return ChannelUsbImpl.MakeCommErrResponse(conn, type, data)
-    End Function
-
-    Friend Function MakeCommResponsePrivate(ByVal conn As DeviceConnection, ByVal respData() As Byte) As String Implements IChannel.MakeCommResponsePrivate
-        Return ChannelUsbImpl.MakeCommResponsePrivate(conn, respData)
-    End Function
-
-    ''' <summary>
-    ''' Only the data request has a meaning on TCP: its bytes are sent as an RTU frame would be.
-    ''' </summary>
-    Friend Function SendPrivate(ByVal conn As DeviceConnection, ByVal type As Integer, ByVal data As Object, ByRef errorResp As String) As Boolean Implements IChannel.SendPrivate
-        If type = ChannelUsbImpl.UsbRequestType.DataRequest Then Return Send(conn, CType(data, Byte()), errorResp)
-        errorResp = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrAccessDenied)
-        Return False
-    End Function
-
-    Friend Function ReceivePrivate(ByVal conn As DeviceConnection, ByVal size As UInteger, ByRef data() As Byte, ByRef errorResp As String) As Boolean Implements IChannel.ReceivePrivate
-        Return Receive(conn, data, errorResp)
-    End Function
-
-    Friend Function ReceivePrivateForBackground(ByVal conn As DeviceConnection, ByVal size As UInteger, ByRef data() As Byte, ByRef errorResp As String) As Boolean Implements IChannel.ReceivePrivateForBackground
-        errorResp = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrAccessDenied)
-        Return False
-    End Function
-
-    Public Sub ReadChildAddress(ByVal systemTag As String) Implements IChannel.ReadChildAddress
-        If Not mLinkedDtmList.ContainsKey(systemTag) Then Exit Sub
-        Dim topology As IFdtTopology = CType(mCommMainImpl.FdtContainer, IFdtTopology)
-        Dim dtm As IDtm = topology.GetDtmForSystemTag(systemTag)
-        Dim FdtFrame As String = CType(dtm, IDtmParameter).GetParameters("FDT")
-        topology.ReleaseDtmForSystemTag(systemTag)
-        Dim dtmParam As New DtmParameter
-        dtmParam.Init(FdtFrame)
-        mLinkedDtmList(systemTag).ConnectedDtmParameter = dtmParam
-        If dtmParam.UserDefinedBusTCP Is Nothing Then Throw New ArgumentException("fieldbusFrame.UserDefinedBus")
-        mLinkedDtmList(systemTag).SlaveAddress = dtmParam.UserDefinedBusTCP.tcpAddress & "/" & dtmParam.UserDefinedBusTCP.tcpPort.ToString & "/" & dtmParam.UserDefinedBusTCP.slaveAddress.ToString
-    End Sub
-
-    Friend Sub WriteChildAddress(ByVal systemTag As String, ByVal fieldbusFrame As String) Implements IChannel.WriteChildAddress
-        If Not mLinkedDtmList.ContainsKey(systemTag) Then Exit Sub
-        Dim topology As IFdtTopology = CType(mCommMainImpl.FdtContainer, IFdtTopology)
-        Dim dtm As IDtm = topology.GetDtmForSystemTag(systemTag)
-        CType(dtm, IDtmParameter).SetParameters("FDT/DtmDevice/BusInformation", fieldbusFrame)
-        topology.ReleaseDtmForSystemTag(systemTag)
-    End Sub
-#End Region
 
 #Region "Scan"
     ''' <summary>
