@@ -445,7 +445,7 @@ Public Class ChannelUsbImpl
         ' The regex takes the first element inside <FDT> as the command, plus its
         ' communicationReference (hex digits and dashes). The request attributes below are
         ' also read with regexes.
-        Dim pattern As String = "<FDT[^>]*>[^<]*<(\w+)(?:\s*|.*)*communicationReference\s*=\s*""([0-9a-fA-F-]+)"""
+        Dim pattern As String = "<FDT[^>]*>[^<]*<(\w+)[\s\S]*communicationReference\s*=\s*""([0-9a-fA-F-]+)"""
         Dim reg As New Regex(pattern)
         Dim mt As Match = reg.Match(fieldbusFrame)
         If mt.Success = False Then

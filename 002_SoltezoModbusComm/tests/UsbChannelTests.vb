@@ -105,6 +105,13 @@ Public Class UsbChannelTests
     End Sub
 
     <Fact>
+    Public Sub TransactionWithoutAReferenceIsRefusedAtOnce()
+        Dim request As Threading.Tasks.Task(Of Boolean) = Threading.Tasks.Task.Run(Function() mChannel.TransactionRequest("t", TestChild.Frame("<ReadHoldingRegistersReq communicationReference="""" startAddress=""1"" quantity=""2""/>")))
+        Assert.True(Threading.Tasks.Task.WaitAny({request}, 5000) = 0, "the request still runs")
+        Assert.IsType(Of ArgumentException)(request.Exception.InnerException)
+    End Sub
+
+    <Fact>
     Public Sub DisconnectLeavesOtherDevicesConnections()
         Dim child As TestChild = Connected("c1", Drive1, 1)
         Dim lookalike As New DeviceConnection(mChannel, mChannel) With {.SlaveAddress = "1" & Drive1 & "/1"}
