@@ -584,9 +584,9 @@ Public Class ChannelUsbImpl
                 ' The quantity is the number of characters in multipleCoilValues, one per
                 ' coil. \d+ accepts any digits, not only 0 and 1.
                 PduReq += CType(mtRead.Groups(2).Value.Length, UShort)
-                ' The byte count rounds up to whole 16-bit words: 15 coils give (30 \ 16) * 2
-                ' = 2 bytes, and 17 coils give 4.
-                PduReq += CByte(((mtRead.Groups(2).Value.Length + 15) \ 16) * 2)
+                ' The byte count rounds up to whole bytes: 15 coils give 2 bytes, and 17 coils
+                ' give 3.
+                PduReq += CByte((mtRead.Groups(2).Value.Length + 7) \ 8)
                 PduReq += mtRead.Groups(2).Value.ToCharArray
                 PduReq.objectCount = 0
                 task.Argument = PduReq
@@ -748,6 +748,9 @@ Public Class ChannelUsbImpl
         mCommResourceLock.Close()
         mCommResourceLock = Nothing
         mOnlineDtmList.Clear()
+        For Each handle As IntPtr In mUsbHandleList.Values
+            UnsafeNativeMethods.UsbClose(handle, False)
+        Next
         mUsbHandleList.Clear()
         Return True
     End Function
@@ -934,14 +937,13 @@ Public Class ChannelUsbImpl
             If ad.Length <> 4 Then Throw New ArgumentException("DeviceConnection.SlaveAddress")
             Dim slaveIdAddress As String = ad(0) & "/" & ad(1) & "/" & ad(2)
             ' A reply read earlier for another Modbus address on the same USB device is stored
-            ' under that address's full SlaveAddress. One waiting for this connection is taken
-            ' first.
+            ' under that address's full SlaveAddress. One waiting for this connection is the
+            ' reply, and the device is not read.
             If mReceivedMessageQueue.ContainsKey(conn.SlaveAddress) Then
                 data = mReceivedMessageQueue.Item(conn.SlaveAddress)
                 mReceivedMessageQueue.Remove(conn.SlaveAddress)
                 ret = True
-            End If
-            If mUsbHandleList.ContainsKey(slaveIdAddress) Then
+            ElseIf mUsbHandleList.ContainsKey(slaveIdAddress) Then
                 Dim recvSize As UInteger
                 Dim timeout As UInteger
                 Dim receiveByte As Byte()
@@ -1360,7 +1362,9 @@ Public Class ChannelUsbImpl
                 If respPdu.Length >= 7 Then
                     Dim dataSize As Integer = 7
                     For i As Integer = 0 To respPdu(6) - 1
-                        Dim length As Byte = respPdu(dataSize + 1)
+                        ' An object cut short counts as length 0, which leaves dataSize past the
+                        ' reply and so gives the error frame below.
+                        Dim length As Byte = If(dataSize + 1 < respPdu.Length, respPdu(dataSize + 1), CByte(0))
                         dataSize += (2 + length)
                     Next
 
@@ -1900,7 +1904,8 @@ Public Class ChannelUsbImpl
             wkLng = mInvTraceBuffManager.GetCntTraceInfoBuff
             wkLng = (wkLng \ mInvTraceBuffManager.SingleSampleDataSize) * mInvTraceBuffManager.SingleSampleDataSize
 
-            wkLng = wkLng + wkLng * mInvTraceBuffManager.SingleSampleDataSize
+            ' Queued packs are readable too, so their bytes are added to the buffered samples.
+            wkLng = wkLng + CLng(readablePackCount) * mInvTraceBuffManager.PackDataSize
 
             ' The size is capped to the largest whole number of samples within 65535 bytes.
             ' For example, 10-byte samples give 65530.
@@ -2283,6 +2288,7 @@ Public Class ChannelUsbImpl
 
                                         mInvTraceLastCtrlField = CByte(mInvTraceLastCtrlField Or CTRLFIELD_END_OF_TRACE)
 
+                                        offsetLen -= PackSize
                                     End If
 
                                     If Not Me.mInvTraceBuffManager.RegTraceInfo(receivedData, 0, lnRecv, packEnd) Then

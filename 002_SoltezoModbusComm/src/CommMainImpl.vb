@@ -482,6 +482,7 @@ Public Class CommMainImpl
             Dim ProcID As Integer = fc.Items(0).FDTFunctionCall(0).functionId
             ret = mFunction.StartFunction(invokeId, ProcID)
         Catch err As Exception
+            SharedResource.TraceEvent(TraceEventType.Error, 0, err.Message + vbCr + err.StackTrace)
             ret = False
         End Try
         Return ret
@@ -555,7 +556,7 @@ Public Class CommMainImpl
             End If
         End If
 
-        Return True
+        Return result
     End Function
 
     Public Function PrivateDialogEnabled(ByVal enabled As Boolean) As Boolean Implements Jigfdt.Fdt100.IDtm.PrivateDialogEnabled

@@ -436,6 +436,7 @@ Friend Class UsbIdTranslationTable_ScanDevice
 		result.manufactureIdField = Me.manufactureIdField
 		result.nameField = Me.nameField
 		result.subDeviceTypeField = Me.subDeviceTypeField
+		result.cautionField = Me.cautionField
 
 		Return result
 

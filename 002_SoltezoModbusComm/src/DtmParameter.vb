@@ -812,7 +812,7 @@ Friend Class DtmParameter
             Dim parameterAttribute_ As ParameterAttribute
             Dim value_ As Object, variant_ As Hitachi.DeviceSchema.Fdt_Variant
             '開始位置
-            If targetList.ContainsKey(variableName_) = False Then
+            If targetList Is Nothing OrElse targetList.ContainsKey(variableName_) = False Then
                 Continue For
             End If
             '事前チェック(ベースインターフェース

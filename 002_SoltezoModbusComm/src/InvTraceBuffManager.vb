@@ -470,11 +470,11 @@ Friend Class InvTraceBuffManager
                 ' Pack lengths are converted to UInt16 here, so a pack must not exceed 65535
                 ' bytes.
                 Dim readPackDataNum As UInt16 = 0
-                ' A maxLen of 0 returns the rest even if it is not whole samples, and it is the
-                ' only way to get a tail shorter than one sample. Example: an 8670-byte pack read
-                ' with maxLen 1000 gives 990 bytes per call. After eight calls 750 remain, giving
-                ' 726, and the last 24 bytes are never returned while maxLen is non-zero.
-                If maxLen = 0 Then
+                ' A maxLen of 0, or one that holds all that remains, returns the rest even if it
+                ' is not whole samples, as a whole pack is returned. Example: an 8670-byte pack
+                ' read with maxLen 1000 gives 990 bytes per call. After eight calls 750 remain,
+                ' and the next call returns all 750 and ends the pack.
+                If maxLen = 0 Or maxLen >= CType(mHalfReadPackBuff.Length, UInt16) - mHalfReadLen Then
                     '要求値が0の場合は，残っているデータ全部返す
                     readPackDataNum = CType(mHalfReadPackBuff.Length, UInt16) - mHalfReadLen
                 Else

@@ -65,6 +65,11 @@ Friend Class ModbusTcpConnection
     Private mRcvDataBuffSC(8192) As Byte
     ''' <summary>受信バッファ</summary>
     Private mRcvDataBuffAP(8192) As Byte
+    ''' <summary>
+    ''' Held while mRcvDataBuffAP and its length are used. The buffer itself cannot be the lock,
+    ''' as it is replaced when it grows.
+    ''' </summary>
+    Private mRcvDataLock As New Object
     ''' <summary>有効受信データ長(mRcvDataBuffAP)</summary>
     Private mRcvDataLenAP As Integer
     ''' <summary>有効受信データ長(mRcvDataBuffSC)</summary>
@@ -277,6 +282,8 @@ Friend Class ModbusTcpConnection
     End Property
 #End Region
     Public Sub Dispose() Implements System.IDisposable.Dispose
+        ' Ends the worker, which closes the socket.
+        EndTrans(1000, True)
         mSndFrameQueue.Clear()
         mSendingFrame = Nothing
         mRcvFrameQueue.Clear()
@@ -718,7 +725,7 @@ Friend Class ModbusTcpConnection
             ' EndReceive returning 0 means the peer closed the connection.
             If 0 < rtvrecv Then
                 mRcvDataLenSC += rtvrecv
-                SyncLock mRcvDataBuffAP
+                SyncLock mRcvDataLock
                     ' The application buffer grows to exactly the size needed. For example,
                     ' 8000 bytes held plus 500 received resizes it to 8500 bytes.
                     If mRcvDataBuffAP.Length < mRcvDataLenAP + rtvrecv Then
@@ -750,11 +757,13 @@ Friend Class ModbusTcpConnection
         Dim waitState As WaitRespFrameState = CType(stateinfo, WaitRespFrameState)
 
         Try
-            SyncLock waitState
+            ' The list's lock, which the worker holds wherever it reads or changes the list,
+            ' also guards this wait state.
+            SyncLock mWaitRespFrameList
                 If Not (waitState.tmoTimer Is Nothing) Then
-                    ' The timer is created with the same due time and period. Stopping it here
-                    ' makes the timeout fire once.
-                    waitState.tmoTimer.Change(Timeout.Infinite, Timeout.Infinite)
+                    ' The timer is created with the same due time and period. Disposing it here
+                    ' stops it, so the timeout fires once.
+                    waitState.tmoTimer.Dispose()
                 End If
                 If Not (waitState.evTmo Is Nothing) Then
                     ' This wakes the worker's WaitAny. The index of the event in
@@ -837,10 +846,12 @@ Friend Class ModbusTcpConnection
             ' then one timeout event per waiting frame, then the send-frame event last. For
             ' example, 3 waiting frames give 11 slots: 7 to 9 for timeouts and 10 for the
             ' send-frame event.
-            ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-            For i = 0 To mWaitRespFrameList.Count - 1
-                mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-            Next
+            SyncLock mWaitRespFrameList
+                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
+                For i = 0 To mWaitRespFrameList.Count - 1
+                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
+                Next
+            End SyncLock
             mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
 
             ' WaitAny returns the lowest signalled index, so an abort request always wins over
@@ -894,10 +905,12 @@ Friend Class ModbusTcpConnection
         Dim rc As Boolean = False
         Try
             Dim i As Integer
-            ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-            For i = 0 To mWaitRespFrameList.Count - 1
-                mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-            Next
+            SyncLock mWaitRespFrameList
+                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
+                For i = 0 To mWaitRespFrameList.Count - 1
+                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
+                Next
+            End SyncLock
             mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
 
             Dim idx As Integer = WaitHandle.WaitAny(mWaitHandleList, TMO_WAITANY)
@@ -971,10 +984,12 @@ Friend Class ModbusTcpConnection
         Dim rc As Boolean = False
         Try
             Dim i As Integer
-            ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-            For i = 0 To mWaitRespFrameList.Count - 1
-                mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-            Next
+            SyncLock mWaitRespFrameList
+                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
+                For i = 0 To mWaitRespFrameList.Count - 1
+                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
+                Next
+            End SyncLock
             mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
 
             Dim idx As Integer = WaitHandle.WaitAny(mWaitHandleList, TMO_WAITANY)
@@ -1046,10 +1061,12 @@ Friend Class ModbusTcpConnection
 
             If True Then
                 Dim i As Integer
-                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-                For i = 0 To mWaitRespFrameList.Count - 1
-                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-                Next
+                SyncLock mWaitRespFrameList
+                    ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
+                    For i = 0 To mWaitRespFrameList.Count - 1
+                        mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
+                    Next
+                End SyncLock
                 mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
 
                 Dim idx As Integer = WaitHandle.WaitAny(mWaitHandleList, TMO_WAITANY)
@@ -1095,14 +1112,17 @@ Friend Class ModbusTcpConnection
                                 ' ms on a thread-pool thread.
                                 evt.tmoTimer = New System.Threading.Timer(AddressOf RecvTimerCallback, evt, mRecvTime, mRecvTime)
                                 evt.evTmo = New AutoResetEvent(False)
-                                mWaitRespFrameList.Add(evt)
+                                SyncLock mWaitRespFrameList
+                                    mWaitRespFrameList.Add(evt)
+                                End SyncLock
                             End If
                             mSendingFrame = Nothing
                         End If
 
-                        ' A finished send immediately tries the next queued frame. Otherwise
-                        ' the next attempt waits for the send-frame event on a later pass.
-                        SendStart(True)
+                        ' A finished send immediately tries the next queued frame while fewer
+                        ' than NUM_WAITRESPFRAME replies are pending. Otherwise the next attempt
+                        ' waits for the send-frame event on a later pass.
+                        If mWaitRespFrameList.Count < NUM_WAITRESPFRAME Then SendStart(True)
                     Case WHIdx.RECVDONE
                         AnalysisRecvData()
                     Case mWaitHandleList.Length - 1
@@ -1243,15 +1263,17 @@ Friend Class ModbusTcpConnection
                 ' either.
                 If checkWaitResp Then
                     'レスポンス待ち要求にある場合は処理しない
-                    For Each elm As WaitRespFrameState In mWaitRespFrameList
-                        ' At most one request per unit ID is outstanding. A unit's next frame
-                        ' waits until its reply arrives or RecvTimerCallback drops its wait
-                        ' state.
-                        If elm.frame.unitId = mSndFrameQueue.Item(0).unitId Then
-                            bSendNow = False
-                            Exit For
-                        End If
-                    Next
+                    SyncLock mWaitRespFrameList
+                        For Each elm As WaitRespFrameState In mWaitRespFrameList
+                            ' At most one request per unit ID is outstanding. A unit's next
+                            ' frame waits until its reply arrives or RecvTimerCallback drops
+                            ' its wait state.
+                            If elm.frame.unitId = mSndFrameQueue.Item(0).unitId Then
+                                bSendNow = False
+                                Exit For
+                            End If
+                        Next
+                    End SyncLock
                 Else
                     bSendNow = True
                 End If
@@ -1290,7 +1312,7 @@ Friend Class ModbusTcpConnection
         Dim pos As Integer = 0
         Dim rtn As ModbusTcpFrame.MakeFrameFromData_Rslt = ModbusTcpFrame.MakeFrameFromData_Rslt.INVALIDDATA
         Do
-            SyncLock mRcvDataBuffAP
+            SyncLock mRcvDataLock
                 ' Parse reports in pos how many bytes it consumed. On SUCCESS the rest is
                 ' shifted to the front. For example, with 20 bytes buffered and a 12-byte
                 ' frame, 8 bytes move to offset 0 and the length becomes 8.
@@ -1302,42 +1324,45 @@ Friend Class ModbusTcpConnection
                         mRcvDataLenAP -= pos
                         If Not (rcvframe Is Nothing) Then
                             '解析にて有効データとして取得出来た場合
-                            For Each respframe As WaitRespFrameState In mWaitRespFrameList
-                                ' Lock order here is receive buffer, then wait state, then
-                                ' mutex. RecvTimerCallback takes only the wait state lock, so
-                                ' the two cannot hold each other's locks in reverse.
-                                SyncLock respframe
-                                    If (respframe.frame.transactionId = rcvframe.transactionId) And _
-                                            (respframe.frame.unitId = rcvframe.unitId) And _
-                                            (respframe.frame.pdu(0) = (rcvframe.pdu(0) And &H7F)) Then
-                                        '一致した場合の処理内容
-                                        Try
-                                            mMutexInstance.WaitOne()
-                                            ' A reply is stored only if its unit ID is still
-                                            ' registered through AddTrgUid. Replies for removed
-                                            ' units are discarded, but the waiting request is
-                                            ' still completed.
-                                            If mRcvFrameQueue.ContainsKey(rcvframe.unitId) = True Then
-                                                mRcvFrameQueue.Item(rcvframe.unitId).Add(rcvframe.transactionId, rcvframe)
+                            SyncLock mWaitRespFrameList
+                                For Each respframe As WaitRespFrameState In mWaitRespFrameList
+                                    ' Lock order here is receive buffer, then wait list, then wait
+                                    ' state, then mutex. RecvTimerCallback takes only the wait
+                                    ' list's lock, so the two cannot hold each other's locks in
+                                    ' reverse.
+                                    SyncLock respframe
+                                        If (respframe.frame.transactionId = rcvframe.transactionId) And _
+                                                (respframe.frame.unitId = rcvframe.unitId) And _
+                                                (respframe.frame.pdu(0) = (rcvframe.pdu(0) And &H7F)) Then
+                                            '一致した場合の処理内容
+                                            Try
+                                                mMutexInstance.WaitOne()
+                                                ' A reply is stored only if its unit ID is still
+                                                ' registered through AddTrgUid. Replies for removed
+                                                ' units are discarded, but the waiting request is
+                                                ' still completed.
+                                                If mRcvFrameQueue.ContainsKey(rcvframe.unitId) = True Then
+                                                    mRcvFrameQueue.Item(rcvframe.unitId).Add(rcvframe.transactionId, rcvframe)
+                                                End If
+                                            Catch ex As Exception
+                                                SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
+                                                mDisconnectRequest.Set()
+                                            Finally
+                                                mMutexInstance.ReleaseMutex()
+                                            End Try
+                                            '受信完了による状態変化
+                                            respframe.frame.RecvDone(respframe.frame, rcvframe)
+                                            ' Only the request the reply answers stops waiting; the
+                                            ' others keep waiting for their own replies.
+                                            respframe.tmoTimer.Dispose()
+                                            If mWaitRespFrameList.Contains(respframe) = True Then
+                                                mWaitRespFrameList.Remove(respframe)
                                             End If
-                                        Catch ex As Exception
-                                            SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
-                                            mDisconnectRequest.Set()
-                                        Finally
-                                            mMutexInstance.ReleaseMutex()
-                                        End Try
-                                        '受信完了による状態変化
-                                        respframe.frame.RecvDone(respframe.frame, rcvframe)
-                                        ' Only the request the reply answers stops waiting; the
-                                        ' others keep waiting for their own replies.
-                                        respframe.tmoTimer.Change(Timeout.Infinite, Timeout.Infinite)
-                                        If mWaitRespFrameList.Contains(respframe) = True Then
-                                            mWaitRespFrameList.Remove(respframe)
+                                            Exit For
                                         End If
-                                        Exit For
-                                    End If
-                                End SyncLock
-                            Next
+                                    End SyncLock
+                                Next
+                            End SyncLock
                         End If
 
                     ' Bytes that cannot be parsed leave the stream position unknown, so the

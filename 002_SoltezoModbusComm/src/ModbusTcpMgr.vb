@@ -367,7 +367,7 @@ Friend Class ModbusTcpConManager
             SyncLock (mSockPoolDict)
                 ' A full pool returns False. Exit Try leaves the SyncLock block, which
                 ' releases the lock.
-                If mSockPoolDict.Count > mMaxCntSockPool Then
+                If mSockPoolDict.Count >= mMaxCntSockPool Then
                     rslt = False
                     Exit Try
                 End If
@@ -447,8 +447,11 @@ Friend Class ModbusTcpConManager
     Friend Sub ReleaseAllConnection()
         ' Keys are copied first because ReleaseConnection removes entries from the dictionary,
         ' which would break a loop over the live key collection.
-        Dim keysArray(mSockPoolDict.Count - 1) As String
-        mSockPoolDict.Keys.CopyTo(keysArray, 0)
+        Dim keysArray() As String
+        SyncLock (mSockPoolDict)
+            ReDim keysArray(mSockPoolDict.Count - 1)
+            mSockPoolDict.Keys.CopyTo(keysArray, 0)
+        End SyncLock
         For Each key As String In keysArray
             Try
                 Dim sockName As String = CStr(key)
@@ -469,12 +472,14 @@ Friend Class ModbusTcpConManager
             ' Must match the "ip/port" format built by MakeSockName. A Nothing ipAddr throws
             ' here and the method returns False.
             Dim strSockPoolKey As String = ipAddr.ToString() + "/" + port.ToString()
-            If Not mSockPoolDict.ContainsKey(strSockPoolKey) Then
-                Exit Try
-            End If
-            If mSockPoolDict(strSockPoolKey).AddTrgUid(uid) Then
-                rslt = True
-            End If
+            SyncLock (mSockPoolDict)
+                If Not mSockPoolDict.ContainsKey(strSockPoolKey) Then
+                    Exit Try
+                End If
+                If mSockPoolDict(strSockPoolKey).AddTrgUid(uid) Then
+                    rslt = True
+                End If
+            End SyncLock
         Catch ex As Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
             rslt = False
@@ -488,11 +493,16 @@ Friend Class ModbusTcpConManager
     Friend Sub RemoveUnitID(ByVal ipAddr As String, ByVal port As UShort, ByVal uid As Byte)
         Try
             Dim strSockPoolKey As String = ipAddr.ToString() + "/" + port.ToString()
-            If mSockPoolDict.ContainsKey(strSockPoolKey) Then
-                mSockPoolDict(strSockPoolKey).RemoveTrgUid(uid)
-                If (mSockPoolDict(strSockPoolKey).GetUidCount() = 0) Then
-                    ReleaseConnection(ipAddr, port)
+            Dim release As Boolean = False
+            SyncLock (mSockPoolDict)
+                If mSockPoolDict.ContainsKey(strSockPoolKey) Then
+                    mSockPoolDict(strSockPoolKey).RemoveTrgUid(uid)
+                    release = (mSockPoolDict(strSockPoolKey).GetUidCount() = 0)
                 End If
+            End SyncLock
+            ' Released outside the lock, as ReleaseConnection waits outside it.
+            If release Then
+                ReleaseConnection(ipAddr, port)
             End If
         Catch ex As Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
@@ -503,11 +513,13 @@ Friend Class ModbusTcpConManager
         Dim rslt As Boolean = False
         Try
             Dim strSockPoolKey As String = ipAddr.ToString() + "/" + port.ToString()
-            If mSockPoolDict.ContainsKey(strSockPoolKey) Then
-                If mSockPoolDict(strSockPoolKey).IsContainsTrgUid(uid) Then
-                    rslt = True
+            SyncLock (mSockPoolDict)
+                If mSockPoolDict.ContainsKey(strSockPoolKey) Then
+                    If mSockPoolDict(strSockPoolKey).IsContainsTrgUid(uid) Then
+                        rslt = True
+                    End If
                 End If
-            End If
+            End SyncLock
         Catch ex As Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
             rslt = False
@@ -523,15 +535,17 @@ Friend Class ModbusTcpConManager
         Dim rslt As Boolean = False
         Try
             Dim strSockPoolKey As String = ipAddr.ToString() + "/" + port.ToString()
-            If Not mSockPoolDict.ContainsKey(strSockPoolKey) Then
-                Exit Try
-            End If
-            If Not mSockPoolDict(strSockPoolKey).IsContainsTrgUid(uid) Then
-                Exit Try
-            End If
-            If (mSockPoolDict(strSockPoolKey).transState <> ModbusTcpConnection.SockTransState.STATE_CONNECTED) Then
-                Exit Try
-            End If
+            SyncLock (mSockPoolDict)
+                If Not mSockPoolDict.ContainsKey(strSockPoolKey) Then
+                    Exit Try
+                End If
+                If Not mSockPoolDict(strSockPoolKey).IsContainsTrgUid(uid) Then
+                    Exit Try
+                End If
+                If (mSockPoolDict(strSockPoolKey).transState <> ModbusTcpConnection.SockTransState.STATE_CONNECTED) Then
+                    Exit Try
+                End If
+            End SyncLock
             rslt = True
         Catch ex As Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
@@ -763,10 +777,12 @@ Friend Class ModbusTcpConManager
         Dim rslt As ModbusTcpFrame = Nothing
         Try
             Dim strSockPoolKey As String = ipAddr.ToString() + "/" + port.ToString()
-            If Not mSockPoolDict.ContainsKey(strSockPoolKey) Then
-                Exit Try
-            End If
-            rslt = mSockPoolDict(strSockPoolKey).GetRcvFrame(uid, tid)
+            SyncLock (mSockPoolDict)
+                If Not mSockPoolDict.ContainsKey(strSockPoolKey) Then
+                    Exit Try
+                End If
+                rslt = mSockPoolDict(strSockPoolKey).GetRcvFrame(uid, tid)
+            End SyncLock
         Catch ex As Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
             rslt = Nothing

@@ -269,7 +269,7 @@ Public Class ObsoleteUnsafeMethods
         ObsoleteUnsafeMethods.Husbd_Close(handle)
         handle = New IntPtr(-1)
 
-        Return resetDevice
+        Return resetDevice Or Not resetFlag
     End Function
 
     Friend Shared Function UsbClearBuffer(ByVal handle As IntPtr) As Boolean

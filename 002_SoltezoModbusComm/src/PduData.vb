@@ -118,8 +118,8 @@ Option Strict On
     End Operator
 
     ''' <summary>
-    ''' Packs "0"/"1" characters eight per byte, with the first character in the lowest bit,
-    ''' then pads to an even byte count. "10110" becomes 0D 00.
+    ''' Packs "0"/"1" characters eight per byte, with the first character in the lowest bit.
+    ''' "10110" becomes 0D.
     ''' </summary>
     Public Shared Operator +(ByVal arg1 As PduData, ByVal arg2 As Char()) As PduData
         Dim digitPackage As Integer
@@ -144,11 +144,6 @@ Option Strict On
             Dim sendData2 As Byte = System.Convert.ToByte(New String(sendData), 2)
             arg1.Add(sendData2)
         Next
-        ' Keeps the coil data a whole number of 16-bit words. MakePduReq_WriteMultipleCoils
-        ' sizes its byte count to match.
-        If digitPackage Mod 2 <> 0 Then
-            arg1.Add(CByte(0))
-        End If
 
         Return arg1
     End Operator

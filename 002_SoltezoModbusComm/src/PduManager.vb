@@ -102,9 +102,9 @@ Friend Module PduManager
             pdu += UInt16.Parse(CStr(addr - 1))
             ' CType throws OverflowException beyond 65535 coils, which returns False.
             pdu += CType(value.Length, UInt16)                     'Quantity of Coils
-            ' Rounds up to whole 16-bit words to match the pad byte the Char() append adds. 10
-            ' coils give 2 bytes; 20 coils give 4 (3 data bytes plus one pad).
-            pdu += CType((value.Length + 15) \ 16 * 2, Byte)      'Byte count
+            ' Rounds up to whole bytes, as the Char() append packs them. 10 coils give 2 bytes;
+            ' 20 coils give 3.
+            pdu += CType((value.Length + 7) \ 8, Byte)      'Byte count
             pdu += value.ToCharArray()                             'Output value
             pdu.objectCount = 0
             result = True

@@ -4,15 +4,15 @@ Imports System.Runtime.InteropServices
 Friend Class UnsafeNativeMethods
 
     <DllImport("ole32.dll", EntryPoint:="CLSIDFromProgID")> _
-    Friend Shared Function CLSIDFromProgID(<MarshalAs(UnmanagedType.LPWStr)> ByVal lpszProgID As String, <Out()> ByVal pclsid As Guid) As Integer
+    Friend Shared Function CLSIDFromProgID(<MarshalAs(UnmanagedType.LPWStr)> ByVal lpszProgID As String, <Out()> ByRef pclsid As Guid) As Integer
     End Function
 
     <DllImport("ole32.dll", EntryPoint:="CreateStreamOnHGlobal")> _
-    Friend Shared Function CreateStreamOnHGlobal(ByVal hGlobal As IntPtr, ByVal fDeleteOnRelease As Boolean, <Out()> ByVal ppstm As ComTypes.IStream) As Integer
+    Friend Shared Function CreateStreamOnHGlobal(ByVal hGlobal As IntPtr, ByVal fDeleteOnRelease As Boolean, <Out()> ByRef ppstm As ComTypes.IStream) As Integer
     End Function
 
     <DllImport("ole32.dll", EntryPoint:="GetHGlobalFromStream")> _
-    Friend Shared Function GetHGlobalFromStream(ByVal pstm As ComTypes.IStream, <Out()> ByVal phglobal As IntPtr) As Integer
+    Friend Shared Function GetHGlobalFromStream(ByVal pstm As ComTypes.IStream, <Out()> ByRef phglobal As IntPtr) As Integer
     End Function
 
     <DllImport("kernel32.dll", EntryPoint:="GlobalLock")> _
@@ -121,7 +121,8 @@ Friend Class UnsafeNativeMethods
         ' Close runs even when every reset try failed.
         closeResult = Husbd_Close(handle)
         handle = New IntPtr(-1)
-        Return resetResult And closeResult
+        ' Without a reset asked for, the close alone decides the result.
+        Return (resetResult Or Not resetFlag) And closeResult
     End Function
 
     Friend Shared Function UsbClearBuffer(ByVal handle As IntPtr) As Boolean

@@ -144,9 +144,10 @@ Friend Class XdrXmlDocument
         node = xmlObj.selectSingleNode(xPath)
 
         If node IsNot Nothing Then
-            For i = 0 To node.text.Length
+            ' Two hex characters make one byte: "A55A" gives {&HA5, &H5A}.
+            For i = 0 To node.text.Length \ 2 - 1
                 Array.Resize(s, i + 1)
-                s(i) = Byte.Parse(node.text.Substring(i, 2))
+                s(i) = Byte.Parse(node.text.Substring(i * 2, 2), Globalization.NumberStyles.HexNumber)
             Next
         End If
 
@@ -156,8 +157,9 @@ Friend Class XdrXmlDocument
 
     Friend Function GetXmlChildTagName(ByVal xPath As String) As String
         Dim node As MSXML2.IXMLDOMNode = _
-            xmlObj.selectSingleNode(xPath).firstChild
+            xmlObj.selectSingleNode(xPath)
         Dim s As String
+        If node IsNot Nothing Then node = node.firstChild
 
         If node Is Nothing Then
             s = ""
@@ -218,6 +220,7 @@ Friend Class XdrXmlDocument
             ' The new element becomes the last child of the first matching node.
             Dim targetNode As MSXML2.IXMLDOMNode = _
                               xmlObj.selectSingleNode(xPath)
+            If targetNode Is Nothing Then Return False
             tmpNode = targetNode.appendChild(tmpElement)
         End If
 

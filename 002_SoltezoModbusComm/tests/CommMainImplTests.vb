@@ -67,6 +67,9 @@ Public Class CommMainImplTests
         Assert.Contains("number=""2500""", mFrame.Called("OnParameterChanged"))
         Assert.NotNull(mFrame.Called("SaveRequest"))
         Assert.NotNull(mFrame.Called("UnlockDataSet"))
+        ' A path to a variable the document does not hold sets nothing.
+        Assert.True(dtm.SetParameters("fdt:DtmVariables[@name='Nowhere']", ChangedParameters(dtm, "ResponseTimeout", "3000")))
+        Assert.Equal(CObj(2500UI), dtm.Parameter.GetValue("ResponseTimeout"))
     End Sub
 
     <Theory>

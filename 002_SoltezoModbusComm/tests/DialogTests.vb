@@ -66,12 +66,13 @@ Public Class DialogTests
     Public Sub TcpSettingsCheckTheirRanges()
         Dim dtm As CommMainImpl = mFrame.NewDtm(3)
         Dim dialog As Control = ActiveX(dtm, 4)
-        Dim checks As String(,) = {{"ConnectTimeout", "31", "between 1 and 30"}, {"KeepAliveInterval", "1", "between 2 and 100"}, {"IpAddress", "300.1.1.1", "IpAddress"}}
+        Dim checks As String(,) = {{"ConnectTimeout", "31", "between 1 and 30", "20"}, {"KeepAliveInterval", "1", "between 2 and 100", "20"}, {"IpAddress", "300.1.1.1", "IpAddress", "127.0.0.1"},
+                                   {"ScanStartIP", "1::2::3", "ScanStartIP", "fe80::1:2"}, {"ScanEndIP", "1:2:3:4:5:6:7:8:9", "ScanEndIP", "fe80::1:ff"}}
         For index As Integer = 0 To checks.GetLength(0) - 1
             Use(dialog, checks(index, 0), checks(index, 1))
             Use(dialog, "OK")
             Assert.Contains(checks(index, 2), Message(dialog))
-            Use(dialog, checks(index, 0), If(index = 2, "127.0.0.1", "20"))
+            Use(dialog, checks(index, 0), checks(index, 3))
         Next
         Assert.Equal(CObj(3UI), dtm.Parameter.GetValue("ConnectTimeout"))
         Use(dialog, "KeepAliveEnable", "ENABLE")
@@ -80,6 +81,7 @@ Public Class DialogTests
         Assert.Equal(CObj(20UI), dtm.Parameter.GetValue("KeepAliveInterval"))
         Assert.Equal(CObj(1UI), dtm.Parameter.GetValue("KeepAliveEnable"))
         Assert.Equal("127.0.0.1", dtm.Parameter.GetValue("IpAddress"))
+        Assert.Equal("fe80::1:2", dtm.Parameter.GetValue("ScanStartIP"))
     End Sub
 
     <Fact>

@@ -174,6 +174,48 @@ Public Class TcpChannelTests
     End Sub
 
     <Fact>
+    Public Sub RequestsBeyondEightPendingWaitAndAreAnswered()
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port As UShort = CUShort(CType(listener.LocalEndpoint, IPEndPoint).Port)
+        Dim manager As New ModbusTcpConManager()
+        Assert.True(manager.EstablishConnection("127.0.0.1", port))
+        Assert.True(manager.Connect("127.0.0.1", port, 3000))
+        Using peer As TcpClient = listener.AcceptTcpClient()
+            For unit As Byte = 1 To 10
+                Assert.True(manager.BeginSendCommand("127.0.0.1", port, New ModbusTcpFrame With {.transactionId = unit, .unitId = unit, .pdu = {3, 0, 0, 0, 1}, .followLength = 6}))
+            Next
+            ' The peer answers whatever requests have come, a batch at a time.
+            Dim requests As New List(Of Byte)
+            Dim answered As Integer = 0
+            For pass As Integer = 1 To 25
+                If answered = 10 Then Exit For
+                Threading.Thread.Sleep(200)
+                Dim chunk(peer.Available - 1) As Byte
+                If chunk.Length > 0 Then requests.AddRange(chunk.Take(peer.GetStream().Read(chunk, 0, chunk.Length)))
+                While requests.Count >= 12
+                    Dim reply As Byte() = {requests(0), requests(1), 0, 0, 0, 5, requests(6), 3, 2, 0, requests(6)}
+                    peer.GetStream().Write(reply, 0, reply.Length)
+                    requests.RemoveRange(0, 12)
+                    answered += 1
+                End While
+            Next
+            For unit As Byte = 1 To 10
+                Dim answer As ModbusTcpFrame = Nothing
+                For attempt As Integer = 1 To 50
+                    answer = manager.GetRecvFrame("127.0.0.1", port, unit, unit)
+                    If answer IsNot Nothing Then Exit For
+                    Threading.Thread.Sleep(20)
+                Next
+                Assert.NotNull(answer)
+                Assert.Equal(New Byte() {3, 2, 0, unit}, answer.pdu)
+            Next
+        End Using
+        manager.ReleaseAllConnection()
+        listener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub AConnectionIsMadeAfterARefusedOne()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()

@@ -102,6 +102,9 @@ Public Class UsbChannelTests
         Assert.Equal("OnAbort|" & child.CommunicationReference, child.Take())
         Assert.Equal({other.CommunicationReference}, mChannel.OnlineDtmList.Keys)
         Assert.False(mChannel.TransactionRequest("t", child.RequestFrame("<ReadCoilsReq startAddress=""1"" quantity=""1""/>")))
+        ' A frame without the FDT element aborts nothing.
+        mChannel.Abort("<?xml version=""1.0""?><Abort/>")
+        Assert.Equal({other.CommunicationReference}, mChannel.OnlineDtmList.Keys)
     End Sub
 
     <Fact>
@@ -134,6 +137,22 @@ Public Class UsbChannelTests
         Assert.True(mChannel.ScanRequest("scan2"))
         response = mFrame.WaitFor("OnScanResponse|scan2")
         Assert.DoesNotContain("000000000002", response)
+    End Sub
+
+    <Fact>
+    Public Sub ATracePackIsReadWholeInParts()
+        Dim buffers As New InvTraceBuffManager()
+        Dim trace(8669) As Byte
+        trace(8669) = 7
+        Assert.True(buffers.RegTraceInfo(trace, 0, trace.Length, False))
+        Dim total As Integer = 0, last As Byte() = Nothing, endOfTrace As Boolean = False
+        For part As Integer = 1 To 12
+            total += buffers.ReadTraceInfoOrPackBuff(last, 1000, endOfTrace)
+            If endOfTrace Then Exit For
+        Next
+        Assert.True(endOfTrace)
+        Assert.Equal(8670, total)
+        Assert.Equal(7, last(last.Length - 1))
     End Sub
 
     <Fact>

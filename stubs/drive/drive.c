@@ -85,7 +85,7 @@ int drive_answer(struct drive *d, const uint8_t *pdu, int len, uint8_t *out)
         memcpy(out, pdu, len);
         return len;
     case 0x0F: /* write multiple coils */
-        if (len < 6 || len < 6 + pdu[5] || pdu[5] < (count + 7) / 8) return exception(function, 3, out);
+        if (len < 6 || len < 6 + pdu[5] || pdu[5] != (count + 7) / 8) return exception(function, 3, out);
         if (count == 0 || start + count > DRIVE_COILS) return exception(function, 2, out);
         for (int i = 0; i < count; i++)
             d->coils[start + i] = (pdu[6 + i / 8] >> (i % 8)) & 1;
