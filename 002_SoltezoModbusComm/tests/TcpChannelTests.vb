@@ -135,6 +135,19 @@ Public Class TcpChannelTests
         Assert.Equal(ModbusTcpFrame.MakeFrameFromData_Rslt.INVALIDDATA, ModbusTcpFrame.Parse(data, data.Length, parsed, used))
     End Sub
 
+    ''' <summary>
+    ''' The reply the manager holds for a unit's transaction, waited for up to two seconds;
+    ''' Nothing when none comes.
+    ''' </summary>
+    Private Shared Function Reply(ByVal manager As ModbusTcpConManager, ByVal port As UShort, ByVal unit As Byte, ByVal transactionId As UShort) As ModbusTcpFrame
+        For attempt As Integer = 1 To 100
+            Dim answer As ModbusTcpFrame = manager.GetRecvFrame("127.0.0.1", port, unit, transactionId)
+            If answer IsNot Nothing Then Return answer
+            Threading.Thread.Sleep(20)
+        Next
+        Return Nothing
+    End Function
+
     <Fact>
     Public Sub RepliesAreMatchedByTransactionAndUnitInAnyOrder()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
@@ -160,13 +173,7 @@ Public Class TcpChannelTests
                 peer.GetStream().Write(reply, 0, reply.Length)
             Next
             For unit As Byte = 1 To 2
-                Dim answer As ModbusTcpFrame = Nothing
-                For attempt As Integer = 1 To 100
-                    answer = manager.GetRecvFrame("127.0.0.1", port, unit, CUShort(10 + unit))
-                    If answer IsNot Nothing Then Exit For
-                    Threading.Thread.Sleep(20)
-                Next
-                Assert.Equal(New Byte() {3, 2, 0, unit}, answer.pdu)
+                Assert.Equal(New Byte() {3, 2, 0, unit}, Reply(manager, port, unit, CUShort(10 + unit)).pdu)
             Next
         End Using
         manager.ReleaseAllConnection()
@@ -201,12 +208,7 @@ Public Class TcpChannelTests
                 End While
             Next
             For unit As Byte = 1 To 10
-                Dim answer As ModbusTcpFrame = Nothing
-                For attempt As Integer = 1 To 50
-                    answer = manager.GetRecvFrame("127.0.0.1", port, unit, unit)
-                    If answer IsNot Nothing Then Exit For
-                    Threading.Thread.Sleep(20)
-                Next
+                Dim answer As ModbusTcpFrame = Reply(manager, port, unit, unit)
                 Assert.NotNull(answer)
                 Assert.Equal(New Byte() {3, 2, 0, unit}, answer.pdu)
             Next
