@@ -46,8 +46,7 @@ namespace Soltezo.Inverter
 		{
 			get
 			{
-				string result = mTag;
-				return result;
+				return mTag;
 			}
 			set
 			{
@@ -95,8 +94,7 @@ namespace Soltezo.Inverter
 		{
 			get
 			{
-				string result = mCommunicationError;
-				return result;
+				return mCommunicationError;
 			}
 			set
 			{
@@ -108,8 +106,7 @@ namespace Soltezo.Inverter
 		{
 			get
 			{
-				int result = mErrorCode;
-				return result;
+				return mErrorCode;
 			}
 			set
 			{
@@ -121,8 +118,7 @@ namespace Soltezo.Inverter
 		{
 			get
 			{
-				string result = mDescriptor;
-				return result;
+				return mDescriptor;
 			}
 			set
 			{
@@ -134,8 +130,7 @@ namespace Soltezo.Inverter
 		{
 			get
 			{
-				string result = mCommandType;
-				return result;
+				return mCommandType;
 			}
 			set
 			{
@@ -147,8 +142,7 @@ namespace Soltezo.Inverter
 		{
 			get
 			{
-				string result = mParameterID;
-				return result;
+				return mParameterID;
 			}
 			set
 			{

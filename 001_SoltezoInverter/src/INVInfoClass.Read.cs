@@ -35,13 +35,13 @@ namespace Soltezo.Inverter {
 			int lastIdx;
 			int hexValue;
 			bool parsed;
-			int ColonPos;
-			int ArrayCnt;
+			int section;
+			int paramIdx;
 			// 初期化
-			ColonPos = 0;
-			// ArrayCnt is the index of the current parameter slot and is valid only after the
+			section = 0;
+			// paramIdx is the index of the current parameter slot and is valid only after the
 			// first "[parameter]" header.
-			ArrayCnt = 0;
+			paramIdx = 0;
 			// ファイルが存在するかを確認する
 			if (! System.IO.File.Exists(fpath)) {
 				// A missing file is logged and returns false without throwing. In that case
@@ -70,19 +70,19 @@ namespace Soltezo.Inverter {
 						// 前後の空白を除去後 
 						strBuffer = strBuffer.Trim(new char[]{' '});
 						// セクションを読む
-						if (ColonPos == 0) {
+						if (section == 0) {
 							if (strBuffer.Equals("[Inverter]")) {
-								ColonPos = 1;
+								section = 1;
 							}
 						}
 						// INVEXEセクションを読む
-						else if (ColonPos == 1) {
+						else if (section == 1) {
 							if (strBuffer.Equals("[parameter]")) {
 								// パラメータセクションの場合
-								ColonPos = 2;
-								ArrayCnt = 0;
+								section = 2;
+								paramIdx = 0;
 								// INV情報配列の拡張
-								INVInfo.ParamInfo = new INVInfoClass.ParamInfoTbl[ArrayCnt+1];
+								INVInfo.ParamInfo = new INVInfoClass.ParamInfoTbl[paramIdx+1];
 								// カウンター類の初期化
 								defConditionCnt = 0;
 								userConditionCnt = 0;
@@ -625,15 +625,15 @@ namespace Soltezo.Inverter {
 							}
 						}
 						// パラメータセクションを読む
-						else if (ColonPos == 2) {
+						else if (section == 2) {
 							if (strBuffer.Equals("[parameter]")) {
 								// INV情報配列の拡張
-								ArrayCnt += 1;
+								paramIdx += 1;
 								// Each later header grows the array by one and keeps the slots
 								// already filled. With three headers the array has length 3 and
-								// ArrayCnt ends at 2. Every header copies the whole array, so the
+								// paramIdx ends at 2. Every header copies the whole array, so the
 								// copying cost rises with the square of the parameter count.
-								INVInfo.ParamInfo = (INVInfoClass.ParamInfoTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo, new INVInfoClass.ParamInfoTbl[ArrayCnt+1]);
+								INVInfo.ParamInfo = (INVInfoClass.ParamInfoTbl[])Utils.CopyArray(INVInfo.ParamInfo, new INVInfoClass.ParamInfoTbl[paramIdx+1]);
 								// カウンター類の初期化
 								defConditionCnt = 0;
 								userConditionCnt = 0;
@@ -645,7 +645,7 @@ namespace Soltezo.Inverter {
 								dispDecimalPlacesCnt = 0;
 								// A slot created by a header starts with Scale at 0 until a Scale
 								// key sets it.
-								INVInfo.ParamInfo[ArrayCnt].Scale = 0;
+								INVInfo.ParamInfo[paramIdx].Scale = 0;
 							} else {
 								// キー名と値に分解する
 								keyName = "";
@@ -654,35 +654,35 @@ namespace Soltezo.Inverter {
 									keyName = GlobalModule.TrimString(keyName);
 									// グループ名
 									if (keyName.Equals("GroupName")) {
-										INVInfo.ParamInfo[ArrayCnt].GroupName = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].GroupName = GlobalModule.TrimString(keyValue);
 									}
 									// 識別子
 									else if (keyName.Equals("Identifier")) {
-										INVInfo.ParamInfo[ArrayCnt].Identifier = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].Identifier = GlobalModule.TrimString(keyValue);
 									}
 									// 名称
 									else if (keyName.Equals("Name")) {
-										INVInfo.ParamInfo[ArrayCnt].Name = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].Name = GlobalModule.TrimString(keyValue);
 									}
 									// 説明
 									else if (keyName.Equals("Description")) {
-										INVInfo.ParamInfo[ArrayCnt].Description = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].Description = GlobalModule.TrimString(keyValue);
 									}
 									// アドレス
 									else if (keyName.Equals("Address")) {
 										keyValue = GlobalModule.TrimString(keyValue);
 										// 16進数表記がついていない場合は10進数表記
 										if (keyValue.StartsWith("$")) {
-											hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].Address);
+											hexValue = checked((int)INVInfo.ParamInfo[paramIdx].Address);
 											parsed = GlobalModule.StrHexToInt(Strings.Mid(keyValue, 2), ref hexValue);
-											INVInfo.ParamInfo[ArrayCnt].Address = checked((uint)hexValue);
+											INVInfo.ParamInfo[paramIdx].Address = checked((uint)hexValue);
 											if (! parsed) {
 												throw (new System.ApplicationException(keyName));
 											}
 										} else {
-											hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].Address);
+											hexValue = checked((int)INVInfo.ParamInfo[paramIdx].Address);
 											parsed = GlobalModule.StrHexToInt(Strings.Mid(keyValue, 1), ref hexValue);
-											INVInfo.ParamInfo[ArrayCnt].Address = checked((uint)hexValue);
+											INVInfo.ParamInfo[paramIdx].Address = checked((uint)hexValue);
 											if (! parsed) {
 												throw (new System.ApplicationException(keyName));
 											}
@@ -693,27 +693,27 @@ namespace Soltezo.Inverter {
 										keyValue = GlobalModule.TrimString(keyValue);
 										// 16進数表記がついていない場合は10進数表記
 										if (keyValue.StartsWith("$")) {
-											hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].RegisterNo);
+											hexValue = checked((int)INVInfo.ParamInfo[paramIdx].RegisterNo);
 											parsed = GlobalModule.StrHexToInt(Strings.Mid(keyValue, 2), ref hexValue);
-											INVInfo.ParamInfo[ArrayCnt].RegisterNo = checked((uint)hexValue);
+											INVInfo.ParamInfo[paramIdx].RegisterNo = checked((uint)hexValue);
 											if (! parsed) {
 												// RegisterNoSpecification becomes true only after a
 												// successful parse. It records that the file gave an
 												// explicit register number for this parameter.
-												INVInfo.ParamInfo[ArrayCnt].RegisterNoSpecification = false;
+												INVInfo.ParamInfo[paramIdx].RegisterNoSpecification = false;
 												throw (new System.ApplicationException(keyName));
 											} else {
-												INVInfo.ParamInfo[ArrayCnt].RegisterNoSpecification = true;
+												INVInfo.ParamInfo[paramIdx].RegisterNoSpecification = true;
 											}
 										} else {
-											hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].RegisterNo);
+											hexValue = checked((int)INVInfo.ParamInfo[paramIdx].RegisterNo);
 											parsed = GlobalModule.StrHexToInt(Strings.Mid(keyValue, 1), ref hexValue);
-											INVInfo.ParamInfo[ArrayCnt].RegisterNo = checked((uint)hexValue);
+											INVInfo.ParamInfo[paramIdx].RegisterNo = checked((uint)hexValue);
 											if (! parsed) {
-												INVInfo.ParamInfo[ArrayCnt].RegisterNoSpecification = false;
+												INVInfo.ParamInfo[paramIdx].RegisterNoSpecification = false;
 												throw (new System.ApplicationException(keyName));
 											} else {
-												INVInfo.ParamInfo[ArrayCnt].RegisterNoSpecification = true;
+												INVInfo.ParamInfo[paramIdx].RegisterNoSpecification = true;
 											}
 										}
 									}
@@ -722,26 +722,26 @@ namespace Soltezo.Inverter {
 										keyValue = GlobalModule.TrimString(keyValue);
 										// 16進数表記がついていない場合は10進数表記
 										if (keyValue.StartsWith("$")) {
-											hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].CoilNo);
+											hexValue = checked((int)INVInfo.ParamInfo[paramIdx].CoilNo);
 											parsed = GlobalModule.StrHexToInt(Strings.Mid(keyValue, 2), ref hexValue);
-											INVInfo.ParamInfo[ArrayCnt].CoilNo = checked((uint)hexValue);
+											INVInfo.ParamInfo[paramIdx].CoilNo = checked((uint)hexValue);
 											if (! parsed) {
 												// CoilNoSpecification follows the same rule for the
 												// coil number.
-												INVInfo.ParamInfo[ArrayCnt].CoilNoSpecification = false;
+												INVInfo.ParamInfo[paramIdx].CoilNoSpecification = false;
 												throw (new System.ApplicationException(keyName));
 											} else {
-												INVInfo.ParamInfo[ArrayCnt].CoilNoSpecification = true;
+												INVInfo.ParamInfo[paramIdx].CoilNoSpecification = true;
 											}
 										} else {
-											hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].CoilNo);
+											hexValue = checked((int)INVInfo.ParamInfo[paramIdx].CoilNo);
 											parsed = GlobalModule.StrHexToInt(Strings.Mid(keyValue, 1), ref hexValue);
-											INVInfo.ParamInfo[ArrayCnt].CoilNo = checked((uint)hexValue);
+											INVInfo.ParamInfo[paramIdx].CoilNo = checked((uint)hexValue);
 											if (! parsed) {
-												INVInfo.ParamInfo[ArrayCnt].CoilNoSpecification = false;
+												INVInfo.ParamInfo[paramIdx].CoilNoSpecification = false;
 												throw (new System.ApplicationException(keyName));
 											} else {
-												INVInfo.ParamInfo[ArrayCnt].CoilNoSpecification = true;
+												INVInfo.ParamInfo[paramIdx].CoilNoSpecification = true;
 											}
 										}
 									}
@@ -749,10 +749,10 @@ namespace Soltezo.Inverter {
 									else if (keyName.Equals("TripPointToAddress")) {
 										items = keyValue.Split(new char[]{','});
 										if (! Information.IsNothing(items)) {
-											// The array is sized to the item count, n - 1 + 1 = n.
+											// The array is sized to the item count.
 											// Slot idx holds the address for item idx, so
 											// "$10,$20" gives two entries.
-											INVInfo.ParamInfo[ArrayCnt].TripPointToAddress = new uint[items.Length - 1 + 1];
+											INVInfo.ParamInfo[paramIdx].TripPointToAddress = new uint[items.Length];
 											lastIdx = items.Length - 1;
 											idx = 0;
 											while (idx <= lastIdx) {
@@ -761,16 +761,16 @@ namespace Soltezo.Inverter {
 												items[idx] = GlobalModule.TrimString(items[idx]);
 												// 16進数表記がついていない場合は10進数表記
 												if (items[idx].StartsWith("$")) {
-													hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].TripPointToAddress[idx]);
+													hexValue = checked((int)INVInfo.ParamInfo[paramIdx].TripPointToAddress[idx]);
 													parsed = GlobalModule.StrHexToInt(Strings.Mid(items[idx], 2), ref hexValue);
-													INVInfo.ParamInfo[ArrayCnt].TripPointToAddress[idx] = checked((uint)hexValue);
+													INVInfo.ParamInfo[paramIdx].TripPointToAddress[idx] = checked((uint)hexValue);
 													if (! parsed) {
 														throw (new System.ApplicationException(keyName));
 													}
 												} else {
-													hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].TripPointToAddress[idx]);
+													hexValue = checked((int)INVInfo.ParamInfo[paramIdx].TripPointToAddress[idx]);
 													parsed = GlobalModule.StrHexToInt(Strings.Mid(items[idx], 1), ref hexValue);
-													INVInfo.ParamInfo[ArrayCnt].TripPointToAddress[idx] = checked((uint)hexValue);
+													INVInfo.ParamInfo[paramIdx].TripPointToAddress[idx] = checked((uint)hexValue);
 													if (! parsed) {
 														throw (new System.ApplicationException(keyName));
 													}
@@ -785,23 +785,23 @@ namespace Soltezo.Inverter {
 										if (! Information.IsNothing(items)) {
 											// The register table follows the same rule: one slot
 											// per item, in file order.
-											INVInfo.ParamInfo[ArrayCnt].TripPointToRegisterNo = new uint[items.Length - 1 + 1];
+											INVInfo.ParamInfo[paramIdx].TripPointToRegisterNo = new uint[items.Length];
 											lastIdx = items.Length - 1;
 											idx = 0;
 											while (idx <= lastIdx) {
 												items[idx] = GlobalModule.TrimString(items[idx]);
 												// 16進数表記がついていない場合は10進数表記
 												if (items[idx].StartsWith("$")) {
-													hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].TripPointToRegisterNo[idx]);
+													hexValue = checked((int)INVInfo.ParamInfo[paramIdx].TripPointToRegisterNo[idx]);
 													parsed = GlobalModule.StrHexToInt(Strings.Mid(items[idx], 2), ref hexValue);
-													INVInfo.ParamInfo[ArrayCnt].TripPointToRegisterNo[idx] = checked((uint)hexValue);
+													INVInfo.ParamInfo[paramIdx].TripPointToRegisterNo[idx] = checked((uint)hexValue);
 													if (! parsed) {
 														throw (new System.ApplicationException(keyName));
 													}
 												} else {
-													hexValue = checked((int)INVInfo.ParamInfo[ArrayCnt].TripPointToRegisterNo[idx]);
+													hexValue = checked((int)INVInfo.ParamInfo[paramIdx].TripPointToRegisterNo[idx]);
 													parsed = GlobalModule.StrHexToInt(Strings.Mid(items[idx], 1), ref hexValue);
-													INVInfo.ParamInfo[ArrayCnt].TripPointToRegisterNo[idx] = checked((uint)hexValue);
+													INVInfo.ParamInfo[paramIdx].TripPointToRegisterNo[idx] = checked((uint)hexValue);
 													if (! parsed) {
 														throw (new System.ApplicationException(keyName));
 													}
@@ -813,7 +813,7 @@ namespace Soltezo.Inverter {
 									// サイズ
 									else if (keyName.Equals("Size")) {
 										// A non-integer Size stops the read.
-										if (! (GlobalModule.StrToInt(keyValue, ref INVInfo.ParamInfo[ArrayCnt].Size))) {
+										if (! (GlobalModule.StrToInt(keyValue, ref INVInfo.ParamInfo[paramIdx].Size))) {
 											throw (new System.ApplicationException(keyName));
 										}
 									}
@@ -826,16 +826,16 @@ namespace Soltezo.Inverter {
 											// by one and keep earlier entries, so repeated lines
 											// append in file order. For example, three
 											// DecimalPlaces lines give indices 0, 1 and 2.
-											INVInfo.ParamInfo[ArrayCnt].DecimalPlacesCondition = new string[decimalPlacesCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].DecimalPlacesConditionPart = new INVInfoClass.ConditionPartsTbl[decimalPlacesCnt+1];
+											INVInfo.ParamInfo[paramIdx].DecimalPlacesCondition = new string[decimalPlacesCnt+1];
+											INVInfo.ParamInfo[paramIdx].DecimalPlacesConditionPart = new INVInfoClass.ConditionPartsTbl[decimalPlacesCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].DecimalPlacesCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].DecimalPlacesCondition, new string[decimalPlacesCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].DecimalPlacesConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].DecimalPlacesConditionPart, new INVInfoClass.ConditionPartsTbl[decimalPlacesCnt+1]);
+											INVInfo.ParamInfo[paramIdx].DecimalPlacesCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].DecimalPlacesCondition, new string[decimalPlacesCnt+1]);
+											INVInfo.ParamInfo[paramIdx].DecimalPlacesConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].DecimalPlacesConditionPart, new INVInfoClass.ConditionPartsTbl[decimalPlacesCnt+1]);
 										}
 										// 立ち上がり・立下りを記憶する(記号と値フラグのみとする)
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].DecimalPlacesCondition[decimalPlacesCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].DecimalPlacesConditionPart[decimalPlacesCnt].parts);
+										INVInfo.ParamInfo[paramIdx].DecimalPlacesCondition[decimalPlacesCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].DecimalPlacesConditionPart[decimalPlacesCnt].parts);
 										decimalPlacesCnt += 1;
 									}
 									// 表示用小数点以下桁数
@@ -844,16 +844,16 @@ namespace Soltezo.Inverter {
 										if (dispDecimalPlacesCnt == 0) {
 											// DisplayDecimalPlaces repeats with the same append
 											// rule and its own counter.
-											INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesCondition = new string[dispDecimalPlacesCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesConditionPart = new INVInfoClass.ConditionPartsTbl[dispDecimalPlacesCnt+1];
+											INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesCondition = new string[dispDecimalPlacesCnt+1];
+											INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesConditionPart = new INVInfoClass.ConditionPartsTbl[dispDecimalPlacesCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesCondition, new string[dispDecimalPlacesCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesConditionPart, new INVInfoClass.ConditionPartsTbl[dispDecimalPlacesCnt+1]);
+											INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesCondition, new string[dispDecimalPlacesCnt+1]);
+											INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesConditionPart, new INVInfoClass.ConditionPartsTbl[dispDecimalPlacesCnt+1]);
 										}
 										// 立ち上がり・立下りを記憶する(記号と値フラグのみとする)
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesCondition[dispDecimalPlacesCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].DisplayDecimalPlacesConditionPart[dispDecimalPlacesCnt].parts);
+										INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesCondition[dispDecimalPlacesCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].DisplayDecimalPlacesConditionPart[dispDecimalPlacesCnt].parts);
 										dispDecimalPlacesCnt += 1;
 									}
 									// スケール値
@@ -861,24 +861,24 @@ namespace Soltezo.Inverter {
 										// Scale is parsed untrimmed with the invariant culture.
 										// double.Parse allows leading and trailing white space by
 										// default.
-										INVInfo.ParamInfo[ArrayCnt].Scale = double.Parse(keyValue, System.Globalization.CultureInfo.InvariantCulture);
+										INVInfo.ParamInfo[paramIdx].Scale = double.Parse(keyValue, System.Globalization.CultureInfo.InvariantCulture);
 									}
 									// 変更点数値(0か1でよい）225追加対応07/10/10
 									else if (keyName.Equals("ChangePointValue")) {
 										// ChangePointValue is read as a 64-bit integer and throws
 										// on non-numeric text.
-										INVInfo.ParamInfo[ArrayCnt].ChangePointValue = Conversions.ToLong(GlobalModule.TrimString(keyValue));
+										INVInfo.ParamInfo[paramIdx].ChangePointValue = Conversions.ToLong(GlobalModule.TrimString(keyValue));
 									}
 									// インバータで表示されるのと同様の表示種類の識別子
 									else if (keyName.Equals("DisplayKind")) {
-										INVInfo.ParamInfo[ArrayCnt].DisplayKind = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].DisplayKind = GlobalModule.TrimString(keyValue);
 									}
 									// 値＋文字列
 									else if (keyName.Equals("ValueStrings")) {
 										// もし値がない場合は、上位項目として判断して無視する
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].ValueStrings);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].ValueStrings);
 										// 単に「値＋文字列」形式の配列を「値」、「文字列」の2つの配列に変換する
-										this.GetCombinationList(INVInfo.ParamInfo[ArrayCnt].ValueStrings, ref INVInfo.ParamInfo[ArrayCnt].Values, ref INVInfo.ParamInfo[ArrayCnt].Strings);
+										this.GetCombinationList(INVInfo.ParamInfo[paramIdx].ValueStrings, ref INVInfo.ParamInfo[paramIdx].Values, ref INVInfo.ParamInfo[paramIdx].Strings);
 									}
 									// 値＋ヘルプ文
 									else if (keyName.Equals("ValueHelp")) {
@@ -890,33 +890,33 @@ namespace Soltezo.Inverter {
 										// もし値がない場合は、上位項目として判断して無視する
 										GlobalModule.GetValueToList(keyValue, ref tmpValueStrings);
 										// 単に「値＋文字列」形式の配列を「値＋ヘルプ文」の2つの配列に変換する
-										this.GetCombinationList(tmpValueStrings, ref tmpValueKeyList, ref INVInfo.ParamInfo[ArrayCnt].ValueHelp);
+										this.GetCombinationList(tmpValueStrings, ref tmpValueKeyList, ref INVInfo.ParamInfo[paramIdx].ValueHelp);
 									}
 									// ValueStringが存在しないときに使用する。選択毎にListRelationIDの下に定義してある各パラメータの表示非表示を行う。
 									else if (keyName.Equals("ListRelationID")) {
 										// もし値がない場合は、上位項目として判断して無視する
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].ListRelationID);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].ListRelationID);
 									}
 									// 画面表示対象フラグ
 									else if (keyName.Equals("Visible")) {
 										// A value that StrToBool rejects stops the whole read with
 										// the key name as the exception message.
-										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[ArrayCnt].Visible))) {
+										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[paramIdx].Visible))) {
 											throw (new System.ApplicationException(keyName));
 										}
 									}
 									// アクセスフラグ
 									else if (keyName.Equals("AccessType")) {
-										INVInfo.ParamInfo[ArrayCnt].AccessType = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].AccessType = GlobalModule.TrimString(keyValue);
 										// The access type is compared case-insensitively, so
 										// "readwrite" and "READONLY" are both accepted. Any other
 										// text stops the read.
-										if (Operators.CompareString(INVInfo.ParamInfo[ArrayCnt].AccessType.ToUpperInvariant(), "ReadWrite".ToUpperInvariant(), false) == 0) {
+										if (Operators.CompareString(INVInfo.ParamInfo[paramIdx].AccessType.ToUpperInvariant(), "ReadWrite".ToUpperInvariant(), false) == 0) {
 											// 書込み可能
-											INVInfo.ParamInfo[ArrayCnt].Write = true;
-										} else if (Operators.CompareString(INVInfo.ParamInfo[ArrayCnt].AccessType.ToUpperInvariant(), "ReadOnly".ToUpperInvariant(), false) == 0) {
+											INVInfo.ParamInfo[paramIdx].Write = true;
+										} else if (Operators.CompareString(INVInfo.ParamInfo[paramIdx].AccessType.ToUpperInvariant(), "ReadOnly".ToUpperInvariant(), false) == 0) {
 											// 書込み禁止
-											INVInfo.ParamInfo[ArrayCnt].Write = false;
+											INVInfo.ParamInfo[paramIdx].Write = false;
 										} else {
 											throw (new System.ApplicationException(keyName));
 										}
@@ -925,26 +925,26 @@ namespace Soltezo.Inverter {
 									else if (keyName.Equals("RTE")) {
 										// RTE follows the same rule: any value StrToBool rejects
 										// stops the read.
-										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[ArrayCnt].RTE))) {
+										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[paramIdx].RTE))) {
 											throw (new System.ApplicationException(keyName));
 										}
 									}
 									// インバータ特性フラグ
 									else if (keyName.Equals("InverterProperty")) {
-										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[ArrayCnt].InverterProperty))) {
+										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[paramIdx].InverterProperty))) {
 											throw (new System.ApplicationException(keyName));
 										}
 									}
 									// デフォルト値
 									else if (keyName.Equals("DefaultValue")) {
 										// DefaultValue is parsed with the invariant culture.
-										INVInfo.ParamInfo[ArrayCnt].DefaultValue = double.Parse(keyValue, System.Globalization.CultureInfo.InvariantCulture);
+										INVInfo.ParamInfo[paramIdx].DefaultValue = double.Parse(keyValue, System.Globalization.CultureInfo.InvariantCulture);
 										// ファイルからの取得の場合、表示文字列には数値上のデフォルト値を初期値として表示して取得する
-										if (Information.IsNothing(INVInfo.ParamInfo[ArrayCnt].UserDisp)) {
-											INVInfo.ParamInfo[ArrayCnt].UserValue = INVInfo.ParamInfo[ArrayCnt].DefaultValue;
+										if (Information.IsNothing(INVInfo.ParamInfo[paramIdx].UserDisp)) {
+											INVInfo.ParamInfo[paramIdx].UserValue = INVInfo.ParamInfo[paramIdx].DefaultValue;
 											// The display text also uses the invariant format, so
 											// 1.5 is stored as "1.5" on every locale.
-											INVInfo.ParamInfo[ArrayCnt].UserDisp = INVInfo.ParamInfo[ArrayCnt].DefaultValue.ToString(System.Globalization.CultureInfo.InvariantCulture.NumberFormat);
+											INVInfo.ParamInfo[paramIdx].UserDisp = INVInfo.ParamInfo[paramIdx].DefaultValue.ToString(System.Globalization.CultureInfo.InvariantCulture.NumberFormat);
 										}
 									}
 									// デフォルト値の条件以下
@@ -954,15 +954,15 @@ namespace Soltezo.Inverter {
 											// Default-value conditions are appended in file order,
 											// with the same pairing of text and parts as the other
 											// condition lists.
-											INVInfo.ParamInfo[ArrayCnt].DefCondition = new string[defConditionCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].DefConditionPart = new INVInfoClass.ConditionPartsTbl[defConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].DefCondition = new string[defConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].DefConditionPart = new INVInfoClass.ConditionPartsTbl[defConditionCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].DefCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].DefCondition, new string[defConditionCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].DefConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].DefConditionPart, new INVInfoClass.ConditionPartsTbl[defConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].DefCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].DefCondition, new string[defConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].DefConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].DefConditionPart, new INVInfoClass.ConditionPartsTbl[defConditionCnt+1]);
 										}
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].DefCondition[defConditionCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].DefConditionPart[defConditionCnt].parts);
+										INVInfo.ParamInfo[paramIdx].DefCondition[defConditionCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].DefConditionPart[defConditionCnt].parts);
 										defConditionCnt += 1;
 									}
 									// 単位
@@ -972,38 +972,38 @@ namespace Soltezo.Inverter {
 											// Only the first Unit line sets the plain Unit text.
 											// Every Unit line, including the first, is also stored
 											// as a condition at index unitCnt.
-											INVInfo.ParamInfo[ArrayCnt].Unit = GlobalModule.TrimString(keyValue);
-											INVInfo.ParamInfo[ArrayCnt].UnitCondition = new string[unitCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].UnitConditionPart = new INVInfoClass.ConditionPartsTbl[unitCnt+1];
+											INVInfo.ParamInfo[paramIdx].Unit = GlobalModule.TrimString(keyValue);
+											INVInfo.ParamInfo[paramIdx].UnitCondition = new string[unitCnt+1];
+											INVInfo.ParamInfo[paramIdx].UnitConditionPart = new INVInfoClass.ConditionPartsTbl[unitCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].UnitCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].UnitCondition, new string[unitCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].UnitConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].UnitConditionPart, new INVInfoClass.ConditionPartsTbl[unitCnt+1]);
+											INVInfo.ParamInfo[paramIdx].UnitCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].UnitCondition, new string[unitCnt+1]);
+											INVInfo.ParamInfo[paramIdx].UnitConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].UnitConditionPart, new INVInfoClass.ConditionPartsTbl[unitCnt+1]);
 										}
 										// 立ち上がり・立下りを記憶する(記号と値フラグのみとする)
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].UnitCondition[unitCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].UnitConditionPart[unitCnt].parts);
+										INVInfo.ParamInfo[paramIdx].UnitCondition[unitCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].UnitConditionPart[unitCnt].parts);
 										unitCnt += 1;
 									}
 									// RelationID
 									else if (keyName.Equals("RelationID")) {
 										// もし値がない場合は、上位項目として判断して無視する
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].RelationID);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].RelationID);
 									}
 									// 設定条件
 									else if (keyName.Equals("UserCondition")) {
 										// 最初の文字列
 										if (userConditionCnt == 0) {
 											// User conditions use the same append-by-count rule.
-											INVInfo.ParamInfo[ArrayCnt].UserCondition = new string[userConditionCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].UserConditionPart = new INVInfoClass.ConditionPartsTbl[userConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].UserCondition = new string[userConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].UserConditionPart = new INVInfoClass.ConditionPartsTbl[userConditionCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].UserCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].UserCondition, new string[userConditionCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].UserConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].UserConditionPart, new INVInfoClass.ConditionPartsTbl[userConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].UserCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].UserCondition, new string[userConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].UserConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].UserConditionPart, new INVInfoClass.ConditionPartsTbl[userConditionCnt+1]);
 										}
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].UserCondition[userConditionCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].UserConditionPart[userConditionCnt].parts);
+										INVInfo.ParamInfo[paramIdx].UserCondition[userConditionCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].UserConditionPart[userConditionCnt].parts);
 										userConditionCnt += 1;
 									}
 									// 最小値
@@ -1011,15 +1011,15 @@ namespace Soltezo.Inverter {
 										// 最初の文字列
 										if (minConditionCnt == 0) {
 											// Min conditions use the same append-by-count rule.
-											INVInfo.ParamInfo[ArrayCnt].MinCondition = new string[minConditionCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].MinConditionPart = new INVInfoClass.ConditionPartsTbl[minConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].MinCondition = new string[minConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].MinConditionPart = new INVInfoClass.ConditionPartsTbl[minConditionCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].MinCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].MinCondition, new string[minConditionCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].MinConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].MinConditionPart, new INVInfoClass.ConditionPartsTbl[minConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].MinCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].MinCondition, new string[minConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].MinConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].MinConditionPart, new INVInfoClass.ConditionPartsTbl[minConditionCnt+1]);
 										}
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].MinCondition[minConditionCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].MinConditionPart[minConditionCnt].parts);
+										INVInfo.ParamInfo[paramIdx].MinCondition[minConditionCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].MinConditionPart[minConditionCnt].parts);
 										minConditionCnt += 1;
 									}
 									// 最大値
@@ -1027,15 +1027,15 @@ namespace Soltezo.Inverter {
 										// 最初の文字列
 										if (maxConditionCnt == 0) {
 											// Max conditions use the same append-by-count rule.
-											INVInfo.ParamInfo[ArrayCnt].MaxCondition = new string[maxConditionCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].MaxConditionPart = new INVInfoClass.ConditionPartsTbl[maxConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].MaxCondition = new string[maxConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].MaxConditionPart = new INVInfoClass.ConditionPartsTbl[maxConditionCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].MaxCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].MaxCondition, new string[maxConditionCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].MaxConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].MaxConditionPart, new INVInfoClass.ConditionPartsTbl[maxConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].MaxCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].MaxCondition, new string[maxConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].MaxConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].MaxConditionPart, new INVInfoClass.ConditionPartsTbl[maxConditionCnt+1]);
 										}
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].MaxCondition[maxConditionCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].MaxConditionPart[maxConditionCnt].parts);
+										INVInfo.ParamInfo[paramIdx].MaxCondition[maxConditionCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].MaxConditionPart[maxConditionCnt].parts);
 										maxConditionCnt += 1;
 									}
 									// 表示条件
@@ -1044,15 +1044,15 @@ namespace Soltezo.Inverter {
 										if (visibleConditionCnt == 0) {
 											// Visible conditions use the same append-by-count
 											// rule.
-											INVInfo.ParamInfo[ArrayCnt].VisibleCondition = new string[visibleConditionCnt+1];
-											INVInfo.ParamInfo[ArrayCnt].VisibleConditionPart = new INVInfoClass.ConditionPartsTbl[visibleConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].VisibleCondition = new string[visibleConditionCnt+1];
+											INVInfo.ParamInfo[paramIdx].VisibleConditionPart = new INVInfoClass.ConditionPartsTbl[visibleConditionCnt+1];
 										} else {
-											INVInfo.ParamInfo[ArrayCnt].VisibleCondition = (string[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].VisibleCondition, new string[visibleConditionCnt+1]);
-											INVInfo.ParamInfo[ArrayCnt].VisibleConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray((Array)INVInfo.ParamInfo[ArrayCnt].VisibleConditionPart, new INVInfoClass.ConditionPartsTbl[visibleConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].VisibleCondition = (string[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].VisibleCondition, new string[visibleConditionCnt+1]);
+											INVInfo.ParamInfo[paramIdx].VisibleConditionPart = (INVInfoClass.ConditionPartsTbl[])Utils.CopyArray(INVInfo.ParamInfo[paramIdx].VisibleConditionPart, new INVInfoClass.ConditionPartsTbl[visibleConditionCnt+1]);
 										}
 										// 値の保存
-										INVInfo.ParamInfo[ArrayCnt].VisibleCondition[visibleConditionCnt] = GlobalModule.TrimString(keyValue);
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].VisibleConditionPart[visibleConditionCnt].parts);
+										INVInfo.ParamInfo[paramIdx].VisibleCondition[visibleConditionCnt] = GlobalModule.TrimString(keyValue);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].VisibleConditionPart[visibleConditionCnt].parts);
 										visibleConditionCnt += 1;
 									}
 									// 編集許可値
@@ -1064,41 +1064,39 @@ namespace Soltezo.Inverter {
 											// ,で要素間を区切る
 											values = keyValue.Split(new char[]{','});
 											// 空の配列を取得
-											INVInfo.ParamInfo[ArrayCnt].PermissionValue = new Double[values.Length - 1 + 1];
+											INVInfo.ParamInfo[paramIdx].PermissionValue = new double[values.Length];
 											// 配列に値を登録していく
-											int pv = 0;
-											int pv2 = values.Length - 1;
-											for (idx = pv; idx <= pv2; idx++) {
-												INVInfo.ParamInfo[ArrayCnt].PermissionValue[idx] = double.Parse(values[idx], System.Globalization.CultureInfo.InvariantCulture);
+											for (idx = 0; idx < values.Length; idx++) {
+												INVInfo.ParamInfo[paramIdx].PermissionValue[idx] = double.Parse(values[idx], System.Globalization.CultureInfo.InvariantCulture);
 											}
 										}
 									}
 									// ロック対象
 									else if (keyName.Equals("LockTarget")) {
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].LockTarget);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].LockTarget);
 									}
 									// 複数ロック対象
 									else if (keyName.Equals("LockTargetMulti")) {
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].LockTargetMulti);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].LockTargetMulti);
 									}
 									// SFT対象
 									else if (keyName.Equals("SFTFlag")) {
-										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[ArrayCnt].SFTFlag);
+										GlobalModule.GetValueToList(keyValue, ref INVInfo.ParamInfo[paramIdx].SFTFlag);
 									}
 									// モニタ対象
 									else if (keyName.Equals("MonitorFlag")) {
 										// MonitorFlag follows the same rule.
-										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[ArrayCnt].MonitorFlag))) {
+										if (! (GlobalModule.StrToBool(keyValue, ref INVInfo.ParamInfo[paramIdx].MonitorFlag))) {
 											throw (new System.ApplicationException(keyName));
 										}
 									}
 									// 編集値変換タイプ
 									else if (keyName.Equals("EditValueConvertion")) {
-										INVInfo.ParamInfo[ArrayCnt].EditValueConvertion = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].EditValueConvertion = GlobalModule.TrimString(keyValue);
 									}
 									// インバータ値変換タイプ
 									else if (keyName.Equals("InvValueConvertion")) {
-										INVInfo.ParamInfo[ArrayCnt].InvValueConvertion = GlobalModule.TrimString(keyValue);
+										INVInfo.ParamInfo[paramIdx].InvValueConvertion = GlobalModule.TrimString(keyValue);
 									}
 								}
 							}
