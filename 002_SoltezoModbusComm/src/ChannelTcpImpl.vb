@@ -35,7 +35,7 @@ Public Class ChannelTcpImpl
     ''' </summary>
     Private mReplies As New Dictionary(Of String, Byte())
     Private mTransactionId As UShort = 0
-    Private mScaning As String = String.Empty
+    Private mScanning As String = String.Empty
     Private mScanStop As Boolean = False
 
     Friend Sub New(ByVal parent As CommMainImpl)
@@ -84,7 +84,7 @@ Public Class ChannelTcpImpl
     ''' Scans ScanStartIP to ScanEndIP; the same invoke id again stops the running scan.
     ''' </summary>
     Public Overrides Function ScanRequest(ByVal invokeId As String) As Boolean
-        If mScaning = invokeId Then
+        If mScanning = invokeId Then
             mScanStop = True
             Return True
         End If
@@ -92,7 +92,7 @@ Public Class ChannelTcpImpl
             CType(mCommMainImpl.FdtContainer, IDtmEvents).OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.ScanNotAvailable)
             Return False
         End If
-        mScaning = invokeId
+        mScanning = invokeId
         mScanStop = False
         Dim task As New SingleTask("Category:Scan")
         task.Argument = Me
@@ -242,7 +242,7 @@ Public Class ChannelTcpImpl
         End Try
         events.OnProgress(mCommMainImpl.SystemTag, "Scanning device on TCP", 100, False)
         events.OnScanResponse(invokeId, ChannelUsbImpl.cScanResponseFrame.Replace("@detectDeviceItems@", items))
-        mScaning = String.Empty
+        mScanning = String.Empty
     End Sub
 
     ''' <summary>

@@ -98,7 +98,7 @@ Public Class ChannelUsbImpl
     ''' <summary>
     ''' Holds the invoke id of the running scan; empty when no scan runs.
     ''' </summary>
-    Private mScaning As String = String.Empty
+    Private mScanning As String = String.Empty
     Private mScanStop As Boolean = False
     Private mTotalScanningCount As Integer
     Private mNowScanningCount As Integer
@@ -199,7 +199,7 @@ Public Class ChannelUsbImpl
         SharedResource.TraceEvent(TraceEventType.Information, 0, "IFdtChannelSubTopology::ScanRequest")
         ' Calling this again with the id of the running scan requests a stop instead of
         ' starting a second scan. The running scan still returns its partial result.
-        If mScaning = invokeId Then
+        If mScanning = invokeId Then
             mScanStop = True
             Return True
         End If
@@ -219,7 +219,7 @@ Public Class ChannelUsbImpl
         ' At most 32 children can be linked to this channel.
         If mLinkedDtmList.Count >= 32 Then
             Dim cDtmEvents As IDtmEvents = mCommMainImpl.FdtContainer
-            cDtmEvents.OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.AddingDtmIsLimitted)
+            cDtmEvents.OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.AddingDtmIsLimited)
             SharedResource.TraceEvent(TraceEventType.Warning, 0, "Count of linked dtm over")
             Return False
         End If
@@ -728,19 +728,19 @@ Public Class ChannelUsbImpl
     End Function
     ''' <summary>
     ''' Close stops a running scan; mScanStop is checked before the next address is probed. It
-    ''' waits up to 3 seconds for ScanDevice to clear mScaning, keeping the message pump running
-    ''' meanwhile, and then clears mScaning itself.
+    ''' waits up to 3 seconds for ScanDevice to clear mScanning, keeping the message pump running
+    ''' meanwhile, and then clears mScanning itself.
     ''' </summary>
     Friend Function Close() As Boolean Implements IChannel.Close
         mScanStop = True
         Dim ts As TimeSpan
         Dim st As DateTime = DateTime.Now
         ts = TimeSpan.Zero
-        While (ts.TotalMilliseconds < 3000) AndAlso (String.IsNullOrEmpty(mScaning) = False)
+        While (ts.TotalMilliseconds < 3000) AndAlso (String.IsNullOrEmpty(mScanning) = False)
             ts = DateTime.Now.Subtract(st)
             Application.DoEvents()
         End While
-        mScaning = String.Empty
+        mScanning = String.Empty
 
         mIsOpened = False
         ' The event is gone after this line, so Open must run again before any channel call
@@ -1169,7 +1169,7 @@ Public Class ChannelUsbImpl
     ''' devices found so far are still reported.
     ''' </summary>
     Private Sub ScanDevice(ByVal invokeId As String, ByVal args As Object)
-        mScaning = invokeId
+        mScanning = invokeId
         mScanStop = False
         Dim cDtmEvents As IDtmEvents = mCommMainImpl.FdtContainer
         Dim usbAddress As String = String.Empty
@@ -1234,12 +1234,12 @@ Public Class ChannelUsbImpl
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
         End Try
         ' This point is reached even after a stop or an error: the final 100% progress and the
-        ' scan response are sent. mScaning is then cleared, so a later ScanRequest with the
+        ' scan response are sent. mScanning is then cleared, so a later ScanRequest with the
         ' same id starts a new scan.
         cDtmEvents.OnProgress(mCommMainImpl.SystemTag, "Scanning device on USB", 100, False)
         Dim response As String = cScanResponseFrame.Replace("@detectDeviceItems@", stringBuilder)
         cDtmEvents.OnScanResponse(invokeId, response)
-        mScaning = String.Empty
+        mScanning = String.Empty
     End Sub
     Private Function MakeChannelCommResponse(ByVal conn As DeviceConnection, ByVal respPdu As Byte(), ByVal reqPdu As PduData) As String Implements IChannel.MakeCommResponse
         Return MakeCommResponse(conn, respPdu, reqPdu)
@@ -1618,7 +1618,7 @@ Public Class ChannelUsbImpl
         End Get
     End Property
 
-    Friend ReadOnly Property DispMpde() As Byte
+    Friend ReadOnly Property DispMode() As Byte
         Get
             Return mIHITInvTraceChannel_DispMode
         End Get
@@ -1641,7 +1641,7 @@ Public Class ChannelUsbImpl
         Dim ln1 As UShort = CUShort(len)
         Dim rtv As Boolean = False
         Try
-            ' Before the first StatTraceA or StatTraceB there is no buffer manager, so this
+            ' Before the first StartTraceA or StartTraceB there is no buffer manager, so this
             ' reports nothing read and still returns True.
             If mInvTraceBuffManager Is Nothing Then
                 len = 0
@@ -1702,9 +1702,9 @@ Public Class ChannelUsbImpl
     ''' manager is resized and emptied, and a new task runs InvTraceThreadFunc under a fresh
     ''' invoke id rather than InvokeId.
     ''' </summary>
-    Friend Function StatTraceA(ByVal conn As DeviceConnection, ByVal InvokeId As String,
+    Friend Function StartTraceA(ByVal conn As DeviceConnection, ByVal InvokeId As String,
                               ByVal unitSize As UInt16, ByVal buffSize As UInt16, ByVal packSize As UInt16,
-                              ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean Implements IHITInvTraceChannel.StatTraceA
+                              ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean Implements IHITInvTraceChannel.StartTraceA
 
         Dim rtv As Boolean = False
         Try
@@ -1755,7 +1755,7 @@ Public Class ChannelUsbImpl
             ' The trace task shares the connection's own TransResourceLock. The thread takes
             ' it before each burst, together with mCommResourceLock.
             Dim argument = New InvTraceArguments(mInvTraceTask, conn, conn.TransResourceLock)
-            argument.UunitSize = mIHITInvTraceChannel_UnitSize
+            argument.UnitSize = mIHITInvTraceChannel_UnitSize
             argument.BuffSize = mIHITInvTraceChannel_BuffSize
             argument.PackSize = mIHITInvTraceChannel_PackSize
             argument.TraceMode = mIHITInvTraceChannel_TraceMode
@@ -1781,12 +1781,12 @@ Public Class ChannelUsbImpl
     End Function
 
     ''' <summary>
-    ''' Same as StatTraceA except for read mode 1. Keep the two in step when changing either
+    ''' Same as StartTraceA except for read mode 1. Keep the two in step when changing either
     ''' one.
     ''' </summary>
-    Friend Function StatTraceB(ByVal conn As DeviceConnection, ByVal InvokeId As String,
+    Friend Function StartTraceB(ByVal conn As DeviceConnection, ByVal InvokeId As String,
                                ByVal unitSize As UInt16, ByVal buffSize As UInt16, ByVal packSize As UInt16,
-                               ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean Implements IHITInvTraceChannel.StatTraceB
+                               ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean Implements IHITInvTraceChannel.StartTraceB
 
         Dim rtv As Boolean = False
         Try
@@ -1829,7 +1829,7 @@ Public Class ChannelUsbImpl
             mInvTraceTask = New SingleTaskEx("Category:Trace")
 
             Dim argument = New InvTraceArguments(mInvTraceTask, conn, conn.TransResourceLock)
-            argument.UunitSize = mIHITInvTraceChannel_UnitSize
+            argument.UnitSize = mIHITInvTraceChannel_UnitSize
             argument.BuffSize = mIHITInvTraceChannel_BuffSize
             argument.PackSize = mIHITInvTraceChannel_PackSize
             argument.TraceMode = mIHITInvTraceChannel_TraceMode
@@ -1866,7 +1866,7 @@ Public Class ChannelUsbImpl
 
             ' Aborting is cooperative. The thread sees the request at its next poll and
             ' signals ExtStStopEvent from its Finally. If that takes longer than 3 seconds,
-            ' mInvTraceTask stays set and this returns False, so StatTraceA and StatTraceB
+            ' mInvTraceTask stays set and this returns False, so StartTraceA and StartTraceB
             ' refuse to start.
             mInvTraceTask.AbortRequest()
             If Not mInvTraceTask.ExtStStopEvent.WaitOne(3000) Then
@@ -1937,24 +1937,24 @@ Public Class ChannelUsbImpl
         Dim offsetLen As Integer = 0
         Dim resetFlag As Boolean = True
 
-        Dim args2 As InvTraceArguments = TryCast(args, InvTraceArguments)
-        If args2 Is Nothing Then
+        Dim traceArgs As InvTraceArguments = TryCast(args, InvTraceArguments)
+        If traceArgs Is Nothing Then
             abortFlag = True
         Else
-            If args2.UunitSize <= 0 Then
+            If traceArgs.UnitSize <= 0 Then
                 abortFlag = True
-            ElseIf args2.BuffSize < args2.UunitSize Then
+            ElseIf traceArgs.BuffSize < traceArgs.UnitSize Then
                 abortFlag = True
-            ElseIf args2.TraceMode <> 0 And args2.TraceMode <> 1 And args2.TraceMode <> 2 Then
+            ElseIf traceArgs.TraceMode <> 0 And traceArgs.TraceMode <> 1 And traceArgs.TraceMode <> 2 Then
                 abortFlag = True
-            ElseIf args2.DispMode <> 0 And args2.DispMode <> 1 Then
+            ElseIf traceArgs.DispMode <> 0 And traceArgs.DispMode <> 1 Then
                 abortFlag = True
-            ElseIf args2.ReadMode <> 0 And args2.ReadMode <> 1 Then
+            ElseIf traceArgs.ReadMode <> 0 And traceArgs.ReadMode <> 1 Then
                 abortFlag = True
             End If
         End If
 
-        args2.TaskObj.SetTaskState(cInvTraceStateInit)
+        traceArgs.TaskObj.SetTaskState(cInvTraceStateInit)
 
         Dim usbHandle As IntPtr = IntPtr.Zero
 
@@ -1965,14 +1965,14 @@ Public Class ChannelUsbImpl
                 ' A zero timeout makes this a non-blocking poll. An abort is therefore noticed
                 ' at the start of the next iteration, after at most one 200 ms sleep plus one
                 ' read burst.
-                If args2.TaskObj.AbortRequestEvent.WaitOne(ts) Then
+                If traceArgs.TaskObj.AbortRequestEvent.WaitOne(ts) Then
                     abortFlag = True
 
                     ' In read mode 1 an abort counts as the end of the trace: END_OF_TRACE is
                     ' set, then requests 2 and 0 are sent, each followed by a 5 ms pause. Read
                     ' mode 0 sends nothing extra here, because each of its passes already ends
                     ' with request 0 and a bulk stop.
-                    If args2.ReadMode = 1 Then
+                    If traceArgs.ReadMode = 1 Then
                         mInvTraceLastCtrlField = CByte(mInvTraceLastCtrlField Or CTRLFIELD_END_OF_TRACE)
 
                         If Not UnsafeNativeMethods.UsbVendorRequest(usbHandle, 2) Then
@@ -2000,7 +2000,7 @@ Public Class ChannelUsbImpl
 
 
                 ' USB-stat read request.
-                Select Case args2.TaskObj.TaskState
+                Select Case traceArgs.TaskObj.TaskState
 
                     ' On the first pass the connection's four-part address is split and the
                     ' first three parts kept as the handle key, then the state moves to
@@ -2008,13 +2008,13 @@ Public Class ChannelUsbImpl
                     ' receive state aborts on its first pass.
                     Case cInvTraceStateInit
                         offsetLen = 0
-                        Dim ad() As String = args2.Conn.SlaveAddress.Split(New Char() {CType("/", Char)})
+                        Dim ad() As String = traceArgs.Conn.SlaveAddress.Split(New Char() {CType("/", Char)})
 
                         If ad.Length <> 4 Then
                             abortFlag = True
                         Else
                             slaveAddress = ad(0) & "/" & ad(1) & "/" & ad(2)
-                            args2.TaskObj.SetTaskState(cInvTraceStateRecv)
+                            traceArgs.TaskObj.SetTaskState(cInvTraceStateRecv)
                         End If
 
                         If mUsbHandleList.ContainsKey(slaveAddress) Then
@@ -2033,11 +2033,11 @@ Public Class ChannelUsbImpl
                                 Dim cntTrans As Integer = 0
 
                                 ' Locks are taken in this order: first the connection's
-                                ' TransResouceLock, then mCommResourceLock. The Finally
+                                ' TransResourceLock, then mCommResourceLock. The Finally
                                 ' releases each one only if this pass acquired it. Keep this
                                 ' order anywhere else both are held, or two sides can wait on
                                 ' each other until their 3-second timeouts.
-                                resRecvAcquired = args2.TransResouceLock.WaitOne(3000, False)
+                                resRecvAcquired = traceArgs.TransResourceLock.WaitOne(3000, False)
                                 If Not resRecvAcquired Then
                                     Exit Try
                                 End If
@@ -2051,7 +2051,7 @@ Public Class ChannelUsbImpl
                                     Exit Try
                                 End If
 
-                                If args2.ReadMode = 0 Then
+                                If traceArgs.ReadMode = 0 Then
                                     If Not UnsafeNativeMethods.UsbClearBuffer(usbHandle) Then
                                         UnsafeNativeMethods.UsbVendorRequest(usbHandle, 0)
                                         SharedResource.TraceEvent(TraceEventType.Error, 0, "ChannelUsbImpl::InvTraceThreadFunc() USB vender-request error.")
@@ -2073,7 +2073,7 @@ Public Class ChannelUsbImpl
 
                                     Thread.Sleep(5)
 
-                                ElseIf args2.ReadMode = 1 Then
+                                ElseIf traceArgs.ReadMode = 1 Then
                                     ' In read mode 1 the first pass sends vendor request 3 and
                                     ' every later pass sends 1. resetFlag is local to this
                                     ' thread, so each new trace task starts again with request
@@ -2112,7 +2112,7 @@ Public Class ChannelUsbImpl
                                     ' driver reports as buffered, and never more than 64
                                     ' bytes. Read mode 1 always asks for a full 64 bytes and
                                     ' relies on the 200 ms timeout.
-                                    If args2.ReadMode = 0 Then
+                                    If traceArgs.ReadMode = 0 Then
                                         cntRead = UnsafeNativeMethods.UsbReceivedSize(usbHandle)
 
                                         If cntRead > 0 Then
@@ -2121,7 +2121,7 @@ Public Class ChannelUsbImpl
                                                 lnRecv = CType(cntRead, Integer)
                                             End If
                                         End If
-                                    ElseIf args2.ReadMode = 1 Then
+                                    ElseIf traceArgs.ReadMode = 1 Then
                                         lnRecv = receivedData.Length
                                     End If
 
@@ -2130,7 +2130,7 @@ Public Class ChannelUsbImpl
                                     If cntTrans = 0 Then
                                         retry = 0
 
-                                        If args2.ReadMode = 1 Then
+                                        If traceArgs.ReadMode = 1 Then
                                             mInvTraceLastCtrlField = CByte(mInvTraceLastCtrlField Or CTRLFIELD_END_OF_TRACE)
                                             If Not UnsafeNativeMethods.UsbVendorRequest(usbHandle, 2) Then
                                                 SharedResource.TraceEvent(TraceEventType.Error, 0, "ChannelUsbImpl::InvTraceThreadFunc() USB vender-request error.")
@@ -2152,7 +2152,7 @@ Public Class ChannelUsbImpl
                                     ' a 64-byte read give lnGet 10, and the other 54 bytes in
                                     ' receivedData are not registered.
                                     Dim lnGet As Integer = 0
-                                    If args2.TraceMode = 2 Then
+                                    If traceArgs.TraceMode = 2 Then
                                         lnGet = cntTrans
 
                                     ElseIf offsetLen + cntTrans > PackSize Then
@@ -2195,7 +2195,7 @@ Public Class ChannelUsbImpl
                                         ' Trace mode 0 stops after the first complete pack.
                                         ' Modes 1 and 2 keep collecting until an abort arrives
                                         ' or, in read mode 1, until the device stops sending.
-                                        If args2.TraceMode = 0 Then
+                                        If traceArgs.TraceMode = 0 Then
                                             abortFlag = True
                                         End If
                                     End If
@@ -2219,7 +2219,7 @@ Public Class ChannelUsbImpl
                             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)
                         Finally
                             ' USB-stat set fin.
-                            If args2.ReadMode = 0 Then
+                            If traceArgs.ReadMode = 0 Then
                                 ' This Finally runs on every exit from the burst, including
                                 ' the Exit Try paths and the Exit Sub after a failed buffer
                                 ' clear. Both locks are released before leaving, and the outer
@@ -2243,7 +2243,7 @@ Public Class ChannelUsbImpl
                             End If
 
                             If resRecvAcquired Then
-                                args2.TransResouceLock.Set()
+                                traceArgs.TransResourceLock.Set()
                             End If
                         End Try
 
@@ -2252,7 +2252,7 @@ Public Class ChannelUsbImpl
                         ' it polls every 10 ms and registers the data under the same pack
                         ' rules, until the driver reports an empty buffer. It then stops the
                         ' bulk transfer that was started before the burst.
-                        If args2.ReadMode = 0 Then
+                        If traceArgs.ReadMode = 0 Then
                             Thread.Sleep(50)
 
                             ' wait to receive data
@@ -2272,7 +2272,7 @@ Public Class ChannelUsbImpl
 
                                     mInvTraceLastCtrlField = CByte(mInvTraceLastCtrlField And Not (CTRLFIELD_END_WAIT_TRIGGER))
 
-                                    If args2.TraceMode = 2 Then
+                                    If traceArgs.TraceMode = 2 Then
                                         lnRecv = CInt(retSize)
                                     ElseIf offsetLen + retSize > PackSize Then
                                         lnRecv = PackSize - offsetLen
@@ -2304,7 +2304,7 @@ Public Class ChannelUsbImpl
                                         End If
                                         Thread.Sleep(5)
 
-                                        If args2.TraceMode = 0 Then
+                                        If traceArgs.TraceMode = 0 Then
                                             abortFlag = True
                                             Exit Do
                                         End If
@@ -2338,9 +2338,9 @@ Public Class ChannelUsbImpl
         Finally
             ' Setting the End state and ExtStStopEvent on every exit is what lets StopTrace's
             ' 3-second wait return. Without this, StopTrace fails and no new trace can start.
-            If Not (args2 Is Nothing) AndAlso Not (args2.TaskObj Is Nothing) AndAlso Not (args2.TaskObj.ExtStStopEvent Is Nothing) Then
-                args2.TaskObj.SetTaskState(cInvTraceStateEnd)
-                args2.TaskObj.ExtStStopEvent.Set()
+            If Not (traceArgs Is Nothing) AndAlso Not (traceArgs.TaskObj Is Nothing) AndAlso Not (traceArgs.TaskObj.ExtStStopEvent Is Nothing) Then
+                traceArgs.TaskObj.SetTaskState(cInvTraceStateEnd)
+                traceArgs.TaskObj.ExtStStopEvent.Set()
             End If
         End Try
     End Sub

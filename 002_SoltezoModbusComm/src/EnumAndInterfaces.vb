@@ -28,8 +28,8 @@ Friend Interface IHITInvTraceChannel
     'function
     Function GetTraceData(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByRef traceData As Byte(), ByRef len As Integer, ByRef moreData As Boolean, ByRef endOfTrace As Boolean) As Boolean
     Function GetTracePackData(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByRef traceData As Byte(), ByRef len As Integer, ByRef moreData As Boolean) As Boolean
-    Function StatTraceA(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByVal unitSize As UShort, ByVal buffSize As UShort, ByVal packSize As UShort, ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean
-    Function StatTraceB(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByVal unitSize As UShort, ByVal buffSize As UShort, ByVal packSize As UShort, ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean
+    Function StartTraceA(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByVal unitSize As UShort, ByVal buffSize As UShort, ByVal packSize As UShort, ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean
+    Function StartTraceB(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByVal unitSize As UShort, ByVal buffSize As UShort, ByVal packSize As UShort, ByVal traceMode As Byte, ByVal dispMode As Byte) As Boolean
     Function StopTrace(ByVal conn As DeviceConnection, ByVal InvokeId As String) As Boolean
     Function ReadTraceState(ByVal conn As DeviceConnection, ByVal InvokeId As String, ByRef state As UShort, ByRef readableTraceSize As Integer, ByRef readablePackCount As Integer, ByRef controlField As Byte) As Boolean
 End Interface

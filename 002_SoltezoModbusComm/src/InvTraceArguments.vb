@@ -67,12 +67,12 @@ Friend Class InvTraceArguments
     ''' The event comes from the caller and is only referenced here, so every holder of the same
     ''' instance shares it. This class never sets or resets it.
     ''' </summary>
-    Private mTransResouceLock As System.Threading.AutoResetEvent = Nothing
+    Private mTransResourceLock As System.Threading.AutoResetEvent = Nothing
 
     ''' <summary>
     ''' サンプリングサイズ
     ''' </summary>
-    Private mUunitSize As Integer = 0
+    Private mUnitSize As Integer = 0
 
     ''' <summary>
     ''' 表示データ数
@@ -132,23 +132,23 @@ Friend Class InvTraceArguments
     ''' <summary>
     ''' トレース処理用 通信排他制御Object
     ''' </summary>
-    Friend ReadOnly Property TransResouceLock() As System.Threading.AutoResetEvent
+    Friend ReadOnly Property TransResourceLock() As System.Threading.AutoResetEvent
         Get
-            Return mTransResouceLock
+            Return mTransResourceLock
         End Get
     End Property
 
     ''' <summary>
     ''' サンプリングサイズ(ch)
     ''' </summary>
-    Friend Property UunitSize() As Integer
+    Friend Property UnitSize() As Integer
         Get
-            Return mUunitSize
+            Return mUnitSize
         End Get
         Set(ByVal value As Integer)
             ' Stored as given with no range check. Like BuffSize and PackSize it stays 0 until
             ' assigned; the defaults of InvTraceBuffManager do not apply here.
-            mUunitSize = value
+            mUnitSize = value
         End Set
     End Property
 
@@ -243,7 +243,7 @@ Friend Class InvTraceArguments
         ' afterwards.
         mTaskObj = taskObj
         mConn = dvConn
-        mTransResouceLock = transResourceLock
+        mTransResourceLock = transResourceLock
     End Sub
 #End Region
 

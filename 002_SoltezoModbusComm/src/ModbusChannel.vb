@@ -96,7 +96,7 @@ Public MustInherit Class ModbusChannel
     Public Function ValidateAddChild(ByVal childsystemTag As String) As Boolean Implements IFdtChannelSubTopology.ValidateAddChild
         ' At most 32 children can be linked to a channel, as on USB.
         If mLinkedDtmList.Count >= 32 Then
-            CType(mCommMainImpl.FdtContainer, IDtmEvents).OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.AddingDtmIsLimitted)
+            CType(mCommMainImpl.FdtContainer, IDtmEvents).OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.AddingDtmIsLimited)
             Return False
         End If
         Return True

@@ -42,7 +42,7 @@ Friend Module ModbusConst
     Friend Const FUNCCODE_WRITE_SINGLE_COIL As Byte = &H5           '!< function code of WRITE_SINGLE_COIL(5)
     Friend Const FUNCCODE_WRITE_SINGLE_REGISTER As Byte = &H6       '!< function code of WRITE_SINGLE_REGISTER(6)
     Friend Const FUNCCODE_READ_EXCEPTION_STATUS As Byte = &H7       '!< function code of READ_EXCEPTION_STATUS(7)
-    Friend Const FUNCCODE_DISGNOSTICS As Byte = &H8                 '!< function code of DIAGNOSTICS(8)
+    Friend Const FUNCCODE_DIAGNOSTICS As Byte = &H8                 '!< function code of DIAGNOSTICS(8)
     Friend Const FUNCCODE_GET_COMM_EVENT_COUNTER As Byte = &HB      '!< function code of GET_COMM_EVENT_COUNTER(11)
     Friend Const FUNCCODE_GET_COMM_EVENT_LOG As Byte = &HC          '!< function code of GET_COMM_EVENT_LOG(12)
     Friend Const FUNCCODE_WRITE_MULTIPLE_COILS As Byte = &HF        '!< function code of WRITE_MULTIPLE_COILS(15)
@@ -53,7 +53,7 @@ Friend Module ModbusConst
     Friend Const FUNCCODE_MASK_WRITE_REGISTER As Byte = &H16        '!< function code of MASK_WRITE_REGISTER(22)
     Friend Const FUNCCODE_READ_WRITE_MULTIPLE_REGISTERS As Byte = &H17  '!< function code of READ_WRITE_MULTILPE_REGISTERS(23)
     Friend Const FUNCCODE_READ_FIFO_QUEUE As Byte = &H18                '!< function code of READ_FIFO_QUEUE(24)
-    Friend Const FUNCCODE_ENCAPSULATED_INTERFACE_TRNASPORT As Byte = &H2B   '!< function code of  ENCAPSULATED_INTERFACE_TRNASPORT(43)
+    Friend Const FUNCCODE_ENCAPSULATED_INTERFACE_TRANSPORT As Byte = &H2B   '!< function code of  ENCAPSULATED_INTERFACE_TRANSPORT(43)
 
     'Original Function Code
     Friend Const FUNCCODE_EZSQ_DOWNLOAD_READY As Byte = &H64        '!< function code of  EZSQ DOWNLOAD READ (100)

@@ -1292,7 +1292,7 @@ Friend Class ModbusTcpConnection
         If bSendNow = True Then
             Try
                 If Not (mSendingFrame Is Nothing) Then
-                    mSndDataBuff = mSendingFrame.GetDeta
+                    mSndDataBuff = mSendingFrame.GetData
                     If Not (mSndDataBuff Is Nothing) Then
                         mSndDataLen = mSndDataBuff.Length
                         mSentDataLen = 0

@@ -191,7 +191,7 @@ Friend Class ModbusTcpFrame
     ''' derived from the PDU, so the caller must set it to pdu.Length + 1. Returns Nothing when
     ''' pdu is Nothing.
     ''' </summary>
-    Friend Function GetDeta() As Byte()
+    Friend Function GetData() As Byte()
         Dim msgLen As Integer = 7
         Dim retBuf() As Byte = Nothing
         Try

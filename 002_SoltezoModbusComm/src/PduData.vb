@@ -26,11 +26,11 @@ Option Strict On
     ''' Host byte order, read once here. The multi-byte operators use it to emit the most
     ''' significant byte first on any host.
     ''' </summary>
-    Friend isLitteEndian As Boolean
+    Friend isLittleEndian As Boolean
     Friend objectCount As Integer
 
     Public Sub New()
-        isLitteEndian = System.BitConverter.IsLittleEndian
+        isLittleEndian = System.BitConverter.IsLittleEndian
     End Sub
 
     Public Shared Operator +(ByVal arg1 As PduData, ByVal arg2 As Byte) As PduData
@@ -50,7 +50,7 @@ Option Strict On
     ''' </summary>
     Public Shared Operator +(ByVal arg1 As PduData, ByVal arg2 As UInt16) As PduData
         Dim data As Byte() = System.BitConverter.GetBytes(arg2)
-        If arg1.isLitteEndian Then
+        If arg1.isLittleEndian Then
             arg1.Add(data(1))
             arg1.Add(data(0))
         Else
@@ -65,7 +65,7 @@ Option Strict On
     ''' </summary>
     Public Shared Operator +(ByVal arg1 As PduData, ByVal arg2 As UInt32) As PduData
         Dim data As Byte() = System.BitConverter.GetBytes(arg2)
-        If arg1.isLitteEndian Then
+        If arg1.isLittleEndian Then
             For ix As Integer = 3 To 0 Step -1
                 arg1.Add(data(ix))
             Next
@@ -79,7 +79,7 @@ Option Strict On
 
     Public Shared Operator +(ByVal arg1 As PduData, ByVal arg2 As UInt64) As PduData
         Dim data As Byte() = System.BitConverter.GetBytes(arg2)
-        If arg1.isLitteEndian Then
+        If arg1.isLittleEndian Then
             For ix As Integer = 7 To 0 Step -1
                 arg1.Add(data(ix))
             Next
@@ -107,7 +107,7 @@ Option Strict On
                 Throw New System.ArgumentOutOfRangeException
         End Select
         data = System.BitConverter.GetBytes(data2)
-        If arg1.isLitteEndian Then
+        If arg1.isLittleEndian Then
             arg1.Add(data(1))
             arg1.Add(data(0))
         Else

@@ -79,7 +79,7 @@ Public Class TcpParamSetting
             If Not timeout.HasValue Then Return False
             values(field.Name) = CUInt(timeout.Value)
         Next
-        Dim interval As Integer? = NumberIn(mKeepAliveInterval.Text, 2, 100, My.Resources.IntervalRangeErrorMessag)
+        Dim interval As Integer? = NumberIn(mKeepAliveInterval.Text, 2, 100, My.Resources.IntervalRangeErrorMessage)
         If Not interval.HasValue Then Return False
         values(mKeepAliveInterval.Name) = CUInt(interval.Value)
         For Each field As TextBox In {mIpAddress, mScanStartIP, mScanEndIP}

@@ -121,7 +121,7 @@ Public Class TcpChannelTests
     <Fact>
     Public Sub MbapFramesAreWrittenAndParsed()
         Dim frame As New ModbusTcpFrame With {.transactionId = &H1234, .unitId = &H11, .pdu = {3, 0, &H6B, 0, 3}, .followLength = 6}
-        Dim data As Byte() = frame.GetDeta()
+        Dim data As Byte() = frame.GetData()
         Assert.Equal(New Byte() {&H12, &H34, 0, 0, 0, 6, &H11, 3, 0, &H6B, 0, 3}, data)
         Dim parsed As ModbusTcpFrame = Nothing
         Dim used As Integer

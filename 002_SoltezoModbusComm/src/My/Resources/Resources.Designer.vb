@@ -49,9 +49,9 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized string similar to The dtm is limitted in length ({0}) even if you try add it.
         '''</summary>
-        Friend ReadOnly Property AddingDtmIsLimitted() As String
+        Friend ReadOnly Property AddingDtmIsLimited() As String
             Get
-                Return ResourceManager.GetString("AddingDtmIsLimitted", resourceCulture)
+                Return ResourceManager.GetString("AddingDtmIsLimited", resourceCulture)
             End Get
         End Property
         
@@ -184,9 +184,9 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized string similar to Invalid Range. Please input digit characters between 2 and 100..
         '''</summary>
-        Friend ReadOnly Property IntervalRangeErrorMessag() As String
+        Friend ReadOnly Property IntervalRangeErrorMessage() As String
             Get
-                Return ResourceManager.GetString("IntervalRangeErrorMessag", resourceCulture)
+                Return ResourceManager.GetString("IntervalRangeErrorMessage", resourceCulture)
             End Get
         End Property
         
@@ -357,9 +357,9 @@ Namespace My.Resources
         '''<summary>
         '''  Looks up a localized string similar to Status: Warning.{0}Ethernet(TCP)module does not host any slave which has same slave address as this device.
         '''</summary>
-        Friend ReadOnly Property ScanedDeviceSpecificMessage1() As String
+        Friend ReadOnly Property ScannedDeviceSpecificMessage() As String
             Get
-                Return ResourceManager.GetString("ScanedDeviceSpecificMessage1", resourceCulture)
+                Return ResourceManager.GetString("ScannedDeviceSpecificMessage", resourceCulture)
             End Get
         End Property
         
