@@ -149,8 +149,7 @@ Public Class CommMainImpl
 
     Friend Sub ActiveXControlClosing(ByVal args As ApplicationEventArgs)
         If Me.Equals(args.IDtmPtr) = True Then
-            Dim tmpReturn As Boolean
-            tmpReturn = CType(mIFdtContainer, Jigfdt.Fdt100.IFdtActiveX).CloseActiveXControlRequest(args.InvokeId)
+            CType(mIFdtContainer, Jigfdt.Fdt100.IFdtActiveX).CloseActiveXControlRequest(args.InvokeId)
         End If
     End Sub
 
@@ -682,8 +681,7 @@ Public Class CommMainImpl
 
     Public Function GetChannels() As Jigfdt.Fdt100.IFdtChannelCollection Implements Jigfdt.Fdt100.IDtmChannel.GetChannels
         SharedResource.TraceEvent(TraceEventType.Information, 0, "IDtmChannel::GetChannels")
-        Dim objReturn As Jigfdt.Fdt100.IFdtChannelCollection = mChannelList
-        Return objReturn
+        Return mChannelList
     End Function
 
 #End Region
@@ -762,8 +760,7 @@ Public Class CommMainImpl
 
     Public Function GetParameters(ByVal parameterPath As String) As String Implements Jigfdt.Fdt100.IDtmParameter.GetParameters
         SharedResource.TraceEvent(TraceEventType.Information, 0, "IDtmParameter::GetParameters")
-        Dim xmlstring As String = mParameter.GetXmlDocument
-        Return xmlstring
+        Return mParameter.GetXmlDocument
     End Function
 
     Public Function SetParameters(ByVal parameterPath As String, ByVal FdtXmlDocument As String) As Boolean Implements Jigfdt.Fdt100.IDtmParameter.SetParameters

@@ -563,9 +563,7 @@ Friend Class DtmParameter
     ''' </summary>
     Friend Function GetValue(ByVal name As String) As Object
         Dim [variant] As Hitachi.DeviceSchema.Fdt_Variant = mVariantList(name)
-        Dim value_ As Object = [variant].ToValue, value As Object
-        value = CType(value_, Object)
-        Return value
+        Return [variant].ToValue
     End Function
 
     ''' <summary>
@@ -705,10 +703,8 @@ Friend Class DtmParameter
     ''' <returns></returns>
     ''' <remarks></remarks>
     Friend Function GetXmlDocument() As String
-        Dim xml As String
         ' This is the same serialization that NotifyChanged sends to the frame.
-        xml = Me.mParameter.SerializeXdr()
-        Return xml
+        Return Me.mParameter.SerializeXdr()
     End Function
 
     ''' <summary>
@@ -833,7 +829,7 @@ Friend Class DtmParameter
             End If
             '_Variant の選択
             variant_ = newParameter.mVariantList(variableName_)
-            value_ = CType(variant_.ToValue, Object)
+            value_ = variant_.ToValue
             If value_ Is Nothing Then
                 result = False
                 errors.Add(variableName_, "Value type miss match")

@@ -273,8 +273,7 @@ Public Class ObsoleteUnsafeMethods
     End Function
 
     Friend Shared Function UsbClearBuffer(ByVal handle As IntPtr) As Boolean
-        Dim ret As Boolean = ObsoleteUnsafeMethods.Husbd_ClearBuff(handle)
-        Return ret
+        Return ObsoleteUnsafeMethods.Husbd_ClearBuff(handle)
     End Function
 
     ''' <summary>

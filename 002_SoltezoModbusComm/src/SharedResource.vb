@@ -55,7 +55,7 @@ Friend Class SharedResource
         ' Enum.Parse takes a SourceLevels name or number and is case-sensitive. Any other
         ' value throws, and an exception in the shared constructor makes this class unusable
         ' for the rest of the process.
-        SharedResource.trace.Switch.Level = CType(Convert.ToInt32([Enum].Parse(GetType(System.Diagnostics.SourceLevels), swValue)), SourceLevels)
+        SharedResource.trace.Switch.Level = CType([Enum].Parse(GetType(System.Diagnostics.SourceLevels), swValue), SourceLevels)
         ' Removing the default listener sends trace output only to the log file.
         SharedResource.trace.Listeners.Remove("Default")
         ' This overwrites any existing log file, so each process start begins a fresh log.

@@ -129,8 +129,7 @@ Friend Class UnsafeNativeMethods
         If isobsolete Then
             Return ObsoleteUnsafeMethods.UsbClearBuffer(handle)
         End If
-        Dim result As Boolean = Husbd_ClearBuff(handle)
-        Return result
+        Return Husbd_ClearBuff(handle)
     End Function
 
     Friend Shared Function UsbSend(ByVal handle As IntPtr, ByVal buffer() As Byte, ByVal count As Integer, ByVal timeout As UInteger) As UInteger
@@ -261,16 +260,14 @@ Friend Class UnsafeNativeMethods
             ' points.
             Return ObsoleteUnsafeMethods.Husbd_BulkStart(handle)
         End If
-        Dim result As Boolean = Husbd_BulkStart(handle)
-        Return result
+        Return Husbd_BulkStart(handle)
     End Function
 
     Friend Shared Function UsbBulkStop(ByVal handle As IntPtr) As Boolean
         If isobsolete Then
             Return ObsoleteUnsafeMethods.Husbd_BulkStop(handle)
         End If
-        Dim result As Boolean = Husbd_BulkStop(handle)
-        Return result
+        Return Husbd_BulkStop(handle)
     End Function
 
     Friend Enum checkResult As UInteger
