@@ -266,7 +266,7 @@ Public Class ChannelTcpImpl
                     Dim requests As New List(Of PduData)
                     For Each register As TcpIdTranslationTable_ModbusRegister In device.IdRegisters.Items
                         Dim request As New PduData
-                        request += CByte(&H3)
+                        request += FUNCCODE_READ_HOLDING_REGISTERS
                         request += CUShort(UInt16.Parse(register.Address, NumberStyles.HexNumber) - 1)
                         request += UInt16.Parse(register.Count)
                         request.objectCount = UInt16.Parse(register.Count)

@@ -277,8 +277,7 @@ Public Class ChannelUsbImpl
         Dim doc As New XdrXmlDocument(arrSchemas, mCommMainImpl.SchemaPath)
         Dim ret As Boolean = doc.LoadXmlDoc(fieldbusFrame)
         If ret = False Then Throw New ArgumentException("fieldbusFrame")
-        Dim retValues As String() = doc.GetAttributesValue("//DtmParentList/DtmSystemTagList/DtmSystemTag/@systemTag")
-        Return retValues
+        Return doc.GetAttributesValue("//DtmParentList/DtmSystemTagList/DtmSystemTag/@systemTag")
     End Function
 
     ''' <summary>
@@ -479,7 +478,7 @@ Public Class ChannelUsbImpl
                 Dim mtCoil As Match = regCoil.Match(fieldbusFrame)
                 If mtCoil.Success = False OrElse mtCoil.Groups(1).Value = "0" OrElse mtCoil.Groups(2).Value = "0" Then Throw New ArgumentException("fieldbusFrame.ReadCoilsReq")
                 Dim startAddressInt As UShort = UInt16.Parse(mtCoil.Groups(1).Value) - 1
-                PduReq += CByte(&H1)
+                PduReq += FUNCCODE_READ_COILS
                 PduReq += startAddressInt
                 PduReq += UInt16.Parse(mtCoil.Groups(2).Value)
                 ' objectCount keeps the requested coil count, so the response can be cut back
@@ -499,7 +498,7 @@ Public Class ChannelUsbImpl
                 Dim mtRead As Match = regRead.Match(fieldbusFrame)
                 If mtRead.Success = False OrElse mtRead.Groups(1).Value = "0" OrElse mtRead.Groups(2).Value = "0" Then Throw New ArgumentException("fieldbusFrame.ReadHoldingRegistersReq")
                 Dim startAddressInt As UShort = UInt16.Parse(mtRead.Groups(1).Value) - 1
-                PduReq += CByte(&H3)
+                PduReq += FUNCCODE_READ_HOLDING_REGISTERS
                 PduReq += startAddressInt
                 PduReq += UInt16.Parse(mtRead.Groups(2).Value)
                 PduReq.objectCount = UInt16.Parse(mtRead.Groups(2).Value)
@@ -518,7 +517,7 @@ Public Class ChannelUsbImpl
                 ' how it is encoded.
                 If mtRead.Success = False OrElse mtRead.Groups(1).Value = "0" OrElse String.IsNullOrEmpty(mtRead.Groups(2).Value) Then Throw New ArgumentException("fieldbusFrame.WriteSingleCoilReq")
                 Dim startAddressInt As UShort = UInt16.Parse(mtRead.Groups(1).Value) - 1
-                PduReq += CByte(&H5)
+                PduReq += FUNCCODE_WRITE_SINGLE_COIL
                 PduReq += startAddressInt
                 PduReq += mtRead.Groups(2).Value(0)
                 PduReq.objectCount = 0
@@ -539,7 +538,7 @@ Public Class ChannelUsbImpl
                 If mtRead.Success = False OrElse mtRead.Groups(1).Value = "0" OrElse (String.IsNullOrEmpty(mtRead.Groups(2).Value) OrElse mtRead.Groups(2).Value.Length Mod 4 <> 0) Then Throw New ArgumentException("fieldbusFrame.WriteSingleRegisterReq")
                 Dim startAddressInt As UShort = UInt16.Parse(mtRead.Groups(1).Value) - 1
 
-                PduReq += CByte(&H6)
+                PduReq += FUNCCODE_WRITE_SINGLE_REGISTER
                 PduReq += startAddressInt
                 PduReq += mtRead.Groups(2).Value
                 PduReq.objectCount = 0
@@ -558,7 +557,7 @@ Public Class ChannelUsbImpl
                 ' response parser uses to know how much data to return.
                 If mtRead.Success = False OrElse mtRead.Groups(2).Value.Length Mod 2 <> 0 Then Throw New ArgumentException("fieldbusFrame.DiagnosticsReq")
 
-                PduReq += CByte(&H8)
+                PduReq += FUNCCODE_DIAGNOSTICS
                 PduReq += Convert.ToUInt16(mtRead.Groups(1).Value, 16)
                 PduReq += mtRead.Groups(2).Value
                 PduReq.objectCount = CInt(mtRead.Groups(2).Value.Length / 2)
@@ -579,7 +578,7 @@ Public Class ChannelUsbImpl
                 If mtRead.Success = False OrElse mtRead.Groups(1).Value = "0" OrElse String.IsNullOrEmpty(mtRead.Groups(2).Value) Then Throw New ArgumentException("fieldbusFrame.WriteMultipleCoilsReq")
                 Dim startAddressInt As UShort = UInt16.Parse(mtRead.Groups(1).Value) - 1
 
-                PduReq += CByte(&HF)
+                PduReq += FUNCCODE_WRITE_MULTIPLE_COILS
                 PduReq += startAddressInt
                 ' The quantity is the number of characters in multipleCoilValues, one per
                 ' coil. \d+ accepts any digits, not only 0 and 1.
@@ -603,7 +602,7 @@ Public Class ChannelUsbImpl
                 If mtRead.Success = False OrElse mtRead.Groups(1).Value = "0" OrElse String.IsNullOrEmpty(mtRead.Groups(2).Value) OrElse mtRead.Groups(2).Value.Length Mod 4 <> 0 Then Throw New ArgumentException("fieldbusFrame.WriteMultipleRegistersReq")
                 Dim startAddressInt As UShort = UInt16.Parse(mtRead.Groups(1).Value) - 1
 
-                PduReq += CByte(&H10)
+                PduReq += FUNCCODE_WRITE_MULTIPLE_REGISTERS
                 PduReq += startAddressInt
                 ' Four hex characters make a register and two make a byte, so "00010002" gives
                 ' quantity 2 and byte count 4.
@@ -619,11 +618,11 @@ Public Class ChannelUsbImpl
                 Dim regRead As New Regex(pattern)
                 Dim mtRead As Match = regRead.Match(fieldbusFrame)
                 If mtRead.Success = False Then Throw New ArgumentException("fieldbusFrame.ReadDeviceIdentificationReq")
-                PduReq += CByte(&H2B)
+                PduReq += FUNCCODE_ENCAPSULATED_INTERFACE_TRANSPORT
                 ' Function code &H2B with MEI type &H0E is the Modbus Read Device
                 ' Identification request. readDeviceIdCode is decimal but objectId is hex, so
                 ' objectId "10" means 16.
-                PduReq += CByte(&HE)
+                PduReq += MEITYPE_READ_DEVICE_IDENTIFICATION
                 PduReq += CByte(Byte.Parse(mtRead.Groups(1).Value, Globalization.NumberStyles.Integer))
                 PduReq += CByte(Byte.Parse(mtRead.Groups(2).Value, Globalization.NumberStyles.AllowHexSpecifier))
                 PduReq.objectCount = 0
@@ -1254,7 +1253,7 @@ Public Class ChannelUsbImpl
         Dim code As Byte
         code = respPdu(0)
         Select Case code
-            Case &H1 'Rsp
+            Case FUNCCODE_READ_COILS 'Rsp
                 response = cTransactResponse.Replace("@command@", "ReadCoilsRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 ' The byte count must fit inside the PDU and cover the requested coils. Each
@@ -1276,7 +1275,7 @@ Public Class ChannelUsbImpl
                     'Err response
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
                 End If
-            Case &H3 'Rsp
+            Case FUNCCODE_READ_HOLDING_REGISTERS 'Rsp
                 response = cTransactResponse.Replace("@command@", "ReadHoldingRegistersRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 If respPdu.Length >= respPdu(1) + 2 Then
@@ -1292,7 +1291,7 @@ Public Class ChannelUsbImpl
                     'Err response
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
                 End If
-            Case &H5 'Rsp
+            Case FUNCCODE_WRITE_SINGLE_COIL 'Rsp
                 response = cTransactResponse.Replace("@command@", "WriteSingleCoilRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 ' Modbus write replies echo the request. PduData.Compare checks reply bytes 1
@@ -1304,7 +1303,7 @@ Public Class ChannelUsbImpl
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
 
                 End If
-            Case &H6 'Rsp
+            Case FUNCCODE_WRITE_SINGLE_REGISTER 'Rsp
                 response = cTransactResponse.Replace("@command@", "WriteSingleRegisterRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 If respPdu.Length >= 5 AndAlso (reqPdu.Compare(respPdu, 1, 4)) Then
@@ -1314,7 +1313,7 @@ Public Class ChannelUsbImpl
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
 
                 End If
-            Case &H8  'Rsp
+            Case FUNCCODE_DIAGNOSTICS  'Rsp
                 response = cTransactResponse.Replace("@command@", "DiagnosticsRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 ' The reply must hold the function code, the two sub-function bytes, and as
@@ -1334,7 +1333,7 @@ Public Class ChannelUsbImpl
                     'Err response
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
                 End If
-            Case &HF  'Rsp
+            Case FUNCCODE_WRITE_MULTIPLE_COILS  'Rsp
                 response = cTransactResponse.Replace("@command@", "WriteMultipleCoilsRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 If respPdu.Length >= 5 AndAlso (reqPdu.Compare(respPdu, 1, 4)) Then
@@ -1343,7 +1342,7 @@ Public Class ChannelUsbImpl
                     'Err response
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
                 End If
-            Case &H10  'Rsp
+            Case FUNCCODE_WRITE_MULTIPLE_REGISTERS  'Rsp
                 response = cTransactResponse.Replace("@command@", "WriteMultipleRegistersRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 If respPdu.Length >= 5 AndAlso (reqPdu.Compare(respPdu, 1, 4)) Then
@@ -1353,7 +1352,7 @@ Public Class ChannelUsbImpl
                     response = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrDataFormatFault, respPdu)
                 End If
 
-            Case &H2B  'Rsp
+            Case FUNCCODE_ENCAPSULATED_INTERFACE_TRANSPORT  'Rsp
                 response = cReadDeviceIdResponse.Replace("@command@", "ReadDeviceIdentificationRsp")
                 response = response.Replace("@communicationReference@", conn.CommunicationReference)
                 ' Bytes 2 to 6 are the id code, conformity level, more-follows, next object id
@@ -2008,7 +2007,7 @@ Public Class ChannelUsbImpl
                     ' receive state aborts on its first pass.
                     Case cInvTraceStateInit
                         offsetLen = 0
-                        Dim ad() As String = traceArgs.Conn.SlaveAddress.Split(New Char() {CType("/", Char)})
+                        Dim ad() As String = traceArgs.Conn.SlaveAddress.Split(New Char() {"/"c})
 
                         If ad.Length <> 4 Then
                             abortFlag = True
@@ -2411,7 +2410,7 @@ Public Class ChannelUsbImpl
                 ' Table addresses are one-based hex, so "0001" becomes PDU start 0. Count is
                 ' decimal.
                 Dim startAddressInt As UInt16 = UInt16.Parse(checkedUsb.IdRegisters.Items(index).Address, NumberStyles.HexNumber) - 1
-                PduReq += CByte(&H3)
+                PduReq += FUNCCODE_READ_HOLDING_REGISTERS
                 PduReq += startAddressInt
                 PduReq += UInt16.Parse(checkedUsb.IdRegisters.Items(index).Count)
                 PduReq.objectCount = UInt16.Parse(checkedUsb.IdRegisters.Items(index).Count)

@@ -156,11 +156,11 @@ Friend Class DeviceConnection
         If data Is Nothing OrElse data.Length < start + 2 Then Return Nothing
         Dim length As Integer
         Select Case data(start)
-            Case Is >= &H80 : length = 2
-            Case &H1, &H2, &H3, &H4 : length = 2 + data(start + 1)
-            Case &H5, &H6, &HF, &H10 : length = 5
-            Case &H8 : length = request.Count
-            Case &H2B
+            Case Is >= FUNCOPT_EXCEPTION : length = 2
+            Case FUNCCODE_READ_COILS, FUNCCODE_READ_DISCRETE_INPUTS, FUNCCODE_READ_HOLDING_REGISTERS, FUNCCODE_READ_INPUT_REGISTERS : length = 2 + data(start + 1)
+            Case FUNCCODE_WRITE_SINGLE_COIL, FUNCCODE_WRITE_SINGLE_REGISTER, FUNCCODE_WRITE_MULTIPLE_COILS, FUNCCODE_WRITE_MULTIPLE_REGISTERS : length = 5
+            Case FUNCCODE_DIAGNOSTICS : length = request.Count
+            Case FUNCCODE_ENCAPSULATED_INTERFACE_TRANSPORT
                 length = 7
                 For index As Integer = 1 To If(data.Length > start + 6, data(start + 6), 0)
                     If data.Length <= start + length + 1 Then Return Nothing

@@ -152,7 +152,7 @@ Friend Class ModbusTcpConnection
     ''' <summary>自分先IPアドレス</summary>
     Private mOwnIP As String = "0.0.0.0"
     ''' <summary>相手先ポート番号</summary>
-    Private mTrgPort As UShort = 502
+    Private mTrgPort As UShort = TCPPORT_MODBUS_TCP
     Friend ReadOnly Property sockName() As String
         Get
             Return mSockName
@@ -424,8 +424,7 @@ Friend Class ModbusTcpConnection
     ''' <summary>トランザクション処理対象UID数取得</summary>
     ''' <returns>対象UID数</returns>
     Friend Function GetUidCount() As Integer
-        Dim rc As Integer = mRcvFrameQueue.Count
-        Return rc
+        Return mRcvFrameQueue.Count
     End Function
 
     ''' <summary>トランザクション処理対象UID比較</summary>

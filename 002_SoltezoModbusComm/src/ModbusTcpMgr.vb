@@ -140,17 +140,17 @@ Friend Class ModbusTcpFrame
                 tmpTransactionId = CUShort(data(0) * 256 + data(1))
                 tmpProtocolID = CUShort(data(2) * 256 + data(3))
                 tmpFollowLength = CUInt(data(4) * 256 + data(5))
-                tmpUnitId = CByte(data(6))
+                tmpUnitId = data(OFFSET_UNITID)
                 ' followLength counts the unit id plus the PDU, so the PDU is followLength - 1
                 ' bytes and must be 2 to 253 bytes long. Only followLength 3 to 254 passes
                 ' this check.
-                If (tmpFollowLength - 1 < 2 Or 253 < tmpFollowLength - 1) Then
+                If (tmpFollowLength - 1 < 2 Or MAXLEN_MBPDU < tmpFollowLength - 1) Then
                     rslt = MakeFrameFromData_Rslt.INVALIDDATA
                     Exit Try
                 End If
                 ' The header was readable but the whole frame is not there yet. TOOSHORTDATA
                 ' tells the caller to wait for more bytes and call again; obj stays Nothing.
-                If (dataLen < (tmpFollowLength - 1 + 7)) Then
+                If (dataLen < (tmpFollowLength - 1 + LEN_MBAP)) Then
                     rslt = MakeFrameFromData_Rslt.TOOSHORTDATA
                     Exit Try
                 End If
@@ -165,9 +165,9 @@ Friend Class ModbusTcpFrame
                 ' bytes. The PDU is a copy, so later reuse of the receive buffer does not
                 ' change this frame.
                 Dim tmpData((tmpFollowLength - 1 - 1)) As Byte
-                Buffer.BlockCopy(data, 7, tmpData, 0, (CInt(tmpFollowLength - 1)))
+                Buffer.BlockCopy(data, OFFSET_MBPDU, tmpData, 0, (CInt(tmpFollowLength - 1)))
                 obj.mPdu = tmpData
-                refLen = CInt(7 + tmpFollowLength - 1)
+                refLen = CInt(LEN_MBAP + tmpFollowLength - 1)
 
                 rslt = MakeFrameFromData_Rslt.SUCCESS
                 Exit Try
@@ -192,7 +192,7 @@ Friend Class ModbusTcpFrame
     ''' pdu is Nothing.
     ''' </summary>
     Friend Function GetData() As Byte()
-        Dim msgLen As Integer = 7
+        Dim msgLen As Integer = LEN_MBAP
         Dim retBuf() As Byte = Nothing
         Try
             If (mPdu IsNot Nothing) Then
@@ -207,8 +207,8 @@ Friend Class ModbusTcpFrame
                 retBuf(3) = 0
                 retBuf(4) = CType((mFollowLength \ 256), Byte)
                 retBuf(5) = CType((mFollowLength Mod 256), Byte)
-                retBuf(6) = mUnitId
-                Buffer.BlockCopy(mPdu, 0, retBuf, 7, mPdu.Length)
+                retBuf(OFFSET_UNITID) = mUnitId
+                Buffer.BlockCopy(mPdu, 0, retBuf, OFFSET_MBPDU, mPdu.Length)
             End If
         Catch ex As Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message & vbCr & ex.StackTrace)

@@ -9,11 +9,11 @@ Friend Module PduManager
     Public Function MakePduReq_ReadCoils(ByRef pdu As PduData, ByVal addr As UInt16, ByVal quantity As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(1)
+            pdu += FUNCCODE_READ_COILS
             ' addr is 1-based and the wire address is addr - 1, so addr 1 sends 00 00. addr -
             ' 1 is computed as Integer, so addr 0 gives -1, UInt16.Parse throws, and the
             ' builder returns False.
-            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += CUShort(addr - 1)
             pdu += quantity
             ' objectCount records the quantity requested. The write builders set it to 0.
             pdu.objectCount = quantity
@@ -28,10 +28,10 @@ Friend Module PduManager
     Public Function MakePduReq_ReadHoldingRegister(ByRef pdu As PduData, ByVal addr As UInt16, ByVal quantity As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(3)
-            pdu += UInt16.Parse(CStr(addr - 1))
-            pdu += UInt16.Parse(CStr(quantity))
-            pdu.objectCount = UInt16.Parse(CStr(quantity))
+            pdu += FUNCCODE_READ_HOLDING_REGISTERS
+            pdu += CUShort(addr - 1)
+            pdu += quantity
+            pdu.objectCount = quantity
             result = True
         Catch ex As System.Exception
             SharedResource.TraceEvent(TraceEventType.Error, 0, ex.Message + vbCr + ex.StackTrace)
@@ -43,13 +43,13 @@ Friend Module PduManager
     Public Function MakePduReq_WriteSingleCoil(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(5)
-            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += FUNCCODE_WRITE_SINGLE_COIL
+            pdu += CUShort(addr - 1)
             If value = 0 Then
-                pdu += UInt16.Parse(CStr(0))
+                pdu += CUShort(0)
             Else
                 ' Any nonzero value turns the coil on (FF 00).
-                pdu += UInt16.Parse(CStr(&HFF00))
+                pdu += CUShort(&HFF00)
             End If
             pdu.objectCount = 0
             result = True
@@ -63,8 +63,8 @@ Friend Module PduManager
     Public Function MakePduReq_WriteSingleRegister(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(6)
-            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += FUNCCODE_WRITE_SINGLE_REGISTER
+            pdu += CUShort(addr - 1)
             pdu += value
             pdu.objectCount = 0
             result = True
@@ -78,7 +78,7 @@ Friend Module PduManager
     Public Function MakePduReq_Diagnostics(ByRef pdu As PduData, ByVal subFunc As UInt16, ByVal value As String) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(8)
+            pdu += FUNCCODE_DIAGNOSTICS
             pdu += subFunc
             pdu += value 'Return Query Data
             ' Number of echoed data bytes. The string append above has already thrown on odd
@@ -98,8 +98,8 @@ Friend Module PduManager
     Public Function MakePduReq_WriteMultipleCoils(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As String) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(15)
-            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += FUNCCODE_WRITE_MULTIPLE_COILS
+            pdu += CUShort(addr - 1)
             ' CType throws OverflowException beyond 65535 coils, which returns False.
             pdu += CType(value.Length, UInt16)                     'Quantity of Coils
             ' Rounds up to whole bytes, as the Char() append packs them. 10 coils give 2 bytes;
@@ -122,8 +122,8 @@ Friend Module PduManager
     Public Function MakePduReq_WriteMultipleRegisters(ByRef pdu As PduData, ByVal addr As UInt16, ByVal value As String) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(16)
-            pdu += UInt16.Parse(CStr(addr - 1))
+            pdu += FUNCCODE_WRITE_MULTIPLE_REGISTERS
+            pdu += CUShort(addr - 1)
             pdu += CType(value.Length \ 4, UInt16)          'Quantity of Registers
             pdu += CType(value.Length \ 2, Byte)            'Byte count
             pdu += value                                    'Register value
@@ -139,8 +139,8 @@ Friend Module PduManager
     Public Function MakePduReq_EIT_ReadDeviceIdentification(ByRef pdu As PduData, ByVal deviceId As Byte, ByVal objId As Byte) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(43)
-            pdu += CByte(14)
+            pdu += FUNCCODE_ENCAPSULATED_INTERFACE_TRANSPORT
+            pdu += MEITYPE_READ_DEVICE_IDENTIFICATION
             pdu += deviceId                                         '0x01/0x02/0x03/0x04
             pdu += objId                                            '0x00-0xFF
             pdu.objectCount = 0
@@ -155,13 +155,13 @@ Friend Module PduManager
     Public Function MakePduReq_EzsqDownLoadReadyReq(ByRef pdu As PduData, ByVal reqCode As UInt16, ByVal frameCount As UInt32) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(100)
+            pdu += FUNCCODE_EZSQ_DOWNLOAD_READY
             ' In the builders from here on, the second byte equals the length in bytes of the
             ' fields after it. Here 6 = 2 (reqCode) + 4 (frameCount). Changing a field means
             ' changing this byte.
             pdu += CByte(6)
-            pdu += UInt16.Parse(CStr(reqCode))
-            pdu += UInt32.Parse(CStr(frameCount))
+            pdu += reqCode
+            pdu += frameCount
             pdu.objectCount = 0
             result = True
         Catch ex As System.Exception
@@ -174,7 +174,7 @@ Friend Module PduManager
     Public Function MakePduReq_EzsqDownLoadRequestReq(ByRef pdu As PduData, ByVal programData As String) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(65)
+            pdu += FUNCCODE_EZSQ_DOWNLOAD_REQUEST
             pdu += CByte(8)
             pdu += programData
             ' Assumes pdu was empty on entry: 2 header bytes + 8 data bytes, so programData
@@ -195,9 +195,9 @@ Friend Module PduManager
     Public Function MakePduReq_EzsqUpLoadReadyReq(ByRef pdu As PduData, ByVal reqCode As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(66)
+            pdu += FUNCCODE_EZSQ_UPLOAD_READY
             pdu += CByte(2)
-            pdu += UInt16.Parse(CStr(reqCode))
+            pdu += reqCode
             pdu.objectCount = 0
             result = True
         Catch ex As System.Exception
@@ -210,9 +210,9 @@ Friend Module PduManager
     Public Function MakePduReq_EzsqUpLoadRequestReq(ByRef pdu As PduData, ByVal reqCode As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(67)
+            pdu += FUNCCODE_EZSQ_UPLOAD_REQUEST
             pdu += CByte(2)
-            pdu += UInt16.Parse(CStr(reqCode))
+            pdu += reqCode
             pdu.objectCount = 0
             result = True
         Catch ex As System.Exception
@@ -225,10 +225,10 @@ Friend Module PduManager
     Public Function MakePduReq_EzsqEepromRequestReq(ByRef pdu As PduData, ByVal reqCode As UInt16, ByVal reqParam As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(70)
+            pdu += FUNCCODE_EZSQ_EEPROM_REQUEST
             pdu += CByte(4)
-            pdu += UInt16.Parse(CStr(reqCode))
-            pdu += UInt16.Parse(CStr(reqParam))
+            pdu += reqCode
+            pdu += reqParam
             pdu.objectCount = 0
             result = True
         Catch ex As System.Exception
@@ -244,7 +244,7 @@ Friend Module PduManager
     Public Function MakePduReq_EzsqPasswordSettingReq(ByRef pdu As PduData, ByVal pwCtlCode As Byte, ByVal password As String) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(103)
+            pdu += FUNCCODE_EZSQ_PASSWORD_SETTING
             pdu += CByte(9)
             pdu += pwCtlCode
             pdu += password
@@ -265,12 +265,12 @@ Friend Module PduManager
     Public Function MakePduReq_TraceGetTraceData(ByRef pdu As PduData, ByVal ctrlField As Byte, ByVal readAddr As UInt16, ByVal maxLen As Byte) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(105)
+            pdu += FUNCCODE_TRACE_GET_TRACEDATA
             ' Length byte 4 = ctrlField 1 + readAddr 2 + maxLen 1.
             pdu += CByte(4)
             pdu += ctrlField
             ' readAddr is sent as given, unlike the addr - 1 used by the register builders.
-            pdu += UInt16.Parse(CStr(readAddr))
+            pdu += readAddr
             pdu += maxLen
             pdu.objectCount = 0
             result = True
@@ -284,9 +284,9 @@ Friend Module PduManager
     Public Function MakePduReq_TraceDeleteTraceData(ByRef pdu As PduData, ByVal delLen As UInt16) As Boolean
         Dim result As Boolean = False
         Try
-            pdu += CByte(106)
+            pdu += FUNCCODE_TRACE_DELETE_TRACEDATA
             pdu += CByte(2)
-            pdu += UInt16.Parse(CStr(delLen))
+            pdu += delLen
             pdu.objectCount = 0
             result = True
         Catch ex As System.Exception
