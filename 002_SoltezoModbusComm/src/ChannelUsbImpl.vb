@@ -339,8 +339,8 @@ Public Class ChannelUsbImpl
                 Return False
             End If
             Dim cArr As String() = c.SlaveAddress.Split(New Char() {CChar("/")})
-            Dim slaveIdAddress2 As String = cArr(0) & "/" & cArr(1) & "/" & cArr(2)
-            If slaveIdAddress2 = slaveId AndAlso mLinkedDtmList.ContainsKey(systemTag) AndAlso mLinkedDtmList.ContainsKey(c.DeviceSystemTag) Then
+            Dim onlineUsbId As String = cArr(0) & "/" & cArr(1) & "/" & cArr(2)
+            If onlineUsbId = slaveId AndAlso mLinkedDtmList.ContainsKey(systemTag) AndAlso mLinkedDtmList.ContainsKey(c.DeviceSystemTag) Then
                 Dim cDtmEvents As IDtmEvents = mCommMainImpl.FdtContainer
                 cDtmEvents.OnErrorMessage(mCommMainImpl.SystemTag, My.Resources.ConflictSlaveAddress)
                 SharedResource.TraceEvent(TraceEventType.Warning, 0, "The USB ID is conflicted")
@@ -1896,22 +1896,22 @@ Public Class ChannelUsbImpl
                 state = mInvTraceTask.TaskState
             End If
 
-            Dim wkLng As Long = 0
+            Dim readableSize As Long = 0
             ' The buffer manager is Nothing until the first trace start. Before then this line
             ' throws, the exception is caught, and the call returns False.
             readablePackCount = mInvTraceBuffManager.GetCntTracePackBuff
-            wkLng = mInvTraceBuffManager.GetCntTraceInfoBuff
-            wkLng = (wkLng \ mInvTraceBuffManager.SingleSampleDataSize) * mInvTraceBuffManager.SingleSampleDataSize
+            readableSize = mInvTraceBuffManager.GetCntTraceInfoBuff
+            readableSize = (readableSize \ mInvTraceBuffManager.SingleSampleDataSize) * mInvTraceBuffManager.SingleSampleDataSize
 
             ' Queued packs are readable too, so their bytes are added to the buffered samples.
-            wkLng = wkLng + CLng(readablePackCount) * mInvTraceBuffManager.PackDataSize
+            readableSize = readableSize + CLng(readablePackCount) * mInvTraceBuffManager.PackDataSize
 
             ' The size is capped to the largest whole number of samples within 65535 bytes.
             ' For example, 10-byte samples give 65530.
-            If wkLng > 65535 Then
+            If readableSize > 65535 Then
                 readableTraceSize = (65535 \ mInvTraceBuffManager.SingleSampleDataSize) * mInvTraceBuffManager.SingleSampleDataSize
             Else
-                readableTraceSize = CType(wkLng, Integer)
+                readableTraceSize = CType(readableSize, Integer)
             End If
 
             ' Last control field, holding the END_OF_TRACE and END_WAIT_TRIGGER bits set by
@@ -2373,8 +2373,8 @@ Public Class ChannelUsbImpl
         ' A USB device already used by an online connection is not probed.
         For Each c As DeviceConnection In mOnlineDtmList.Values
             Dim cArr As String() = c.SlaveAddress.Split(New Char() {CChar("/")})
-            Dim slaveIdAddress2 As String = cArr(0) & "/" & cArr(1) & "/" & cArr(2)
-            If slaveIdAddress2 = slaveAddress Then Return Nothing
+            Dim onlineUsbId As String = cArr(0) & "/" & cArr(1) & "/" & cArr(2)
+            If onlineUsbId = slaveAddress Then Return Nothing
         Next
         ' The did is tried first as a Modbus address, then 1 to 254 in order, skipping the
         ' did. A did outside 1 to 254 gives 255 addresses.

@@ -305,7 +305,6 @@ Friend Class IpNetworkProps
                 Next
                 Exit Select
         End Select
-        ' </D6-2770>
 
         If String.IsNullOrEmpty(sFullIP) Then
             ' Invalid input leaves sFullIP unset, so String.Empty is returned just as for

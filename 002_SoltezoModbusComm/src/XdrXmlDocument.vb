@@ -1,6 +1,5 @@
 Imports System.Xml
 Imports System.Text
-Imports xHelper = System.Xml.Serialization
 Imports System.Runtime.InteropServices
 
 <ComVisible(False)>
