@@ -132,9 +132,8 @@ namespace Soltezo.Inverter {
 									} else if (keyName.Equals("VoltageList")) {
 										// もし値がない場合は、上位項目として判断して無視する
 										GlobalModule.GetValueToList(keyValue, ref INVInfo.VoltageList);
-										// VoltageList is handled the same way, but through
-										// GetCombinationList2.
-										this.GetCombinationList2(INVInfo.VoltageList, ref INVInfo.VoltageListCmb);
+										// VoltageList is handled the same way.
+										this.GetVoltageCombinationList(INVInfo.VoltageList, ref INVInfo.VoltageListCmb);
 									} else if (keyName.Equals("TraceCycle")) {
 										INVInfo.TraceCycle = Conversions.ToInteger(GlobalModule.TrimString(keyValue));
 									} else if (keyName.Equals("DisplayArea")) {

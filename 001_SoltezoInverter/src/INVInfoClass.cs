@@ -132,7 +132,7 @@ namespace Soltezo.Inverter
         /// <summary>
         /// Keeps the codes of the voltage list's "code:name" items.
         /// </summary>
-        private void GetCombinationList2(string[] list, ref int[] cmb)
+        private void GetVoltageCombinationList(string[] list, ref int[] cmb)
         {
             string[] names = null;
             GetCombinationList(list, ref cmb, ref names);

@@ -901,7 +901,7 @@ Public Class ChannelUsbImpl
                 ' The send succeeds only if the whole buffer goes out. A short write within
                 ' the 500 ms timeout is reported as ErrTimeOutGuardTime.
                 resSize = UnsafeNativeMethods.UsbSend(mUsbHandleList.Item(slaveIdAddress), sendByte, sendByte.Length, timeout)
-                If resSize = CInt(sendByte.Length) Then
+                If resSize = sendByte.Length Then
                     ret = True
                 Else
                     errorResp = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrTimeOutGuardTime)
@@ -1028,7 +1028,7 @@ Public Class ChannelUsbImpl
                         Dim resSize As UInteger
                         Dim timeout As UInteger = 500
                         resSize = UnsafeNativeMethods.UsbSend(mUsbHandleList(slaveIdAddress), CType(data, Byte()), CType(data, Byte()).Length, timeout)
-                        If resSize = CInt(CType(data, Byte()).Length) Then
+                        If resSize = CType(data, Byte()).Length Then
                             ret = True
                         Else
                             errorResp = MakeCommErrResponse(conn, CommunicationErrorArgs.ErrTimeOutGuardTime)
