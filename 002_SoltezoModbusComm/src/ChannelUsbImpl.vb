@@ -268,7 +268,6 @@ Public Class ChannelUsbImpl
     ''' parent.
     ''' </summary>
     Private Function GetParentSystemTag(ByVal systemTag As String) As String()
-        Dim retList As IList(Of String) = New List(Of String)
         Dim t As IFdtTopology = mCommMainImpl.FdtContainer
         Dim fieldbusFrame As String = t.GetParentNodes(systemTag)
         Dim arrSchemas(1, 1) As String

@@ -313,7 +313,7 @@ Public Class CommMainImpl
             ms.Seek(0, System.IO.SeekOrigin.Begin)
             Dim szBuffer As Long = ms.Length
             Dim buffer(CType(szBuffer, Integer)) As Byte
-            Dim ReadByte As Integer = ms.Read(buffer, 0, CType(szBuffer, Integer))
+            ms.Read(buffer, 0, CType(szBuffer, Integer))
             pStm.Write(buffer, CType(szBuffer, Integer), IntPtr.Zero)
 
         Catch ex As Exception
@@ -727,7 +727,6 @@ Public Class CommMainImpl
         Dim informationXml As String = DocTemplate.ReadXmlTextFile(My.Resources.InformationXmlTemplate)
 
         Dim assem As Assembly = Assembly.GetExecutingAssembly()
-        Dim cmpAttr As AssemblyCompanyAttribute = CType(Attribute.GetCustomAttribute(assem, GetType(AssemblyCompanyAttribute)), AssemblyCompanyAttribute)
         Dim prdAttr As AssemblyProductAttribute = CType(Attribute.GetCustomAttribute(assem, GetType(AssemblyProductAttribute)), AssemblyProductAttribute)
         informationXml = informationXml.Replace("@productname@", prdAttr.Product)
         informationXml = informationXml.Replace("@version@", assem.GetName().Version.ToString())

@@ -158,12 +158,12 @@ Friend Class UnsafeNativeMethods
         ' A short write resets the device. A timeout below resets it again, so one timed-out
         ' send can reset twice.
         If count <> written Then
-            Dim resetResult As Boolean = Husbd_ResetDevice(handle)
+            Husbd_ResetDevice(handle)
         End If
         If result = sendResult.HUSBD_SEND_TIMEOUT Then
             ' After a timeout the send reports 0 bytes, whatever count the driver wrote back.
             written = 0
-            Dim timeoutReset As Boolean = Husbd_ResetDevice(handle)
+            Husbd_ResetDevice(handle)
         End If
         ' Removal and an invalid handle are the only results that throw. Any other failure
         ' just returns the byte count.
