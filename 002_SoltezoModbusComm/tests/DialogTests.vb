@@ -22,21 +22,6 @@ Public Class DialogTests
         Return control
     End Function
 
-    ''' <summary>
-    ''' What the user does: types into a field, or, with no value, clicks a button.
-    ''' </summary>
-    Private Shared Sub Use(ByVal dialog As Control, ByVal name As String, Optional ByVal value As String = Nothing)
-        dialog.Invoke(New MethodInvoker(
-            Sub()
-                Dim field As Control = dialog.Controls.Find(name, True)(0)
-                If value Is Nothing Then
-                    CType(field, Button).PerformClick()
-                Else
-                    field.Text = value
-                End If
-            End Sub))
-    End Sub
-
     Private Shared Function Message(ByVal dialog As Control) As String
         Return dialog.Controls.Find("Message", True)(0).Text
     End Function

@@ -239,11 +239,17 @@ Public Class Frame
     End Function
 
     ''' <summary>
-    ''' What the user does in the window opened last: types a value into the field of this name, or,
-    ''' with no value, clicks the button of this name.
+    ''' What the user does in the window opened last.
     ''' </summary>
     Private Shared Sub UseWindow(ByVal name As String, ByVal value As String)
-        Dim window As Form = Application.OpenForms(Application.OpenForms.Count - 1)
+        Use(Application.OpenForms(Application.OpenForms.Count - 1), name, value)
+    End Sub
+
+    ''' <summary>
+    ''' What the user does in a window: types a value into the field of this name, or, with no
+    ''' value, clicks the button of this name.
+    ''' </summary>
+    Public Shared Sub Use(ByVal window As Control, ByVal name As String, Optional ByVal value As String = Nothing)
         window.Invoke(New MethodInvoker(
             Sub()
                 Dim field As Control = window.Controls.Find(name, True)(0)
