@@ -59,11 +59,6 @@ Public Class SerialChannelTests
         Return child
     End Function
 
-    Private Function Transact(ByVal child As TestChild, ByVal request As String) As String
-        Assert.True(mChannel.TransactionRequest("t", child.RequestFrame(request)))
-        Return child.Take()
-    End Function
-
     <Fact>
     Public Sub ChildrenAndAPathThatFollowsPortName()
         Assert.Equal("DTM1/" & mLine.Port, mChannel.GetChannelPath())
@@ -90,12 +85,12 @@ Public Class SerialChannelTests
         Dim twin As New TestChild("s2", "sl", "1")
         Assert.False(mChannel.ConnectRequest(twin, "connect", CommMainImpl.ModbusSLUuid, twin.ConnectFrame()))
         Assert.Contains("Slave address conflicance is detected", mFrame.WaitFor("OnErrorMessage"))
-        Assert.Contains("<WriteMultipleRegistersRsp ", Transact(child, "<WriteMultipleRegistersReq outputAddress=""3"" registerValues=""00070008""/>"))
-        Assert.Contains("registerValues=""535801000007""", Transact(child, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""3""/>"))
-        Assert.Contains("diagnosticsData=""0a0b""", Transact(child, "<DiagnosticsReq diagnosticsSubFct=""0000"" diagnosticsData=""0A0B""/>"))
-        Assert.Contains("modbusService=""WriteSingleCoil"" modbusExceptionCode=""02""", Transact(child, "<WriteSingleCoilReq outputAddress=""99"" singleCoilValue=""1""/>"))
+        Assert.Contains("<WriteMultipleRegistersRsp ", child.Transact(mChannel, "<WriteMultipleRegistersReq outputAddress=""3"" registerValues=""00070008""/>"))
+        Assert.Contains("registerValues=""535801000007""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""3""/>"))
+        Assert.Contains("diagnosticsData=""0a0b""", child.Transact(mChannel, "<DiagnosticsReq diagnosticsSubFct=""0000"" diagnosticsData=""0A0B""/>"))
+        Assert.Contains("modbusService=""WriteSingleCoil"" modbusExceptionCode=""02""", child.Transact(mChannel, "<WriteSingleCoilReq outputAddress=""99"" singleCoilValue=""1""/>"))
         Dim other As TestChild = Connected("s3", 2)
-        Assert.Contains("registerValues=""5358""", Transact(other, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
+        Assert.Contains("registerValues=""5358""", other.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
         Assert.True(mChannel.DisconnectRequest("d", TestChild.Frame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
         Assert.Contains("<DisconnectResponse ", child.Take())
         mChannel.Abort(TestChild.Frame("<Abort communicationReference=""" & other.CommunicationReference & """/>"))
@@ -108,7 +103,7 @@ Public Class SerialChannelTests
         Assert.True(mDtm.SetParameters("", CommMainImplTests.ChangedParameters(mDtm, "ResponseTimeout", "300")))
         Dim child As TestChild = Connected("s9", 9)
         Dim watch As Stopwatch = Stopwatch.StartNew()
-        Assert.Contains("communicationError=""ErrTimeOutGuardTime""", Transact(child, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
+        Assert.Contains("communicationError=""ErrTimeOutGuardTime""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
         Assert.InRange(watch.ElapsedMilliseconds, 300, 3000)
     End Sub
 

@@ -49,11 +49,6 @@ Public Class TcpChannelTests
         Return child.Take()
     End Function
 
-    Private Function Transact(ByVal child As TestChild, ByVal request As String) As String
-        Assert.True(mChannel.TransactionRequest("t", child.RequestFrame(request)))
-        Return child.Take()
-    End Function
-
     <Fact>
     Public Sub ChildrenAndTheChannelNameModbusTcp()
         Assert.Equal("DTM1/CH.TCP", mChannel.GetChannelPath())
@@ -74,15 +69,15 @@ Public Class TcpChannelTests
         Dim twin As TestChild = AddChild("t2", 502, 1)
         Assert.False(mChannel.ConnectRequest(twin, "connect", CommMainImpl.ModbusTCPUuid, twin.ConnectFrame()))
         Assert.Contains("Slave address conflicance is detected", mFrame.WaitFor("OnErrorMessage"))
-        Assert.Contains("registerValues=""53580100""", Transact(child, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""2""/>"))
-        Assert.Contains("<WriteMultipleCoilsRsp ", Transact(child, "<WriteMultipleCoilsReq outputAddress=""2"" multipleCoilValues=""11""/>"))
-        Assert.Contains("multipleCoilValues=""0110""", Transact(child, "<ReadCoilsReq startAddress=""1"" quantity=""4""/>"))
-        Assert.Contains("privateResponse=""0103025358854E""", Transact(child, "<PrivateModbusReq privateRequest=""02010300000001840A""/>"))
-        Assert.Contains("modbusExceptionCode=""02""", Transact(child, "<ReadHoldingRegistersReq startAddress=""65"" quantity=""1""/>"))
+        Assert.Contains("registerValues=""53580100""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""2""/>"))
+        Assert.Contains("<WriteMultipleCoilsRsp ", child.Transact(mChannel, "<WriteMultipleCoilsReq outputAddress=""2"" multipleCoilValues=""11""/>"))
+        Assert.Contains("multipleCoilValues=""0110""", child.Transact(mChannel, "<ReadCoilsReq startAddress=""1"" quantity=""4""/>"))
+        Assert.Contains("privateResponse=""0103025358854E""", child.Transact(mChannel, "<PrivateModbusReq privateRequest=""02010300000001840A""/>"))
+        Assert.Contains("modbusExceptionCode=""02""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""65"" quantity=""1""/>"))
         Assert.True(mChannel.DisconnectRequest("d", TestChild.Frame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
         Assert.Contains("<DisconnectResponse ", child.Take())
         Assert.Contains("<ConnectResponse ", Connect(child))
-        Assert.Contains("registerValues=""5358""", Transact(child, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
+        Assert.Contains("registerValues=""5358""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
         mChannel.Abort(TestChild.Frame("<Abort communicationReference=""" & child.CommunicationReference & """/>"))
         Assert.Equal("OnAbort|" & child.CommunicationReference, child.Take())
         Assert.Empty(mChannel.OnlineDtmList)

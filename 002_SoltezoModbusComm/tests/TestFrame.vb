@@ -157,6 +157,14 @@ Public Class TestChild
     End Function
 
     ''' <summary>
+    ''' The request sent through the channel as a transaction of this child's, and its response.
+    ''' </summary>
+    Public Function Transact(ByVal channel As IFdtCommunication, ByVal request As String) As String
+        Assert.True(channel.TransactionRequest("t", RequestFrame(request)))
+        Return Take()
+    End Function
+
+    ''' <summary>
     ''' The next response the child receives; fails after 10 s.
     ''' </summary>
     Public Function Take() As String

@@ -35,11 +35,6 @@ Public Class UsbChannelTests
         Return child
     End Function
 
-    Private Function Transact(ByVal child As TestChild, ByVal request As String) As String
-        Assert.True(mChannel.TransactionRequest("t", child.RequestFrame(request)))
-        Return child.Take()
-    End Function
-
     <Fact>
     Public Sub ChildrenAreLinkedUpTo32()
         Assert.True(mChannel.ValidateAddChild("c0"))
@@ -84,10 +79,10 @@ Public Class UsbChannelTests
             {"<PrivateModbusReq privateRequest=""02A55A010300000001840A""/>", "privateResponse=""A55A0103025358854E"""},
             {"<ReadHoldingRegistersReq startAddress=""100"" quantity=""1""/>", "modbusService=""ReadHoldingRegisters"" modbusExceptionCode=""02"""}}
         For index As Integer = 0 To exchanges.GetLength(0) - 1
-            Assert.Contains(exchanges(index, 1).Replace("@", child.CommunicationReference), Transact(child, exchanges(index, 0)))
+            Assert.Contains(exchanges(index, 1).Replace("@", child.CommunicationReference), child.Transact(mChannel, exchanges(index, 0)))
         Next
         Dim silent As TestChild = Connected("c9", "6699/1/000000000002", 9)
-        Assert.Contains("<fdt:CommunicationError tag=""c9"" communicationError=""ErrTimeOutGuardTime""", Transact(silent, exchanges(0, 0)))
+        Assert.Contains("<fdt:CommunicationError tag=""c9"" communicationError=""ErrTimeOutGuardTime""", silent.Transact(mChannel, exchanges(0, 0)))
     End Sub
 
     <Fact>
@@ -163,7 +158,7 @@ Public Class UsbChannelTests
         Assert.Equal("6699/1/000000000002/3", mChannel.LinkedDtmList("c3").SlaveAddress)
         Assert.True(mChannel.ConnectRequest(child, "connect", CommMainImpl.ModbusUSBUuid, child.ConnectFrame()))
         child.Take()
-        Assert.Contains("registerValues=""5358""", Transact(child, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
+        Assert.Contains("registerValues=""5358""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
     End Sub
 
 End Class
