@@ -825,6 +825,22 @@ Friend Class ModbusTcpConnection
         Return rc
     End Function
 #Region "status change"
+    ''' <summary>
+    ''' The handle array for WaitAny, rebuilt on every pass of a state. Slots 0 to 6 are the fixed
+    ''' events, then one timeout event per waiting frame, then the send-frame event last. For
+    ''' example, 3 waiting frames give 11 slots: 7 to 9 for timeouts and 10 for the send-frame
+    ''' event.
+    ''' </summary>
+    Private Sub RebuildWaitHandleList()
+        SyncLock mWaitRespFrameList
+            ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
+            For i As Integer = 0 To mWaitRespFrameList.Count - 1
+                mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
+            Next
+        End SyncLock
+        mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
+    End Sub
+
     ''' <summary>状態初期化</summary>
     ''' <remarks></remarks>
     Private Function ModbusTcpTrans_INIT() As Boolean
@@ -840,18 +856,7 @@ Friend Class ModbusTcpConnection
     Private Function ModbusTcpTrans_DISCONNECTING() As Boolean
         Dim rc As Boolean = False
         Try
-            Dim i As Integer
-            ' The handle array is rebuilt on every pass. Slots 0 to 6 are the fixed events,
-            ' then one timeout event per waiting frame, then the send-frame event last. For
-            ' example, 3 waiting frames give 11 slots: 7 to 9 for timeouts and 10 for the
-            ' send-frame event.
-            SyncLock mWaitRespFrameList
-                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-                For i = 0 To mWaitRespFrameList.Count - 1
-                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-                Next
-            End SyncLock
-            mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
+            RebuildWaitHandleList()
 
             ' WaitAny returns the lowest signalled index, so an abort request always wins over
             ' other pending events. The 1 ms timeout keeps this a polling loop.
@@ -903,14 +908,7 @@ Friend Class ModbusTcpConnection
     Private Function ModbusTcpTrans_DISCONNECTED() As Boolean
         Dim rc As Boolean = False
         Try
-            Dim i As Integer
-            SyncLock mWaitRespFrameList
-                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-                For i = 0 To mWaitRespFrameList.Count - 1
-                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-                Next
-            End SyncLock
-            mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
+            RebuildWaitHandleList()
 
             Dim idx As Integer = WaitHandle.WaitAny(mWaitHandleList, TMO_WAITANY)
             Select Case idx
@@ -982,14 +980,7 @@ Friend Class ModbusTcpConnection
     Private Function ModbusTcpTrans_CONNECTING() As Boolean
         Dim rc As Boolean = False
         Try
-            Dim i As Integer
-            SyncLock mWaitRespFrameList
-                ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-                For i = 0 To mWaitRespFrameList.Count - 1
-                    mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-                Next
-            End SyncLock
-            mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
+            RebuildWaitHandleList()
 
             Dim idx As Integer = WaitHandle.WaitAny(mWaitHandleList, TMO_WAITANY)
             Select Case idx
@@ -1059,14 +1050,7 @@ Friend Class ModbusTcpConnection
         Try
 
             If True Then
-                Dim i As Integer
-                SyncLock mWaitRespFrameList
-                    ReDim Preserve mWaitHandleList((NUM_WHIDX_STATIC + mWaitRespFrameList.Count + 1) - 1)
-                    For i = 0 To mWaitRespFrameList.Count - 1
-                        mWaitHandleList(NUM_WHIDX_STATIC + i) = mWaitRespFrameList.Item(i).evTmo
-                    Next
-                End SyncLock
-                mWaitHandleList(mWaitHandleList.Length - 1) = mEvSndFrameExist
+                RebuildWaitHandleList()
 
                 Dim idx As Integer = WaitHandle.WaitAny(mWaitHandleList, TMO_WAITANY)
                 Select Case idx
