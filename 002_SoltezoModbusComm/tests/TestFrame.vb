@@ -42,15 +42,8 @@ Public Class TestFrame
     Friend Function NewDtm(ByVal deviceType As Integer) As CommMainImpl
         Dim dtm As New CommMainImpl()
         dtm.Environment("DTM1", Me)
-        If deviceType > 0 Then Assert.True(dtm.InitNew1(DeviceTypeDocument(dtm, deviceType)))
+        If deviceType > 0 Then Assert.True(dtm.InitNew1(Frame.Frame.DeviceType(dtm, deviceType)))
         Return dtm
-    End Function
-
-    Public Shared Function DeviceTypeDocument(ByVal dtm As IDtmInformation, ByVal number As Integer) As String
-        Dim info As New Xml.XmlDocument()
-        info.LoadXml(dtm.GetInformation())
-        Dim types As Xml.XmlNodeList = info.GetElementsByTagName("DtmDeviceType", "x-schema:FDTDataTypesSchema.xml")
-        Return "<FDT xmlns=""x-schema:DTMInitSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" & types(number - 1).OuterXml & "</FDT>"
     End Function
 
     Public Function GetXmlSchemaPath() As String Implements IFdtContainer.GetXmlSchemaPath
@@ -140,21 +133,6 @@ Public Class TestChild
     Public Sub New(ByVal systemTag As String, ByVal ParamArray address() As String)
         MyBase.New(systemTag, address)
     End Sub
-
-    Public Shared Function Frame(ByVal request As String) As String
-        Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"" xmlns:fdtparam=""x-schema:DTMParameterSchema.xml"">" & request & "</FDT>"
-    End Function
-
-    Public Function ConnectFrame() As String
-        Return Frame("<ConnectRequest fdt:systemTag=""" & SystemTag & """>" & AddressElement() & "</ConnectRequest>")
-    End Function
-
-    ''' <summary>
-    ''' The request element with this child's communication reference put in.
-    ''' </summary>
-    Public Function RequestFrame(ByVal request As String) As String
-        Return Frame(Text.RegularExpressions.Regex.Replace(request, "^<(\w+)", "<$1 communicationReference=""" & CommunicationReference & """"))
-    End Function
 
     ''' <summary>
     ''' The request sent through the channel as a transaction of this child's, and its response.

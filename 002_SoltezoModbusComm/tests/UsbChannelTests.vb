@@ -88,12 +88,12 @@ Public Class UsbChannelTests
     <Fact>
     Public Sub DisconnectAndAbort()
         Dim child As TestChild = Connected("c1", Drive1, 1)
-        Assert.True(mChannel.DisconnectRequest("d", TestChild.Frame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
+        Assert.True(mChannel.DisconnectRequest("d", CommunicationFrame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
         Assert.Contains("<DisconnectResponse communicationReference=""" & child.CommunicationReference & """", child.Take())
         Assert.Empty(mChannel.OnlineDtmList)
         child = Connected("c1", Drive1, 1)
         Dim other As TestChild = Connected("c3", "6699/1/000000000002", 3)
-        mChannel.Abort(TestChild.Frame("<Abort communicationReference=""" & child.CommunicationReference & """/>"))
+        mChannel.Abort(CommunicationFrame("<Abort communicationReference=""" & child.CommunicationReference & """/>"))
         Assert.Equal("OnAbort|" & child.CommunicationReference, child.Take())
         Assert.Equal({other.CommunicationReference}, mChannel.OnlineDtmList.Keys)
         Assert.False(mChannel.TransactionRequest("t", child.RequestFrame("<ReadCoilsReq startAddress=""1"" quantity=""1""/>")))
@@ -104,7 +104,7 @@ Public Class UsbChannelTests
 
     <Fact>
     Public Sub TransactionWithoutAReferenceIsRefusedAtOnce()
-        Dim request As Threading.Tasks.Task(Of Boolean) = Threading.Tasks.Task.Run(Function() mChannel.TransactionRequest("t", TestChild.Frame("<ReadHoldingRegistersReq communicationReference="""" startAddress=""1"" quantity=""2""/>")))
+        Dim request As Threading.Tasks.Task(Of Boolean) = Threading.Tasks.Task.Run(Function() mChannel.TransactionRequest("t", CommunicationFrame("<ReadHoldingRegistersReq communicationReference="""" startAddress=""1"" quantity=""2""/>")))
         Assert.True(Threading.Tasks.Task.WaitAny({request}, 5000) = 0, "the request still runs")
         Assert.IsType(Of ArgumentException)(request.Exception.InnerException)
     End Sub
@@ -114,7 +114,7 @@ Public Class UsbChannelTests
         Dim child As TestChild = Connected("c1", Drive1, 1)
         Dim lookalike As New DeviceConnection(mChannel, mChannel) With {.SlaveAddress = "1" & Drive1 & "/1"}
         mChannel.OnlineDtmList.Add(lookalike.CommunicationReference, lookalike)
-        Assert.True(mChannel.DisconnectRequest("d", TestChild.Frame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
+        Assert.True(mChannel.DisconnectRequest("d", CommunicationFrame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
         child.Take()
         Assert.Equal({lookalike.CommunicationReference}, mChannel.OnlineDtmList.Keys)
     End Sub

@@ -35,6 +35,20 @@ Public Class ChildDtm
         Return "<mb:ModbusUSB slaveId=""" & Address(1) & """ slaveAddress=""" & Address(2) & """" & header & "/>"
     End Function
 
+    ''' <summary>
+    ''' The connect request of this child, at its address.
+    ''' </summary>
+    Public Function ConnectFrame() As String
+        Return Frame.CommunicationFrame("<ConnectRequest fdt:systemTag=""" & SystemTag & """>" & AddressElement() & "</ConnectRequest>")
+    End Function
+
+    ''' <summary>
+    ''' A request element with this child's communication reference put in.
+    ''' </summary>
+    Public Function RequestFrame(ByVal request As String) As String
+        Return Frame.CommunicationFrame(Regex.Replace(request, "^<(\w+)", "<$1 communicationReference=""" & CommunicationReference & """"))
+    End Function
+
     Private Function SlaveAddress() As String
         Select Case Address(0)
             Case "sl" : Return Address(1)

@@ -128,9 +128,9 @@ Public Class Frame
     ''' <summary>
     ''' The DTM's information document names its device types; InitNew takes the chosen one.
     ''' </summary>
-    Private Function DeviceType(ByVal number As Integer) As String
+    Public Shared Function DeviceType(ByVal dtm As IDtmInformation, ByVal number As Integer) As String
         Dim info As New XmlDocument()
-        info.LoadXml(CType(mDtm, IDtmInformation).GetInformation())
+        info.LoadXml(dtm.GetInformation())
         Dim types As XmlNodeList = info.GetElementsByTagName("DtmDeviceType", "x-schema:FDTDataTypesSchema.xml")
         Return "<FDT xmlns=""x-schema:DTMInitSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"">" & types(number - 1).OuterXml & "</FDT>"
     End Function
@@ -187,24 +187,22 @@ Public Class Frame
     ''' <summary>
     ''' A communication frame of the channel's protocol holding one request element.
     ''' </summary>
-    Private Shared Function CommunicationFrame(ByVal request As String) As String
+    Public Shared Function CommunicationFrame(ByVal request As String) As String
         Return "<FDT xmlns=""x-schema:HITModbusCommunicationSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml"" xmlns:mb=""x-schema:HITModbusAddressSchema.xml"" xmlns:fdtparam=""x-schema:DTMParameterSchema.xml"">" & request & "</FDT>"
     End Function
 
     Private Function Connect(ByVal child As ChildDtm) As Object
         Dim protocols As String = CType(Channel(), IFdtCommunication).GetSupportedProtocols()
         Dim protocolId As String = Text.RegularExpressions.Regex.Match(protocols, "busCategory=""([^""]*)""").Groups(1).Value
-        Dim request As String = "<ConnectRequest fdt:systemTag=""" & child.SystemTag & """>" & child.AddressElement() & "</ConnectRequest>"
-        Return CType(Channel(), IFdtCommunication).ConnectRequest(child, NextInvokeId(), protocolId, CommunicationFrame(request))
+        Return CType(Channel(), IFdtCommunication).ConnectRequest(child, NextInvokeId(), protocolId, child.ConnectFrame())
     End Function
 
     ''' <summary>
     ''' Sends a request element, such as <ReadHoldingRegistersReq startAddress="1" quantity="2"/>,
-    ''' with the child's communication reference put in.
+    ''' as a transaction of the child's.
     ''' </summary>
     Private Function Transaction(ByVal child As ChildDtm, ByVal request As String) As Object
-        Dim element As String = Text.RegularExpressions.Regex.Replace(request, "^<(\w+)", "<$1 communicationReference=""" & child.CommunicationReference & """")
-        Return CType(Channel(), IFdtCommunication).TransactionRequest(NextInvokeId(), CommunicationFrame(element))
+        Return CType(Channel(), IFdtCommunication).TransactionRequest(NextInvokeId(), child.RequestFrame(request))
     End Function
 
     ''' <summary>
@@ -281,7 +279,7 @@ Public Class Frame
         Select Case words(0)
             Case "create" : Create() : Return NoResult
             Case "info" : Return CType(mDtm, IDtmInformation).GetInformation()
-            Case "initnew" : Return CType(mDtm, IDtm).InitNew(DeviceType(CInt(arg(1))))
+            Case "initnew" : Return CType(mDtm, IDtm).InitNew(DeviceType(CType(mDtm, IDtmInformation), CInt(arg(1))))
             Case "channels"
                 For Each channel As IFdtChannel In CType(mDtm, IDtmChannel).GetChannels()
                     Print("  channel " & channel.GetChannelPath())
