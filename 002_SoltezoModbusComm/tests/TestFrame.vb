@@ -1,22 +1,30 @@
 Imports Jigfdt.Fdt100
 
 ''' <summary>
-''' Plays the frame for the tests: the container handed to the DTM, recording each callback.
+''' Plays the frame for the tests: the stand-in frame as the container handed to the DTM,
+''' recording each callback instead of printing it.
 ''' </summary>
 Public Class TestFrame
-    Implements IFdtContainer, IDtmEvents, IFdtActiveX, IFdtTopology
+    Inherits Frame.Frame
 
     Public ReadOnly Calls As New List(Of String)
-    Public LockGranted As Boolean = True
-    Public ReadOnly Children As New Dictionary(Of String, TestChild)
     Public ReadOnly Events As New Concurrent.BlockingCollection(Of String)
 
-    Private Sub Record(ByVal ParamArray parts() As Object)
+    Protected Overrides Sub Callback(ByVal name As String, ByVal ParamArray args() As Object)
+        Dim text As String = String.Join("|", New Object() {name}.Concat(args))
         SyncLock Calls
-            Calls.Add(String.Join("|", parts))
+            Calls.Add(text)
         End SyncLock
-        Events.Add(String.Join("|", parts))
+        Events.Add(text)
     End Sub
+
+    ''' <summary>
+    ''' The tests host the ActiveX controls themselves, so no window of the frame's is closed.
+    ''' </summary>
+    Public Overrides Function CloseActiveXControlRequest(ByVal invokeId As String) As Boolean
+        Callback("CloseActiveXControlRequest", invokeId)
+        Return True
+    End Function
 
     ''' <summary>
     ''' The next callback whose text starts with prefix, skipping others; fails after 10 s.
@@ -44,76 +52,6 @@ Public Class TestFrame
         dtm.Environment("DTM1", Me)
         If deviceType > 0 Then Assert.True(dtm.InitNew1(Frame.Frame.DeviceType(dtm, deviceType)))
         Return dtm
-    End Function
-
-    Public Function GetXmlSchemaPath() As String Implements IFdtContainer.GetXmlSchemaPath
-        Return AppDomain.CurrentDomain.BaseDirectory
-    End Function
-
-    Public Function LockDataSet(ByVal systemTag As String) As Boolean Implements IFdtContainer.LockDataSet
-        Record("LockDataSet", systemTag)
-        Return LockGranted
-    End Function
-
-    Public Function UnlockDataSet(ByVal systemTag As String) As Boolean Implements IFdtContainer.UnlockDataSet
-        Record("UnlockDataSet", systemTag)
-        Return True
-    End Function
-
-    Public Function SaveRequest(ByVal systemTag As String) As Boolean Implements IFdtContainer.SaveRequest
-        Record("SaveRequest", systemTag)
-        Return True
-    End Function
-
-    Public Sub OnApplicationClosed(ByVal invokeId As String) Implements IDtmEvents.OnApplicationClosed
-        Record("OnApplicationClosed", invokeId)
-    End Sub
-
-    Public Sub OnPreparedToRelease(ByVal systemTag As String) Implements IDtmEvents.OnPreparedToRelease
-        Record("OnPreparedToRelease", systemTag)
-    End Sub
-
-    Public Sub OnOnlineStateChanged(ByVal systemTag As String, ByVal onlineState As Boolean) Implements IDtmEvents.OnOnlineStateChanged
-        Record("OnOnlineStateChanged", systemTag, onlineState)
-    End Sub
-
-    Public Sub OnPreparedToReleaseCommunication(ByVal systemTag As String) Implements IDtmEvents.OnPreparedToReleaseCommunication
-        Record("OnPreparedToReleaseCommunication", systemTag)
-    End Sub
-
-    Public Sub OnErrorMessage(ByVal systemTag As String, ByVal errorMessage As String) Implements IDtmEvents.OnErrorMessage
-        Record("OnErrorMessage", systemTag, errorMessage)
-    End Sub
-
-    Public Sub OnProgress(ByVal systemTag As String, ByVal title As String, ByVal percent As Short, ByVal show As Boolean) Implements IDtmEvents.OnProgress
-        Record("OnProgress", systemTag, title, percent, show)
-    End Sub
-
-    Public Sub OnScanResponse(ByVal invokeId As String, ByVal response As String) Implements IDtmEvents.OnScanResponse
-        Record("OnScanResponse", invokeId, response)
-    End Sub
-
-    Public Sub OnParameterChanged(ByVal systemTag As String, ByVal parameter As String) Implements IDtmEvents.OnParameterChanged
-        Record("OnParameterChanged", systemTag, parameter)
-    End Sub
-
-    Public Function CloseActiveXControlRequest(ByVal invokeId As String) As Boolean Implements IFdtActiveX.CloseActiveXControlRequest
-        Record("CloseActiveXControlRequest", invokeId)
-        Return True
-    End Function
-
-    Public Function GetDtmForSystemTag(ByVal systemTag As String) As Object Implements IFdtTopology.GetDtmForSystemTag
-        Record("GetDtmForSystemTag", systemTag)
-        Return Children(systemTag)
-    End Function
-
-    Public Function ReleaseDtmForSystemTag(ByVal systemTag As String) As Boolean Implements IFdtTopology.ReleaseDtmForSystemTag
-        Record("ReleaseDtmForSystemTag", systemTag)
-        Return True
-    End Function
-
-    Public Function GetParentNodes(ByVal systemTag As String) As String Implements IFdtTopology.GetParentNodes
-        Return "<FDT xmlns=""x-schema:DTMSystemTagListSchema.xml""><DtmParentList>" & If(Children.ContainsKey(systemTag), "<DtmSystemTagList><DtmSystemTag systemTag=""DTM1""/></DtmSystemTagList>", "") & "</DtmParentList></FDT>"
     End Function
 End Class
 

@@ -21,8 +21,11 @@ Public Class Frame
     ''' <summary>
     ''' Whether the frame grants the DTM's LockDataSet: "lock off" makes it refuse.
     ''' </summary>
-    Private mLockGranted As Boolean = True
-    Private ReadOnly mChildren As New Dictionary(Of String, ChildDtm)
+    Public LockGranted As Boolean = True
+    ''' <summary>
+    ''' The child device DTMs the frame plays, by system tag.
+    ''' </summary>
+    Public ReadOnly Children As New Dictionary(Of String, ChildDtm)
     Private ReadOnly mControls As New Dictionary(Of String, Form)
     Private mInvokeCount As Integer
 
@@ -32,7 +35,10 @@ Public Class Frame
         End SyncLock
     End Sub
 
-    Private Shared Sub Callback(ByVal name As String, ByVal ParamArray args() As Object)
+    ''' <summary>
+    ''' A callback the frame receives as the container.
+    ''' </summary>
+    Protected Overridable Sub Callback(ByVal name As String, ByVal ParamArray args() As Object)
         Print("> " & name & "(" & String.Join(", ", args) & ")")
     End Sub
 
@@ -43,7 +49,7 @@ Public Class Frame
 
     Public Function LockDataSet(ByVal systemTag As String) As Boolean Implements IFdtContainer.LockDataSet
         Callback("LockDataSet", systemTag)
-        Return mLockGranted
+        Return LockGranted
     End Function
 
     Public Function UnlockDataSet(ByVal systemTag As String) As Boolean Implements IFdtContainer.UnlockDataSet
@@ -88,7 +94,7 @@ Public Class Frame
         Callback("OnParameterChanged", systemTag, parameter)
     End Sub
 
-    Public Function CloseActiveXControlRequest(ByVal invokeId As String) As Boolean Implements IFdtActiveX.CloseActiveXControlRequest
+    Public Overridable Function CloseActiveXControlRequest(ByVal invokeId As String) As Boolean Implements IFdtActiveX.CloseActiveXControlRequest
         Callback("CloseActiveXControlRequest", invokeId)
         Dim window As Form = mControls(invokeId)
         Dim control As IDtmActiveXControl = CType(window.Controls(0), IDtmActiveXControl)
@@ -99,7 +105,7 @@ Public Class Frame
 
     Public Function GetDtmForSystemTag(ByVal systemTag As String) As Object Implements IFdtTopology.GetDtmForSystemTag
         Callback("GetDtmForSystemTag", systemTag)
-        Return If(mChildren.ContainsKey(systemTag), mChildren(systemTag), Nothing)
+        Return If(Children.ContainsKey(systemTag), Children(systemTag), Nothing)
     End Function
 
     Public Function ReleaseDtmForSystemTag(ByVal systemTag As String) As Boolean Implements IFdtTopology.ReleaseDtmForSystemTag
@@ -109,7 +115,7 @@ Public Class Frame
 
     Public Function GetParentNodes(ByVal systemTag As String) As String Implements IFdtTopology.GetParentNodes
         Callback("GetParentNodes", systemTag)
-        Dim parent As String = If(mChildren.ContainsKey(systemTag), "<DtmSystemTagList><DtmSystemTag systemTag=""" & DtmSystemTag & """/></DtmSystemTagList>", "")
+        Dim parent As String = If(Children.ContainsKey(systemTag), "<DtmSystemTagList><DtmSystemTag systemTag=""" & DtmSystemTag & """/></DtmSystemTagList>", "")
         Return "<?xml version=""1.0""?><FDT xmlns=""x-schema:DTMSystemTagListSchema.xml"" xmlns:fdt=""x-schema:FDTDataTypesSchema.xml""><DtmParentList>" & parent & "</DtmParentList></FDT>"
     End Function
 #End Region
@@ -287,7 +293,7 @@ Public Class Frame
                 Return NoResult
             Case "getparams" : Return CType(mDtm, IDtmParameter).GetParameters(If(arg(1), ""))
             Case "setparam" : Return SetParameter(arg(1), arg(2), arg(3))
-            Case "lock" : mLockGranted = (arg(1) = "on") : Return NoResult
+            Case "lock" : LockGranted = (arg(1) = "on") : Return NoResult
             Case "functions" : Return CType(mDtm, IDtm).GetFunctions("")
             Case "activexguid" : Return CType(mDtm, IDtmActiveXInformation).GetActiveXGuid(FunctionCall(arg(1)))
             Case "activexprogid" : Return CType(mDtm, IDtmActiveXInformation).GetActiveXProgId(FunctionCall(arg(1)))
@@ -302,18 +308,18 @@ Public Class Frame
             Case "load" : Create() : Persist(arg(1), False) : Return NoResult
             Case "preparedelete" : Return CType(mDtm, IDtm).PrepareToDelete()
             Case "release" : Return CType(mDtm, IDtm).PrepareToRelease()
-            Case "child" : mChildren(arg(1)) = New ChildDtm(arg(1), words.Skip(2).ToArray()) : Return NoResult
-            Case "address" : mChildren(arg(1)).Address = words.Skip(2).ToArray() : Return NoResult
+            Case "child" : Children(arg(1)) = New ChildDtm(arg(1), words.Skip(2).ToArray()) : Return NoResult
+            Case "address" : Children(arg(1)).Address = words.Skip(2).ToArray() : Return NoResult
             Case "validateaddchild" : Return CType(Channel(), IFdtChannelSubTopology).ValidateAddChild(arg(1))
             Case "addchild" : CType(Channel(), IFdtChannelSubTopology).OnAddChild(arg(1)) : Return NoResult
             Case "validateremovechild" : Return CType(Channel(), IFdtChannelSubTopology).ValidateRemoveChild(arg(1))
             Case "removechild" : CType(Channel(), IFdtChannelSubTopology).OnRemoveChild(arg(1)) : Return NoResult
             Case "childchanged" : CType(mDtm, IFdtEvents).OnChildParameterChanged(arg(1)) : Return NoResult
             Case "protocols" : Return CType(Channel(), IFdtCommunication).GetSupportedProtocols()
-            Case "connect" : Return Connect(mChildren(arg(1)))
-            Case "transaction" : Return Transaction(mChildren(arg(1)), String.Join(" ", words.Skip(2)))
-            Case "disconnect" : Return CType(Channel(), IFdtCommunication).DisconnectRequest(NextInvokeId(), CommunicationFrame("<DisconnectRequest communicationReference=""" & mChildren(arg(1)).CommunicationReference & """/>"))
-            Case "abort" : CType(Channel(), IFdtCommunication).Abort(CommunicationFrame("<Abort communicationReference=""" & mChildren(arg(1)).CommunicationReference & """/>")) : Return NoResult
+            Case "connect" : Return Connect(Children(arg(1)))
+            Case "transaction" : Return Transaction(Children(arg(1)), String.Join(" ", words.Skip(2)))
+            Case "disconnect" : Return CType(Channel(), IFdtCommunication).DisconnectRequest(NextInvokeId(), CommunicationFrame("<DisconnectRequest communicationReference=""" & Children(arg(1)).CommunicationReference & """/>"))
+            Case "abort" : CType(Channel(), IFdtCommunication).Abort(CommunicationFrame("<Abort communicationReference=""" & Children(arg(1)).CommunicationReference & """/>")) : Return NoResult
             Case "scan" : Return CType(Channel(), IFdtChannelSubTopology).ScanRequest(If(arg(1), "scan"))
             Case "activex" : Return OpenActiveX(arg(1))
             Case "application" : Return CType(mDtm, IDtmApplication).StartApplication(NextInvokeId(), FunctionCall(arg(1)), If(arg(2), ""))
