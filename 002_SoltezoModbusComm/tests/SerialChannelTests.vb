@@ -91,9 +91,9 @@ Public Class SerialChannelTests
         Assert.Contains("modbusService=""WriteSingleCoil"" modbusExceptionCode=""02""", child.Transact(mChannel, "<WriteSingleCoilReq outputAddress=""99"" singleCoilValue=""1""/>"))
         Dim other As TestChild = Connected("s3", 2)
         Assert.Contains("registerValues=""5358""", other.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
-        Assert.True(mChannel.DisconnectRequest("d", CommunicationFrame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
+        Assert.True(mChannel.DisconnectRequest("d", child.RequestFrame("<DisconnectRequest/>")))
         Assert.Contains("<DisconnectResponse ", child.Take())
-        mChannel.Abort(CommunicationFrame("<Abort communicationReference=""" & other.CommunicationReference & """/>"))
+        mChannel.Abort(other.RequestFrame("<Abort/>"))
         Assert.Equal("OnAbort|" & other.CommunicationReference, other.Take())
         Assert.Empty(mChannel.OnlineDtmList)
     End Sub

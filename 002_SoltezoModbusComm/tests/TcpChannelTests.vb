@@ -74,11 +74,11 @@ Public Class TcpChannelTests
         Assert.Contains("multipleCoilValues=""0110""", child.Transact(mChannel, "<ReadCoilsReq startAddress=""1"" quantity=""4""/>"))
         Assert.Contains("privateResponse=""0103025358854E""", child.Transact(mChannel, "<PrivateModbusReq privateRequest=""02010300000001840A""/>"))
         Assert.Contains("modbusExceptionCode=""02""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""65"" quantity=""1""/>"))
-        Assert.True(mChannel.DisconnectRequest("d", CommunicationFrame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
+        Assert.True(mChannel.DisconnectRequest("d", child.RequestFrame("<DisconnectRequest/>")))
         Assert.Contains("<DisconnectResponse ", child.Take())
         Assert.Contains("<ConnectResponse ", Connect(child))
         Assert.Contains("registerValues=""5358""", child.Transact(mChannel, "<ReadHoldingRegistersReq startAddress=""1"" quantity=""1""/>"))
-        mChannel.Abort(CommunicationFrame("<Abort communicationReference=""" & child.CommunicationReference & """/>"))
+        mChannel.Abort(child.RequestFrame("<Abort/>"))
         Assert.Equal("OnAbort|" & child.CommunicationReference, child.Take())
         Assert.Empty(mChannel.OnlineDtmList)
     End Sub

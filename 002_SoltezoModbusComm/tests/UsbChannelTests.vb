@@ -88,12 +88,12 @@ Public Class UsbChannelTests
     <Fact>
     Public Sub DisconnectAndAbort()
         Dim child As TestChild = Connected("c1", Drive1, 1)
-        Assert.True(mChannel.DisconnectRequest("d", CommunicationFrame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
+        Assert.True(mChannel.DisconnectRequest("d", child.RequestFrame("<DisconnectRequest/>")))
         Assert.Contains("<DisconnectResponse communicationReference=""" & child.CommunicationReference & """", child.Take())
         Assert.Empty(mChannel.OnlineDtmList)
         child = Connected("c1", Drive1, 1)
         Dim other As TestChild = Connected("c3", "6699/1/000000000002", 3)
-        mChannel.Abort(CommunicationFrame("<Abort communicationReference=""" & child.CommunicationReference & """/>"))
+        mChannel.Abort(child.RequestFrame("<Abort/>"))
         Assert.Equal("OnAbort|" & child.CommunicationReference, child.Take())
         Assert.Equal({other.CommunicationReference}, mChannel.OnlineDtmList.Keys)
         Assert.False(mChannel.TransactionRequest("t", child.RequestFrame("<ReadCoilsReq startAddress=""1"" quantity=""1""/>")))
@@ -114,7 +114,7 @@ Public Class UsbChannelTests
         Dim child As TestChild = Connected("c1", Drive1, 1)
         Dim lookalike As New DeviceConnection(mChannel, mChannel) With {.SlaveAddress = "1" & Drive1 & "/1"}
         mChannel.OnlineDtmList.Add(lookalike.CommunicationReference, lookalike)
-        Assert.True(mChannel.DisconnectRequest("d", CommunicationFrame("<DisconnectRequest communicationReference=""" & child.CommunicationReference & """/>")))
+        Assert.True(mChannel.DisconnectRequest("d", child.RequestFrame("<DisconnectRequest/>")))
         child.Take()
         Assert.Equal({lookalike.CommunicationReference}, mChannel.OnlineDtmList.Keys)
     End Sub

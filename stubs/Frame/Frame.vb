@@ -318,8 +318,8 @@ Public Class Frame
             Case "protocols" : Return CType(Channel(), IFdtCommunication).GetSupportedProtocols()
             Case "connect" : Return Connect(Children(arg(1)))
             Case "transaction" : Return Transaction(Children(arg(1)), String.Join(" ", words.Skip(2)))
-            Case "disconnect" : Return CType(Channel(), IFdtCommunication).DisconnectRequest(NextInvokeId(), CommunicationFrame("<DisconnectRequest communicationReference=""" & Children(arg(1)).CommunicationReference & """/>"))
-            Case "abort" : CType(Channel(), IFdtCommunication).Abort(CommunicationFrame("<Abort communicationReference=""" & Children(arg(1)).CommunicationReference & """/>")) : Return NoResult
+            Case "disconnect" : Return CType(Channel(), IFdtCommunication).DisconnectRequest(NextInvokeId(), Children(arg(1)).RequestFrame("<DisconnectRequest/>"))
+            Case "abort" : CType(Channel(), IFdtCommunication).Abort(Children(arg(1)).RequestFrame("<Abort/>")) : Return NoResult
             Case "scan" : Return CType(Channel(), IFdtChannelSubTopology).ScanRequest(If(arg(1), "scan"))
             Case "activex" : Return OpenActiveX(arg(1))
             Case "application" : Return CType(mDtm, IDtmApplication).StartApplication(NextInvokeId(), FunctionCall(arg(1)), If(arg(2), ""))
